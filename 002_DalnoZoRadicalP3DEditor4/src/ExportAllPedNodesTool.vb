@@ -1,0 +1,20 @@
+Class ExportAllPedNodesTool
+	Inherits ExportAllP3DXMLTool
+
+	Public Overrides Function GetName(ByVal Chunk As Boolean, ByVal Chunk2 As Pure3D.Chunk) As String
+		Return "Export All " & MainWindow.GetChunkTypeName(Pure3D.Chunk.Types.PedNode) & "..."
+	End Function
+
+	Public Overrides Function GetToolType() As MainWindow.ToolType
+		Return MainWindow.ToolType.PedNode
+	End Function
+
+	''' <summary>
+	''' Limits the root chunks this export handles to PedNode; everything else comes from the
+	''' base tool.
+	''' </summary>
+	Protected Overrides Function ShouldIncludeRootChunk(Chunk As Pure3D.Chunk) As Boolean
+		Return Chunk.Type = Pure3D.Chunk.Types.PedNode
+	End Function
+
+End Class
