@@ -1,0 +1,115 @@
+Imports System.IO
+Imports System.Runtime.CompilerServices
+Imports SlimDX
+
+Namespace DalnoZo.Radical.Pure3D
+    ''' <summary>
+    ''' A primitive group: its vertex lists are its children.
+    ''' </summary>
+    Public Interface IOldPrimGroupChunk
+        Function GetPositionList() As PositionListChunk
+    End Interface
+
+    Public Module VectorIO
+        <Extension>
+        Public Function ReadVector3(Reader As BinaryReader) As Vector3
+            Return New Vector3(Reader.ReadSingle(), Reader.ReadSingle(), Reader.ReadSingle())
+        End Function
+
+        <Extension>
+        Public Sub Write(Writer As BinaryWriter, Value As Vector3)
+            Writer.Write(Value.X)
+            Writer.Write(Value.Y)
+            Writer.Write(Value.Z)
+        End Sub
+    End Module
+
+    ''' <summary>
+    ''' Data: a count, then that many positions (3 floats each).
+    ''' </summary>
+    Public Class PositionListChunk
+        Inherits Chunk
+
+        Public Positions As Vector3() = {}
+
+        Public Sub New(File As File, Type As Types)
+            MyBase.New(File, Type)
+        End Sub
+
+        Public Sub New(File As File, Positions As Vector3())
+            MyBase.New(File, Types.PositionList)
+            Me.Positions = Positions
+        End Sub
+
+        Protected Overrides Sub ReadData(Reader As BinaryReader, Length As Integer)
+            Positions = Enumerable.Range(0, CInt(Reader.ReadUInt32())).Select(Function(I) Reader.ReadVector3()).ToArray()
+        End Sub
+
+        Protected Overrides Sub WriteData(Writer As BinaryWriter)
+            Writer.Write(CUInt(Positions.Length))
+            For Each Position As Vector3 In Positions
+                Writer.Write(Position)
+            Next
+        End Sub
+    End Class
+
+    ''' <summary>
+    ''' Data: the low and the high corner.
+    ''' </summary>
+    Public Class BoundingBoxChunk
+        Inherits Chunk
+
+        Public Low As Vector3
+        Public High As Vector3
+
+        Public Sub New(File As File, Type As Types)
+            MyBase.New(File, Type)
+        End Sub
+
+        Public Sub New(File As File, Low As Vector3, High As Vector3)
+            MyBase.New(File, Types.BBox)
+            Me.Low = Low
+            Me.High = High
+        End Sub
+
+        Protected Overrides Sub ReadData(Reader As BinaryReader, Length As Integer)
+            Low = Reader.ReadVector3()
+            High = Reader.ReadVector3()
+        End Sub
+
+        Protected Overrides Sub WriteData(Writer As BinaryWriter)
+            Writer.Write(Low)
+            Writer.Write(High)
+        End Sub
+    End Class
+
+    ''' <summary>
+    ''' Data: the centre and the radius.
+    ''' </summary>
+    Public Class BoundingSphereChunk
+        Inherits Chunk
+
+        Public Centre As Vector3
+        Public Radius As Single
+
+        Public Sub New(File As File, Type As Types)
+            MyBase.New(File, Type)
+        End Sub
+
+        Public Sub New(File As File, Centre As Vector3, Radius As Single)
+            MyBase.New(File, Types.BSphere)
+            Me.Centre = Centre
+            Me.Radius = Radius
+        End Sub
+
+        Protected Overrides Sub ReadData(Reader As BinaryReader, Length As Integer)
+            Centre = Reader.ReadVector3()
+            Radius = Reader.ReadSingle()
+        End Sub
+
+        Protected Overrides Sub WriteData(Writer As BinaryWriter)
+            Writer.Write(Centre)
+            Writer.Write(Radius)
+        End Sub
+    End Class
+End Namespace
