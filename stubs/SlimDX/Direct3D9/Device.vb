@@ -35,7 +35,7 @@ Namespace SlimDX.Direct3D9
         Public Direction As Vector3
     End Structure
 
-    ' Keeps every state, transform, light, texture and target it is given; draws nothing.
+    ' Keeps every state, transform, light and target it is given; draws nothing.
     Public Class Device
         Implements IDisposable
 
@@ -45,7 +45,6 @@ Namespace SlimDX.Direct3D9
         Private ReadOnly Transforms As New Dictionary(Of TransformState, Matrix)
         Private ReadOnly Lights As New Dictionary(Of Integer, Light)
         Private ReadOnly EnabledLights As New HashSet(Of Integer)
-        Private ReadOnly Textures As New Dictionary(Of Integer, Texture)
         Private ReadOnly RenderTargets As New Dictionary(Of Integer, Surface)
         Private InScene As Boolean
 
@@ -59,7 +58,7 @@ Namespace SlimDX.Direct3D9
         ' As in Direct3D, a reset drops all states and makes a new back buffer and depth buffer.
         Public Sub Reset(ByVal PresentParameters As PresentParameters)
             RenderStates.Clear() : TextureStageStates.Clear() : SamplerStates.Clear() : Transforms.Clear()
-            Lights.Clear() : EnabledLights.Clear() : Textures.Clear() : RenderTargets.Clear()
+            Lights.Clear() : EnabledLights.Clear() : RenderTargets.Clear()
             Dim Width As Integer = Math.Max(1, PresentParameters.BackBufferWidth), Height As Integer = Math.Max(1, PresentParameters.BackBufferHeight)
             RenderTargets(0) = Surface.CreateRenderTarget(Me, Width, Height, PresentParameters.BackBufferFormat, PresentParameters.Multisample, PresentParameters.MultisampleQuality, False)
             DepthStencilSurface = If(PresentParameters.EnableAutoDepthStencil, Surface.CreateDepthStencil(Me, Width, Height, PresentParameters.AutoDepthStencilFormat, PresentParameters.Multisample, PresentParameters.MultisampleQuality, True), Nothing)
@@ -78,57 +77,25 @@ Namespace SlimDX.Direct3D9
             RenderStates(State) = Value
         End Sub
 
-        Public Function GetRenderState(ByVal State As RenderState) As Integer
-            Return Lookup(RenderStates, State, 0)
-        End Function
-
         Public Sub SetTextureStageState(ByVal Stage As Integer, ByVal State As TextureStage, ByVal Value As Integer)
             TextureStageStates(New KeyValuePair(Of Integer, TextureStage)(Stage, State)) = Value
         End Sub
-
-        Public Function GetTextureStageState(ByVal Stage As Integer, ByVal State As TextureStage) As Integer
-            Return Lookup(TextureStageStates, New KeyValuePair(Of Integer, TextureStage)(Stage, State), 0)
-        End Function
 
         Public Sub SetSamplerState(ByVal Sampler As Integer, ByVal State As SamplerState, ByVal Value As Integer)
             SamplerStates(New KeyValuePair(Of Integer, SamplerState)(Sampler, State)) = Value
         End Sub
 
-        Public Function GetSamplerState(ByVal Sampler As Integer, ByVal State As SamplerState) As Integer
-            Return Lookup(SamplerStates, New KeyValuePair(Of Integer, SamplerState)(Sampler, State), 0)
-        End Function
-
         Public Sub SetTransform(ByVal State As TransformState, ByVal Value As Matrix)
             Transforms(State) = Value
         End Sub
-
-        Public Function GetTransform(ByVal State As TransformState) As Matrix
-            Return Lookup(Transforms, State, Matrix.Identity)
-        End Function
 
         Public Sub SetLight(ByVal Index As Integer, ByVal Light As Light)
             Lights(Index) = Light
         End Sub
 
-        Public Function GetLight(ByVal Index As Integer) As Light
-            Return Lookup(Lights, Index, New Light)
-        End Function
-
         Public Sub EnableLight(ByVal Index As Integer, ByVal Enable As Boolean)
             If Enable Then EnabledLights.Add(Index) Else EnabledLights.Remove(Index)
         End Sub
-
-        Public Function IsLightEnabled(ByVal Index As Integer) As Boolean
-            Return EnabledLights.Contains(Index)
-        End Function
-
-        Public Sub SetTexture(ByVal Sampler As Integer, ByVal Texture As Texture)
-            Textures(Sampler) = Texture
-        End Sub
-
-        Public Function GetTexture(ByVal Sampler As Integer) As Texture
-            Return Lookup(Textures, Sampler, Nothing)
-        End Function
 
         Public Sub SetRenderTarget(ByVal Index As Integer, ByVal Target As Surface)
             RenderTargets(Index) = Target

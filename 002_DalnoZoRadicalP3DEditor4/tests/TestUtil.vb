@@ -1,0 +1,84 @@
+
+Imports System.Threading
+Imports DalnoZo
+
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+''' <summary>
+''' Runs UI code on its own STA thread (which gets its own default MainWindow), builds chunk
+''' bytes and answers the message dialogs that the code under test shows.
+''' </summary>
+Module TestUtil
+    Public Sub RunOnUIThread(Action As Action)
+        Dim Failure As Exception = Nothing
+        Dim Thread As New Thread(Sub()
+                                     Try
+                                         Action()
+                                     Catch ex As Exception
+                                         Failure = ex
+                                     End Try
+                                 End Sub)
+        Thread.SetApartmentState(ApartmentState.STA)
+        Thread.Start()
+        Thread.Join()
+        If Failure IsNot Nothing Then Throw New Exception(Failure.Message, Failure)
+    End Sub
+
+    ''' <summary>
+    ''' A chunk's bytes: type, header and data size, total size, data, children.
+    ''' </summary>
+    Public Function ChunkBytes(Type As UInteger, Data As Byte(), ParamArray Children As Byte()()) As Byte()
+        Dim ChildBytes As Byte() = Children.SelectMany(Function(Child) Child).ToArray()
+        Return BitConverter.GetBytes(Type).Concat(BitConverter.GetBytes(CUInt(12 + Data.Length))).Concat(BitConverter.GetBytes(CUInt(12 + Data.Length + ChildBytes.Length))).Concat(Data).Concat(ChildBytes).ToArray()
+    End Function
+
+    Public Function FileBytes(ParamArray Children As Byte()()) As Byte()
+        Return ChunkBytes(Chunk.Types.Root, {}, Children)
+    End Function
+
+    ''' <summary>
+    ''' A file with an unknown chunk holding a child, and a bounding box.
+    ''' </summary>
+    Public Function SampleFileBytes() As Byte()
+        Return FileBytes(ChunkBytes(&H12345678UI, {1, 2, 3}, ChunkBytes(&H12345679UI, {4})), ChunkBytes(Chunk.Types.BBox, New Byte(23) {}))
+    End Function
+
+    Public Function WriteTempFile(Name As String, Bytes As Byte()) As String
+        Dim Folder As String = IO.Path.Combine(IO.Path.GetTempPath(), "P3DEditorTests", Guid.NewGuid().ToString())
+        IO.Directory.CreateDirectory(Folder)
+        Dim FilePath As String = IO.Path.Combine(Folder, Name)
+        IO.File.WriteAllBytes(FilePath, Bytes)
+        Return FilePath
+    End Function
+
+    ''' <summary>
+    ''' Runs Action while answering each message dialog it shows with its first button; returns
+    ''' the messages shown.
+    ''' </summary>
+    Public Function AnswerMessages(Action As Action) As List(Of String)
+        Dim Messages As New List(Of String)
+        Using Timer As New Windows.Forms.Timer With {.Interval = 50}
+            AddHandler Timer.Tick, Sub()
+                                       For Each Message As TaskMessage In Application.OpenForms.OfType(Of TaskMessage)().ToArray()
+                                           Messages.Add(Message.Message)
+                                           Message.Buttons(0).PerformClick()
+                                       Next
+                                   End Sub
+            Timer.Start()
+            Action()
+        End Using
+        Return Messages
+    End Function
+
+    ''' <summary>
+    ''' Starts the editor's settings and chunk types and shows the main window, as the start does.
+    ''' </summary>
+    Public Function StartMainWindow(ParamArray Arguments As String()) As MainWindow
+        Dim StartupEventArgs As New ApplicationServices.StartupEventArgs(New ObjectModel.ReadOnlyCollection(Of String)(Arguments))
+        Editor.Application.MyApplication_Startup(Editor.Application, StartupEventArgs)
+        Assert.False(StartupEventArgs.Cancel)
+        Dim Window As MainWindow = Editor.Forms.MainWindow
+        Window.Show()
+        Return Window
+    End Function
+End Module
