@@ -4,7 +4,7 @@ Namespace DalnoZo.Radical.Pure3D
     ''' <summary>
     ''' The chunk classes known for each type, and reading chunks from a stream.
     ''' </summary>
-    Public Module Chunks
+    Partial Public Module Chunks
         Private ReadOnly SupportedTypes As New Dictionary(Of Chunk.Types, KeyValuePair(Of Type, Object()))
         Private ReadOnly Encoding As Text.Encoding = Text.Encoding.GetEncoding(1252)
 
@@ -19,6 +19,10 @@ Namespace DalnoZo.Radical.Pure3D
             AddType(Chunk.Types.PositionList, GetType(PositionListChunk))
             AddType(Chunk.Types.BBox, GetType(BoundingBoxChunk))
             AddType(Chunk.Types.BSphere, GetType(BoundingSphereChunk))
+            AddGeometryTypes()
+            AddMaterialTypes()
+            AddWorldTypes()
+            AddOtherTypes()
         End Sub
 
         ''' <summary>

@@ -13,7 +13,14 @@ Namespace DalnoZo.Radical.Pure3D
             BBox = &H10003
             BSphere = &H10004
             PositionList = &H10005
+            NormalList = &H10006
+            UVList = &H10007
+            ColourList = &H10008
             IndexList = &H1000A
+            MatrixList = &H1000B
+            WeightList = &H1000C
+            MatrixPalette = &H1000D
+            VertexShader = &H10011
             PrimGroupMemoryImageVertex = &H10012
             PrimGroupMemoryImageIndex = &H10013
             RenderStatus = &H10017
@@ -30,6 +37,9 @@ Namespace DalnoZo.Radical.Pure3D
             ' Materials and images
             Shader = &H11000
             ShaderTextureParam = &H11002
+            ShaderIntParam = &H11003
+            ShaderFloatParam = &H11004
+            ShaderColourParam = &H11005
             Light = &H13000
             OldBillboardQuad = &H17001
             OldBillboardQuadGroup = &H17002
@@ -63,6 +73,7 @@ Namespace DalnoZo.Radical.Pure3D
             LightGroup = &H2380
             Skeleton = &H4500
             SkeletonJoint = &H4501
+            SkeletonJointMirrorMap = &H4503
             SkeletonJointBonePreserve = &H4504
             CompositeDrawable = &H4512
             CompositeDrawableSkinList = &H4513
@@ -170,6 +181,7 @@ Namespace DalnoZo.Radical.Pure3D
             RendererCharacter = &H7F000041
             RendererVehicle = &H7F000042
             RandomTexture = &H7F000050
+            SurfaceTypeList = &H7F000060
         End Enum
     End Class
 End Namespace

@@ -1,0 +1,9 @@
+Imports System.IO
+Imports SlimDX
+
+Namespace DalnoZo.Radical.Pure3D
+    Partial Public Module Chunks
+        Private Sub AddMaterialTypes()
+        End Sub
+    End Module
+End Namespace
