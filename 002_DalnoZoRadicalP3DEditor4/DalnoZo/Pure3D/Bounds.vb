@@ -1,5 +1,4 @@
 Imports System.IO
-Imports System.Runtime.CompilerServices
 Imports SlimDX
 
 Namespace DalnoZo.Radical.Pure3D
@@ -9,20 +8,6 @@ Namespace DalnoZo.Radical.Pure3D
     Public Interface IOldPrimGroupChunk
         Function GetPositionList() As PositionListChunk
     End Interface
-
-    Public Module VectorIO
-        <Extension>
-        Public Function ReadVector3(Reader As BinaryReader) As Vector3
-            Return New Vector3(Reader.ReadSingle(), Reader.ReadSingle(), Reader.ReadSingle())
-        End Function
-
-        <Extension>
-        Public Sub Write(Writer As BinaryWriter, Value As Vector3)
-            Writer.Write(Value.X)
-            Writer.Write(Value.Y)
-            Writer.Write(Value.Z)
-        End Sub
-    End Module
 
     ''' <summary>
     ''' Data: a count, then that many positions (3 floats each).
