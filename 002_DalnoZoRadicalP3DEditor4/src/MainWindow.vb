@@ -146,9 +146,7 @@ Partial Friend Class MainWindow
     ''' a name shows its identifier.
     ''' </summary>
     Public Shared Function GetChunkTypeName(Type As Pure3D.Chunk.Types) As String
-        Dim Name As String = Type.ToString()
-        If Not [Enum].IsDefined(GetType(Pure3D.Chunk.Types), Type) Then Return "Unknown (0x" & CUInt(Type).ToString("X") & ")"
-        Return System.Text.RegularExpressions.Regex.Replace(Name, "(?<=[a-z])(?=[A-Z0-9])|(?<=[0-9]|[A-Z0-9][A-Z])(?=[A-Z][a-z])", " ")
+        Return If(GetEnumValueDisplayName(GetType(Pure3D.Chunk.Types), Type, True, ShouldUseLegacyNames()), "Unknown (0x" & CUInt(Type).ToString("X") & ")")
     End Function
 
     ''' <summary>

@@ -3,10 +3,22 @@ Imports SlimDX
 
 Namespace DalnoZo.Radical.Pure3D
     ''' <summary>
-    ''' A primitive group: its vertex lists are its children.
+    ''' A primitive group: its vertex lists are its children (Nothing where a list is absent).
+    ''' GetIndexList gives a chunk that implements IIndexListChunk.
     ''' </summary>
     Public Interface IOldPrimGroupChunk
+        ReadOnly Property PrimitiveType As OldPrimGroupChunk.PrimitiveTypes
+        ReadOnly Property VertexType As VertexTypes
+        ReadOnly Property NumVertices As UInteger
+        ReadOnly Property NumIndices As UInteger
         Function GetPositionList() As PositionListChunk
+        Function GetNormalList() As NormalListChunk
+        Function GetUVLists() As UVListChunk()
+        Function GetColourList() As ColourListChunk
+        Function GetMatrixList() As MatrixListChunk
+        Function GetWeightList() As WeightListChunk
+        Function GetMatrixPalette() As MatrixPaletteChunk
+        Function GetIndexList() As Chunk
     End Interface
 
     ''' <summary>
