@@ -651,6 +651,20 @@ Class Skin
 
                 End Sub
 
+                Public Sub Load(ByVal Element As XmlElement)
+
+                    Position = New Vector3(XmlConvert.ToSingle(Element.GetAttribute("PositionX")), XmlConvert.ToSingle(Element.GetAttribute("PositionY")), XmlConvert.ToSingle(Element.GetAttribute("PositionZ")))
+                    Normal = New Vector3(XmlConvert.ToSingle(Element.GetAttribute("NormalX")), XmlConvert.ToSingle(Element.GetAttribute("NormalY")), XmlConvert.ToSingle(Element.GetAttribute("NormalZ")))
+                    UV = New Vector2(XmlConvert.ToSingle(Element.GetAttribute("U")), XmlConvert.ToSingle(Element.GetAttribute("V")))
+
+                    For Each MatrixElement As XmlElement In Element.GetElementsByTagName("Matrix")
+                        Dim Matrix As New Matrix(Mesh)
+                        Matrix.Load(MatrixElement)
+                        Matrices.Add(Matrix)
+                    Next
+
+                End Sub
+
                 Public Sub New(ByVal Position As Vector3, ByVal Normal As Vector3, ByVal UV As Vector2, ByVal Index As Integer)
                     Me.Position = Position
                     Me.Normal = Normal

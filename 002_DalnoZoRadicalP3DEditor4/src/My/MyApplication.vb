@@ -86,7 +86,7 @@ Namespace My
     Function Initialise(CommandLine As List(Of String)) As Boolean
       InitialiseSettings()
 
-      If Environment.OSVersion.Platform <> PlatformID.Win32NT AndAlso Environment.OSVersion.Platform <> PlatformID.Win32Windows AndAlso Type.GetType("Mono.Runtime") Is Nothing Then
+      If Environment.OSVersion.Platform <> PlatformID.Win32NT AndAlso Environment.OSVersion.Platform <> PlatformID.Win32Windows AndAlso System.Type.GetType("Mono.Runtime") Is Nothing Then
         TaskMessage.Show(Nothing, TaskMessage.TaskMessageIcon.Error, TaskMessage.TaskMessageButtons.Close, "Meldara' Pure3D Editor requires a Windows environment to run.", Nothing, False, False)
         Return False
       End If
