@@ -229,6 +229,7 @@ Namespace DalnoZo.Radical.Pure3D
         Inherits Chunk
         Implements IIndexListChunk
 
+        <P3DXMLValues>
         Public Class Topology
             Public V1 As UInteger
             Public V2 As UInteger
