@@ -97,7 +97,9 @@ Partial Friend Class MainWindow
     ''' <summary>
     ''' The tools of the Tools menu.
     ''' </summary>
-    Public ReadOnly Tools As New List(Of ITool)
+    Public ReadOnly Tools As New List(Of ITool) From {New ExportModelTool(), New ExportAllStaticWorldMeshModelsTool(), New ExportAllRoadRageWorldModelsTool(), New AddMissingRenderStatusChunksTool(), New MakeWireframeTool(), New UpdateBoundsTool(),
+        New ImportModelXMLTool(), New ImportSkinTool(), New ExportSkinTool(), New ExportAllStaticWorldMeshModelXMLsTool(), New ImportAllStaticWorldMeshModelXMLsTool(),
+        New ConvertToSkeletonTool(), New ImportSkeletonModelXML(), New ExportSkeletonModelXML()}
     Public ReadOnly LoadedFiles As New List(Of LoadedFile)
     Public Pasting As Integer = 0
     Private UpdateCount As Integer = 0
@@ -367,7 +369,7 @@ Partial Friend Class MainWindow
         Items.Clear()
         Dim LastToolType As ToolType? = Nothing
         For Each Tool As ITool In Tools.OrderBy(Function(T) T.GetToolType())
-            If Not Tool.IsAvailable(Chunk, Chunk2) Then Continue For
+            If Chunk2 Is Nothing OrElse Not Tool.IsAvailable(Chunk, Chunk2) Then Continue For
             If LastToolType.HasValue AndAlso LastToolType.Value <> Tool.GetToolType() Then Items.Add(New ToolStripSeparator())
             LastToolType = Tool.GetToolType()
             Dim Item As New ToolStripMenuItem(Tool.GetName(Chunk, Chunk2)) With {.ShortcutKeyDisplayString = Tool.ShortcutKeyDisplayString()}
