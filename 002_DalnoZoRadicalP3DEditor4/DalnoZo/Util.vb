@@ -19,6 +19,13 @@ Namespace DalnoZo
             Return Dialog.ShowDialog(Owner)
         End Function
 
+        ''' <summary>
+        ''' Opens the file browser on the file's folder with the file selected.
+        ''' </summary>
+        Public Sub OpenFolderAndSelectItems(Path As String)
+            Diagnostics.Process.Start(New Diagnostics.ProcessStartInfo("explorer.exe", "/select,""" & Path & """") With {.UseShellExecute = False})
+        End Sub
+
         Public Sub ShowError(Message As String)
             TaskMessage.Show(Nothing, TaskMessage.TaskMessageIcon.Error, TaskMessage.TaskMessageButtons.OK, Message)
         End Sub
