@@ -97,7 +97,10 @@ Partial Friend Class MainWindow
     ''' <summary>
     ''' The tools of the Tools menu.
     ''' </summary>
-    Public ReadOnly Tools As New List(Of ITool)
+    Public ReadOnly Tools As New List(Of ITool) From {
+        New OffsetPositionsTool(),
+        New FlipWallCollisionTool(),
+        New UpdateWallCollisionNormalTool()}
     Public ReadOnly LoadedFiles As New List(Of LoadedFile)
     Public Pasting As Integer = 0
     Private UpdateCount As Integer = 0

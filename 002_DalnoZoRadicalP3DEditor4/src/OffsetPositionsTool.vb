@@ -76,7 +76,21 @@ Friend Class OffsetPositionsTool : Implements MainWindow.ITool
         Next
     End Sub
     Public Sub OnClick(ByVal Chunk As Boolean, ByVal Chunk2 As Pure3D.Chunk, ByVal SubItemIndex As Integer) Implements MainWindow.ITool.OnClick
-        ShowError("Not implemented.")
+        Using Window As New OffsetWindow
+            If Window.ShowDialog(MainWindow) <> DialogResult.OK Then Return
+            Dim Offset As Vector3 = Window.VectorEditor2.Value.ToVector3() - Window.VectorEditor1.Value.ToVector3()
+            If TypeOf Chunk2 Is PositionListChunk Then
+                OffsetPositions(DirectCast(Chunk2, PositionListChunk), Offset)
+            ElseIf Chunk2.Type = Pure3D.Chunk.Types.OldPrimGroup OrElse Chunk2.Type = Pure3D.Chunk.Types.PrimGroup Then
+                OffsetPrimGroupPositions(Chunk2, Offset)
+            ElseIf TypeOf Chunk2 Is BoundingBoxChunk Then
+                OffsetPositions(DirectCast(Chunk2, BoundingBoxChunk), Offset)
+            ElseIf TypeOf Chunk2 Is BoundingSphereChunk Then
+                OffsetPositions(DirectCast(Chunk2, BoundingSphereChunk), Offset)
+            Else
+                ShowError("Not implemented.")
+            End If
+        End Using
     End Sub
     Public Function GetToolType() As MainWindow.ToolType Implements MainWindow.ITool.GetToolType
         Return MainWindow.ToolType.EditValues
