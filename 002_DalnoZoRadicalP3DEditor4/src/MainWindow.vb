@@ -100,7 +100,9 @@ Partial Friend Class MainWindow
     Public ReadOnly Tools As New List(Of ITool) From {
         New OffsetPositionsTool(),
         New FlipWallCollisionTool(),
-        New UpdateWallCollisionNormalTool()}
+        New UpdateWallCollisionNormalTool(),
+        New ShowInExplorerTool(),
+        New TeleportToTool()}
     Public ReadOnly LoadedFiles As New List(Of LoadedFile)
     Public Pasting As Integer = 0
     Private UpdateCount As Integer = 0
