@@ -279,7 +279,7 @@ namespace DalnoZo.Radical.Simpsons.HitAndRun.ModLauncherSupport
             {
                 if ((Replacements != null) && (Replacements.Count > 0))
                 {
-                    string Result = ApplyReplacements(format, Control, Replacements, true, GetNextSubstitutionIndex(format), args);
+                    string Result = ApplyReplacements(format, Control, Replacements, Fallback, GetNextSubstitutionIndex(format), args);
                     if (Result != null)
                     {
                         return Result;
@@ -323,7 +323,7 @@ namespace DalnoZo.Radical.Simpsons.HitAndRun.ModLauncherSupport
                 List<string> Replacements = GetNonAutoReplacements();
                 if (Replacements.Count > 0)
                 {
-                    string Result = ApplyReplacements(format, true, Replacements, true, GetNextSubstitutionIndex(format), args);
+                    string Result = ApplyReplacements(format, true, Replacements, Fallback, GetNextSubstitutionIndex(format), args);
                     if (Result != null)
                     {
                         return Result;
