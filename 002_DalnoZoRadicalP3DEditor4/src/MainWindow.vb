@@ -97,9 +97,26 @@ Partial Friend Class MainWindow
     ''' <summary>
     ''' The tools of the Tools menu.
     ''' </summary>
-    Public ReadOnly Tools As New List(Of ITool) From {New ExportModelTool(), New ExportAllStaticWorldMeshModelsTool(), New ExportAllRoadRageWorldModelsTool(), New AddMissingRenderStatusChunksTool(), New MakeWireframeTool(), New UpdateBoundsTool(),
-        New ImportModelXMLTool(), New ImportSkinTool(), New ExportSkinTool(), New ExportAllStaticWorldMeshModelXMLsTool(), New ImportAllStaticWorldMeshModelXMLsTool(),
-        New ConvertToSkeletonTool(), New ImportSkeletonModelXML(), New ExportSkeletonModelXML()}
+    Public ReadOnly Tools As New List(Of ITool) From {
+        New OffsetPositionsTool(),
+        New FlipWallCollisionTool(),
+        New UpdateWallCollisionNormalTool(),
+        New ShowInExplorerTool(),
+        New TeleportToTool(),
+        New ExportModelTool(),
+        New ExportAllStaticWorldMeshModelsTool(),
+        New ExportAllRoadRageWorldModelsTool(),
+        New AddMissingRenderStatusChunksTool(),
+        New MakeWireframeTool(),
+        New UpdateBoundsTool(),
+        New ImportModelXMLTool(),
+        New ImportSkinTool(),
+        New ExportSkinTool(),
+        New ExportAllStaticWorldMeshModelXMLsTool(),
+        New ImportAllStaticWorldMeshModelXMLsTool(),
+        New ConvertToSkeletonTool(),
+        New ImportSkeletonModelXML(),
+        New ExportSkeletonModelXML()}
     Public ReadOnly LoadedFiles As New List(Of LoadedFile)
     Public Pasting As Integer = 0
     Private UpdateCount As Integer = 0

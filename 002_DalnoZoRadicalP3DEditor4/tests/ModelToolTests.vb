@@ -333,7 +333,8 @@ Public Class ModelToolTests
                  End Function,
                  Sub(Window, File)
                      Dim Root As Chunk = File.RootChunk
-                     Dim Offered = Function(Chunk As Chunk) String.Join(", ", MenuTexts(Window, Chunk).Where(Function(Text) Text <> "Import All Static World Mesh Models XML..."))
+                     ' The model, skin and skeleton tools offered, less the one offered on every chunk.
+                     Dim Offered = Function(Chunk As Chunk) String.Join(", ", MenuTexts(Window, Chunk).Intersect(Window.Tools.Where(Function(Tool) Tool.GetToolType() <= MainWindow.ToolType.Skeleton).Select(Function(Tool) Tool.GetName(False, Chunk))).Where(Function(Text) Text <> "Import All Static World Mesh Models XML..."))
                      Assert.Equal("", Offered(Root.Children(0)))
                      Assert.Equal("Convert To Skeleton 2, Import Skeleton 2 Model XML, Export Skeleton 2 Model XML", Offered(Root.Children(1)))
                      Assert.Equal("Export Model OBJ..., Convert To Wireframe, Update Bounds, Import Model XML..., Import Skin, Export Skin", Offered(Root.Children(2)))
