@@ -20,8 +20,8 @@ Public Class ModelToolTests
 
     ''' <summary>
     ''' Selects Chunk, opens the Tools menu and clicks the item named Name, typing DialogPath into
-    ''' the file dialog it shows and answering each message with its first button; returns the
-    ''' messages.
+    ''' the file dialog it shows (under Mono a form of its own) and answering each message with
+    ''' its first button; returns the messages.
     ''' </summary>
     Private Shared Function RunTool(Window As MainWindow, Chunk As Chunk, Name As String, Optional DialogPath As String = Nothing) As List(Of String)
         Assert.Contains(Name, MenuTexts(Window, Chunk))
