@@ -145,7 +145,7 @@ Public Overrides Sub OnClick(ByVal Chunk As Boolean, ByVal Chunk2 As Pure3D.Chun
 						Dim ScreenChunk As FrontendScreenChunk = C
 						' Only the file-name part of the screen name is kept, so any folders in it
 						' are dropped before joining with ScreenPath.
-						Dim Name As String = IO.Path.GetFileName(ScreenChunk.Name)
+						Dim Name As String = IO.Path.GetFileName(ScreenChunk.Name.Replace("\"c, IO.Path.DirectorySeparatorChar))
 						Using Writer As XmlWriter = XmlWriter.Create(GetPathInFolder(Folder, ProjectChunk.ScreenPath & Name), Settings)
 							FrontendUtil.WriteScreenDocument(Writer, ScreenChunk)
 						End Using
@@ -174,7 +174,7 @@ Private Shared Function GetPathInFolder(ByVal Folder As String, ByVal Relative A
 	Dim Base As String = IO.Path.GetFullPath(Folder).TrimEnd(IO.Path.DirectorySeparatorChar, IO.Path.AltDirectorySeparatorChar)
 	' GetFullPath collapses ".." segments, so a Relative of "..\x" resolves above Folder and is
 	' rejected below.
-	Dim Full As String = IO.Path.GetFullPath(Folder & "\" & Relative)
+	Dim Full As String = IO.Path.GetFullPath(Folder & IO.Path.DirectorySeparatorChar & Relative.Replace("\"c, IO.Path.DirectorySeparatorChar))
 	Dim Trimmed As String = Full.TrimEnd(IO.Path.DirectorySeparatorChar, IO.Path.AltDirectorySeparatorChar)
 	' Base is compared with a separator appended, so a sibling such as "C:\out2" is not taken as
 	' inside "C:\out". The comparison ignores case. A path equal to the folder itself is also

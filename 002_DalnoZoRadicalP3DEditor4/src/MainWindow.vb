@@ -97,7 +97,7 @@ Partial Friend Class MainWindow
     ''' <summary>
     ''' The tools of the Tools menu.
     ''' </summary>
-    Public ReadOnly Tools As New List(Of ITool)
+    Public ReadOnly Tools As New List(Of ITool) From {New ImportFrontendTool(), New ExportFrontendTool(), New ExportFrontendLanguageTool(), New ImportFrontendLanguageTool(), New RenameCharacterTool(), New RenamePickupTool()}
     Public ReadOnly LoadedFiles As New List(Of LoadedFile)
     Public Pasting As Integer = 0
     Private UpdateCount As Integer = 0
