@@ -102,7 +102,9 @@ Partial Friend Class MainWindow
         New FlipWallCollisionTool(),
         New UpdateWallCollisionNormalTool(),
         New ShowInExplorerTool(),
-        New TeleportToTool()}
+        New TeleportToTool(),
+        New ImportFrontendTool(), New ExportFrontendTool(), New ExportFrontendLanguageTool(), New ImportFrontendLanguageTool(),
+        New RenameCharacterTool(), New RenamePickupTool()}
     Public ReadOnly LoadedFiles As New List(Of LoadedFile)
     Public Pasting As Integer = 0
     Private UpdateCount As Integer = 0
