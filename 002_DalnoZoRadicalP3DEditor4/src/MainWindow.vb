@@ -116,7 +116,9 @@ Partial Friend Class MainWindow
         New ImportAllStaticWorldMeshModelXMLsTool(),
         New ConvertToSkeletonTool(),
         New ImportSkeletonModelXML(),
-        New ExportSkeletonModelXML()}
+        New ExportSkeletonModelXML(),
+        New ImportFrontendTool(), New ExportFrontendTool(), New ExportFrontendLanguageTool(), New ImportFrontendLanguageTool(),
+        New RenameCharacterTool(), New RenamePickupTool()}
     Public ReadOnly LoadedFiles As New List(Of LoadedFile)
     Public Pasting As Integer = 0
     Private UpdateCount As Integer = 0
