@@ -98,10 +98,30 @@ Partial Friend Class MainWindow
     ''' The tools of the Tools menu.
     ''' </summary>
     Public ReadOnly Tools As New List(Of ITool) From {
+        New OffsetPositionsTool(),
+        New FlipWallCollisionTool(),
+        New UpdateWallCollisionNormalTool(),
+        New ShowInExplorerTool(),
+        New TeleportToTool(),
+        New ExportModelTool(),
+        New ExportAllStaticWorldMeshModelsTool(),
+        New ExportAllRoadRageWorldModelsTool(),
+        New AddMissingRenderStatusChunksTool(),
+        New MakeWireframeTool(),
+        New UpdateBoundsTool(),
+        New ImportModelXMLTool(),
+        New ImportSkinTool(),
+        New ExportSkinTool(),
+        New ExportAllStaticWorldMeshModelXMLsTool(),
+        New ImportAllStaticWorldMeshModelXMLsTool(),
+        New ConvertToSkeletonTool(),
+        New ImportSkeletonModelXML(),
+        New ExportSkeletonModelXML(),
+        New ImportFrontendTool(), New ExportFrontendTool(), New ExportFrontendLanguageTool(), New ImportFrontendLanguageTool(),
+        New RenameCharacterTool(), New RenamePickupTool(),
         New ExportP3DXMLTool(), New ImportP3DXMLTool(),
         New ExportAllPedNodesTool(), New ImportAllPedNodesTool(),
-        New ExportAllRoadsTool(), New ImportAllRoadsTool()
-    }
+        New ExportAllRoadsTool(), New ImportAllRoadsTool()}
     Public ReadOnly LoadedFiles As New List(Of LoadedFile)
     Public Pasting As Integer = 0
     Private UpdateCount As Integer = 0

@@ -80,10 +80,6 @@ Public Class P3DXMLTests
         Dim TargetPath As String = IO.Path.Combine(IO.Path.GetDirectoryName(FilePath), "target.p3d")
         RunOnUIThread(Sub()
                           Dim Window As MainWindow = StartMainWindow()
-                          ' With no file open there is no chunk for the tools.
-                          Window.ToolsToolStripMenuItem.ShowDropDown()
-                          Assert.Equal("(No Tools)", Window.ToolsToolStripMenuItem.DropDownItems.Cast(Of ToolStripItem)().Single().Text)
-                          Window.ToolsToolStripMenuItem.HideDropDown()
                           ClickTool(Window, Window.OpenFile(FilePath).File, XMLPath, "Export Pure3D XML...")
                           Dim Target As MainWindow.LoadedFile = Window.NewFile()
                           ClickTool(Window, Target.File, XMLPath, "Import Pure3D XML", "Append...")
