@@ -37,7 +37,7 @@ Friend Class ChunkEditorWindow
                 Panel1.Controls.Add(NewEditor)
                 ' Fill is set after the control is added so it sizes to Panel1, and the panel
                 ' border follows the editor's NeedsBorder.
-                NewEditor.Dock = DockStyle.Fill
+                CType(NewEditor, Control).Dock = DockStyle.Fill
             End If
         End If
     End Sub
@@ -291,9 +291,17 @@ Friend Class ChunkEditorWindow
     ''' </summary>
     Private Sub MainWindow_KeyDown(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs) Handles MyBase.KeyDown
         If e.KeyCode = Keys.S AndAlso e.Control Then
+            If CurrentEditor IsNot Nothing Then CurrentEditor.Save()
             MainWindow.Save2()
             e.Handled = True
         End If
+    End Sub
+
+    ''' <summary>
+    ''' Edits that the current editor holds back until Save reach the chunk when the window closes.
+    ''' </summary>
+    Private Sub ChunkEditorWindow_FormClosing(ByVal sender As Object, ByVal e As FormClosingEventArgs) Handles Me.FormClosing
+        If CurrentEditor IsNot Nothing Then CurrentEditor.Save()
     End Sub
 
     Private Sub Button1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button1.Click

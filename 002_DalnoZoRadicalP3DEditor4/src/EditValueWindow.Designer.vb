@@ -146,7 +146,7 @@ Partial Class EditValueWindow
         Me.MatrixEditor1.Name = "MatrixEditor1"
         Me.MatrixEditor1.Size = New System.Drawing.Size(335, 406)
         Me.MatrixEditor1.TabIndex = 0
-        Me.MatrixEditor1.Value = CType(resources.GetObject("MatrixEditor1.Value"), SlimDX.Matrix)
+        Me.MatrixEditor1.Value = SlimDX.Matrix.Identity
         Me.MatrixEditor1.Visible = False
         Me.MatrixEditor1.YUp = True
         '

@@ -108,7 +108,7 @@ Friend Class EditValueWindow
         Me.NumericUpDown1.Value = Value
         Me.NumericUpDown1.Visible = True
         Me.NumericUpDown1.Hexadecimal = Hex
-        Me.NumericUpDown1.SelectAll()
+        Me.NumericUpDown1.Select(0, Me.NumericUpDown1.Text.Length)
 
         Me.Height -= Me.VectorEditor1.Height - Me.TextBox1.Height
     End Sub

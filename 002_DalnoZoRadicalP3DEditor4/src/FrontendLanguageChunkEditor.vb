@@ -23,7 +23,7 @@ Friend Class FrontendLanguageChunkEditor
     Public LoadedChunk As FrontendLanguageChunk = Nothing
     Public UpdateLock As New UpdateLock(0)
 
-    Public Sub UpdateData() Implements MainWindow.IChunkEditor.UpdateData
+    Public Sub UpdateData()
         ' Dropping the parsed copy makes the next string edit parse the chunk again, so it cannot
         ' save over newer data with stale entries.
         FrontendLanguage = Nothing

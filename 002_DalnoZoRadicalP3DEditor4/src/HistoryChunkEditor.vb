@@ -26,7 +26,7 @@ Friend Class HistoryChunkEditor
     ''' </summary>
     Private Changed As Boolean
 
-    Public Sub UpdateData() Implements MainWindow.IChunkEditor.UpdateData
+    Public Sub UpdateData()
         ' Assigning Lines raises TextChanged, so the lock stops that from being counted as an
         ' edit.
         UpdateLock.Lock()

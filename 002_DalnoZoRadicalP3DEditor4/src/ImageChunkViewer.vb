@@ -90,7 +90,7 @@ Partial Friend Class ImageChunkViewer
 
     End Sub
 
-    Public Sub OnImageChanged() Implements MainWindow.IImageListener.OnImageChanged
+    Public Sub OnImageChanged()
         ' During a batch update, notices are only recorded, so the image reloads once in
         ' OnEndUpdate instead of once per change.
         If Updating Then

@@ -39,7 +39,7 @@ Friend Class Locator2ChunkEditor
     ''' derived type can show several sections at once. A section whose test fails is hidden and
     ''' left out of AllControls.
     ''' </summary>
-    Sub UpdateData() Implements MainWindow.IChunkEditor.UpdateData
+    Sub UpdateData()
         Dim CurrentHeight As Integer
         Dim AllControls As List(Of Control)
         UpdateLock.Lock()
@@ -225,10 +225,10 @@ Friend Class Locator2ChunkEditor
     Sub OnChunkRenamed(ByVal Chunk As Pure3D.Chunk, ByVal OldName As String, ByVal Reason As Pure3D.ChangeReasons) Implements Pure3D.IChunkListener.OnChunkRenamed
     End Sub
 
-    Sub OnBecomeCurrent() Implements Pure3D.IChunkListener.OnBecomeCurrent
+    Sub OnBecomeCurrent() Implements MainWindow.IChunkEditor.OnBecomeCurrent
     End Sub
 
-    Sub OnBecomeNotCurrent() Implements Pure3D.IChunkListener.OnBecomeNotCurrent
+    Sub OnBecomeNotCurrent() Implements MainWindow.IChunkEditor.OnBecomeNotCurrent
     End Sub
 
     Sub UnloadChunk() Implements MainWindow.IChunkEditor.UnloadChunk

@@ -31,7 +31,7 @@ Friend Class Locator2MatrixChunkEditor
         End If
     End Function
 
-    Public Sub UpdateData() Implements MainWindow.IChunkEditor.UpdateData
+    Public Sub UpdateData()
         ' Holding the lock while filling the editor keeps the ValueChanged handler from writing
         ' the same matrix back and raising another change.
         UpdateLock.Lock()

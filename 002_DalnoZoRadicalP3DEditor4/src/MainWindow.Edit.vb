@@ -20,7 +20,9 @@ Partial Friend Class MainWindow
         Dim Identifiers As Pure3D.Chunk.Types() = Nothing
         Util.ClipboardHasChunks(Identifiers)
         Dim HasChunk As Boolean = Chunk IsNot Nothing
-        Return {EditItem("Cu&t", My.Resources.CutHS, "Ctrl+X", Util.CanCopyChunk(Chunk) AndAlso Util.CanDeleteChunk(Chunk), Sub() Util.CutChunk(Chunk, True)),
+        Return {EditItem("&Edit Chunk...", Nothing, "Ctrl+E", HasChunk, Sub() EditNode(GetNode(Chunk))),
+                New ToolStripSeparator(),
+                EditItem("Cu&t", My.Resources.CutHS, "Ctrl+X", Util.CanCopyChunk(Chunk) AndAlso Util.CanDeleteChunk(Chunk), Sub() Util.CutChunk(Chunk, True)),
                 EditItem("&Copy", My.Resources.CopyHS, "Ctrl+C", Util.CanCopyChunk(Chunk), Sub() Util.CopyChunk(Chunk, True)),
                 EditItem("Copy C&hildren", Nothing, Nothing, Util.CanCopyChildChunks(Chunk), Sub() Util.CopyChunks(Chunk.Children, True)),
                 EditItem("Paste &Before", My.Resources.PasteHS, "Ctrl+Shift+V", HasChunk AndAlso CanPaste(Identifiers, Chunk.ParentChunk), Sub() Util.PasteBeforeChunk(Chunk)),

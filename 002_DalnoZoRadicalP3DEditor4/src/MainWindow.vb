@@ -229,6 +229,7 @@ Partial Friend Class MainWindow
         TreeView1.Nodes.Add(Node)
         ExpandNodes(Node)
         TreeView1.SelectedNode = Node
+        OnFilesLoaded(LoadedFile)
         Return LoadedFile
     End Function
 
@@ -295,6 +296,7 @@ Partial Friend Class MainWindow
     End Sub
 
     Public Sub CloseFile(LoadedFile As LoadedFile)
+        OnFileUnloaded(LoadedFile)
         LoadedFiles.Remove(LoadedFile)
         TreeView1.Nodes.Remove(DirectCast(LoadedFile.File.RootChunk.Tag, ChunkTag).Node)
         LoadedFile.File.Listener = Nothing
@@ -440,6 +442,8 @@ Partial Friend Class MainWindow
     End Function
 
     Public Sub OnChunkAdded(Chunk As Pure3D.Chunk, Index As Integer, Reason As ChangeReasons) Implements IChunkListener.OnChunkAdded
+        ForwardChunkEvent(Sub(Listener) Listener.OnChunkAdded(Chunk, Index, Reason))
+        OnImageChanged(Chunk.ParentChunk)
         Dim ParentNode As TreeNode = GetNode(Chunk.ParentChunk)
         If ParentNode Is Nothing OrElse Not IsChunkVisible(Chunk) Then Return
         Dim NodeIndex As Integer = Chunk.ParentChunk.Children.Take(Index).Count(Function(Sibling) IsChunkVisible(Sibling))
@@ -449,20 +453,27 @@ Partial Friend Class MainWindow
     End Sub
 
     Public Sub OnChunkChanged(Chunk As Pure3D.Chunk, Reason As ChangeReasons) Implements IChunkListener.OnChunkChanged
+        ForwardChunkEvent(Sub(Listener) Listener.OnChunkChanged(Chunk, Reason))
+        OnImageChanged(Chunk)
         Dim Node As TreeNode = GetNode(Chunk)
         If Node IsNot Nothing Then Node.Text = GetChunkDisplayName(Chunk)
     End Sub
 
     Public Sub OnChunkCreated(Chunk As Pure3D.Chunk) Implements IChunkListener.OnChunkCreated
+        ForwardChunkEvent(Sub(Listener) Listener.OnChunkCreated(Chunk))
     End Sub
 
     Public Sub OnChunkRemoved(Chunk As Pure3D.Chunk, ParentChunk As Pure3D.Chunk, Index As Integer, Reason As ChangeReasons) Implements IChunkListener.OnChunkRemoved
+        ForwardChunkEvent(Sub(Listener) Listener.OnChunkRemoved(Chunk, ParentChunk, Index, Reason))
+        OnImageChanged(ParentChunk)
         Dim Node As TreeNode = GetNode(Chunk)
         If Node IsNot Nothing Then Node.Remove()
     End Sub
 
     Public Sub OnChunkRenamed(Chunk As Pure3D.Chunk, OldName As String, Reason As ChangeReasons) Implements IChunkListener.OnChunkRenamed
-        OnChunkChanged(Chunk, Reason)
+        ForwardChunkEvent(Sub(Listener) Listener.OnChunkRenamed(Chunk, OldName, Reason))
+        Dim Node As TreeNode = GetNode(Chunk)
+        If Node IsNot Nothing Then Node.Text = GetChunkDisplayName(Chunk)
     End Sub
 
 #End Region

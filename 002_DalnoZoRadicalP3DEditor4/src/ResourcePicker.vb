@@ -183,12 +183,12 @@ Friend Class ResourcePicker
         Me.EnsureItemsUpdated()
     End Sub
 
-    Public Sub OnBecomeCurrent() Implements MainWindow.IUpdateListener.OnBecomeCurrent
+    Public Sub OnBecomeCurrent()
         Me.Current = True
         Me.EnsureItemsUpdated()
     End Sub
 
-    Public Sub OnBecomeNotCurrent() Implements MainWindow.IUpdateListener.OnBecomeNotCurrent
+    Public Sub OnBecomeNotCurrent()
         ' The items are left as they are. Later changes only set ItemsChanged until the control
         ' becomes current again.
         Me.Current = False

@@ -37,7 +37,7 @@ Partial Class SkeletonJointChunkEditor
         Me.MatrixEditor1.Name = "MatrixEditor1"
         Me.MatrixEditor1.Size = New System.Drawing.Size(843, 406)
         Me.MatrixEditor1.TabIndex = 0
-        Me.MatrixEditor1.Value = CType(resources.GetObject("MatrixEditor1.Value"), SlimDX.Matrix)
+        Me.MatrixEditor1.Value = SlimDX.Matrix.Identity
         Me.MatrixEditor1.YUp = True
         '
         'Label1

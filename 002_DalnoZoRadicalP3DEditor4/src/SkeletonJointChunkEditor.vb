@@ -22,7 +22,7 @@ Friend Class SkeletonJointChunkEditor
         End If
     End Function
 
-    Public Sub UpdateData() Implements MainWindow.IChunkEditor.UpdateData
+    Public Sub UpdateData()
         ' The lock keeps both ValueChanged handlers from writing these values back while the
         ' controls are filled.
         UpdateLock.Lock()

@@ -81,7 +81,7 @@ Partial Class TriggerChunkEditor
         Me.MatrixEditor1.Name = "MatrixEditor1"
         Me.MatrixEditor1.Size = New System.Drawing.Size(652, 406)
         Me.MatrixEditor1.TabIndex = 1
-        Me.MatrixEditor1.Value = CType(resources.GetObject("MatrixEditor1.Value"), Global.SlimDX.Matrix)
+        Me.MatrixEditor1.Value = Global.SlimDX.Matrix.Identity
         Me.MatrixEditor1.YUp = True
         '
         'TriggerChunkEditor
