@@ -65,7 +65,7 @@ Partial Class ModelChunkViewer
     ''' the last line returns False, so the order of the checks has no effect. A type with no check
     ''' here is never offered.
     ''' </summary>
-    Public Function IsAvailable(ByVal Chunk As Pure3D.Chunk) As Boolean
+    Public Function IsAvailable(ByVal Chunk As Pure3D.Chunk) As Boolean Implements MainWindow.IChunkEditor.IsAvailable
         ' A missing chunk is never previewable.
         If Chunk Is Nothing Then Return False
         ' The root is accepted whatever its type.
@@ -84,6 +84,9 @@ Partial Class ModelChunkViewer
             Return True
         End If
         If Chunk.Type = Pure3D.Chunk.Types.WorldSky Then
+            Return True
+        End If
+        If GetType(Pure3D.IMeshChunk).IsAssignableFrom(Chunk.GetType) OrElse GetType(Pure3D.CompositeDrawableChunk).IsAssignableFrom(Chunk.GetType) Then
             Return True
         End If
 

@@ -207,7 +207,7 @@ Partial Friend Class ModelChunkViewer
         ShaderPreview = False
     End Sub
 
-    Public Function LoadChunk(ByVal Chunk As Chunk) As Boolean
+    Public Function LoadChunk(ByVal Chunk As Chunk) As Boolean Implements IChunkEditor.LoadChunk
         LoadedChunk = Chunk
 
         UpdateEntities()
@@ -259,7 +259,7 @@ Partial Friend Class ModelChunkViewer
         Return False
     End Function
 
-    Public Sub OnD3DTextureListChanged() Implements IImageListener.OnD3DTextureListChanged
+    Public Sub OnD3DTextureListChanged()
         ' The flag is set before the early return, so a skipped refresh stays recorded. It is
         ' cleared only after Process returns.
         D3DTextureListChanged = True
@@ -527,7 +527,7 @@ Partial Friend Class ModelChunkViewer
         Next
     End Sub
 
-    Public Sub OnShaderListChanged() Implements IImageListener.OnShaderListChanged
+    Public Sub OnShaderListChanged()
         ShaderListChanged = True
         ' While ShaderPreview is on, changes are ignored and the flag stays set.
         If IsUpdatingOrNotCurrent() OrElse ShaderPreview Then Return
@@ -714,7 +714,5 @@ Partial Friend Class ModelChunkViewer
         Next
     End Sub
 
-    Public WithEvents RandomTextures As RandomTextures
-    Public WithEvents Camera2 As Camera
 
 End Class

@@ -10,7 +10,7 @@ Partial Class ModelChunkViewer
 
 #Region " IChunkEditor Members "
 
-    Public Sub OnChunkChanged(ByVal Chunk As Pure3D.Chunk, ByVal Reason As Pure3D.ChangeReasons) Implements MainWindow.IChunkEditor.OnChunkChanged
+    Public Sub OnChunkChanged(ByVal Chunk As Pure3D.Chunk, ByVal Reason As Pure3D.ChangeReasons) Implements Pure3D.IChunkListener.OnChunkChanged
         ' Texture parameters only refresh the shader's textures. Any other shader parameter, and
         ' any change to the shader itself, goes through DeleteShader before Process.
         If Chunk.IsType(Pure3D.Chunk.Types.ShaderTextureParam, GetType(Pure3D.ShaderTextureParamChunk)) AndAlso Chunk.ParentChunk.IsType(Pure3D.Chunk.Types.Shader, GetType(Pure3D.ShaderChunk)) Then
@@ -68,10 +68,19 @@ Partial Class ModelChunkViewer
         End If
     End Sub
 
-    Public Sub OnChunkCreated(ByVal Chunk As Pure3D.Chunk) Implements MainWindow.IChunkEditor.OnChunkCreated
+    Public Sub OnChunkCreated(ByVal Chunk As Pure3D.Chunk) Implements Pure3D.IChunkListener.OnChunkCreated
     End Sub
 
-    Public Sub OnChunkRemoved(ByVal Chunk As Pure3D.Chunk, ByVal ParentChunk As Pure3D.Chunk, ByVal Index As Integer, ByVal Reason As Pure3D.ChangeReasons) Implements MainWindow.IChunkEditor.OnChunkRemoved
+    ''' <summary>
+    ''' An added chunk changes its parent as an edit of it would, and textures, shaders and meshes
+    ''' found by name may now resolve to it.
+    ''' </summary>
+    Public Sub OnChunkAdded(ByVal Chunk As Pure3D.Chunk, ByVal Index As Integer, ByVal Reason As Pure3D.ChangeReasons) Implements Pure3D.IChunkListener.OnChunkAdded
+        OnChunkChanged(Chunk, Reason)
+        OnD3DTextureListChanged() : OnShaderListChanged() : OnPrimitiveGroupListChanged()
+    End Sub
+
+    Public Sub OnChunkRemoved(ByVal Chunk As Pure3D.Chunk, ByVal ParentChunk As Pure3D.Chunk, ByVal Index As Integer, ByVal Reason As Pure3D.ChangeReasons) Implements Pure3D.IChunkListener.OnChunkRemoved
         ' The parent comes as an argument, and these checks use it rather than Chunk.ParentChunk.
         If Chunk.IsType(Pure3D.Chunk.Types.ShaderTextureParam, GetType(Pure3D.ShaderTextureParamChunk)) AndAlso ParentChunk.IsType(Pure3D.Chunk.Types.Shader, GetType(Pure3D.ShaderChunk)) Then
             Dim ParamChunk As Pure3D.ShaderTextureParamChunk = Chunk
@@ -96,7 +105,7 @@ Partial Class ModelChunkViewer
         OnPrimitiveGroupListChanged()
     End Sub
 
-    Public Sub OnChunkRenamed(ByVal Chunk As Pure3D.Chunk, ByVal OldName As String, ByVal Reason As Pure3D.ChangeReasons) Implements MainWindow.IChunkEditor.OnChunkRenamed
+    Public Sub OnChunkRenamed(ByVal Chunk As Pure3D.Chunk, ByVal OldName As String, ByVal Reason As Pure3D.ChangeReasons) Implements Pure3D.IChunkListener.OnChunkRenamed
         ' Only renames with the Edit reason are logged or refreshed; renames for any other reason
         ' are ignored.
         If Reason = Pure3D.ChangeReasons.Edit Then

@@ -160,7 +160,7 @@ Partial Class ModelChunkViewer
         OnD3DTextureListChanged()
     End Sub
 
-    Public Sub OnImageChanged(ByVal Chunk As Pure3D.IImageChunk) Implements Pure3D.IChunkListener.OnImageChanged
+    Public Sub OnImageChanged(ByVal Chunk As Pure3D.IImageChunk) Implements MainWindow.IImageListener.OnImageChanged
         ' Only texture chunks have a cached Direct3D texture to discard.
         If DirectCast(Chunk, Pure3D.Chunk).IsType(Pure3D.Chunk.Types.Texture, GetType(Pure3D.TextureChunk)) Then
             Dim Texture As Pure3D.TextureChunk

@@ -370,6 +370,7 @@ Partial Friend Class ModelChunkViewer
     Public LoadedChunk As Pure3D.Chunk
 
     Private _Camera As Camera
+    Private _RandomTextures As RandomTextures
 
     Public Event ZoomChanged As ZoomChangedEventHandler
     Public Event RotationChanged As RotationChangedEventHandler

@@ -8,6 +8,7 @@ Partial Friend Class ModelChunkViewer
         Normal
         Colour
         Alpha
+        None = Normal
     End Enum
 
 End Class

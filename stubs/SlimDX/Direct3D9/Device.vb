@@ -46,10 +46,13 @@ Namespace SlimDX.Direct3D9
         Private ReadOnly Lights As New Dictionary(Of Integer, Light)
         Private ReadOnly EnabledLights As New HashSet(Of Integer)
         Private ReadOnly RenderTargets As New Dictionary(Of Integer, Surface)
+        Private ReadOnly Textures As New Dictionary(Of Integer, Texture)
+        Private ReadOnly StreamSources As New Dictionary(Of Integer, VertexBuffer)
         Private InScene As Boolean
 
         Public Property DepthStencilSurface As Surface
         Public Property VertexDeclaration As VertexDeclaration
+        Public Property Indices As IndexBuffer
 
         Public Sub New(ByVal Direct3D As Direct3D, ByVal Adapter As Integer, ByVal DeviceType As DeviceType, ByVal ControlHandle As IntPtr, ByVal CreateFlags As CreateFlags, ByVal PresentParameters As PresentParameters)
             Reset(PresentParameters)
@@ -58,7 +61,7 @@ Namespace SlimDX.Direct3D9
         ' As in Direct3D, a reset drops all states and makes a new back buffer and depth buffer.
         Public Sub Reset(ByVal PresentParameters As PresentParameters)
             RenderStates.Clear() : TextureStageStates.Clear() : SamplerStates.Clear() : Transforms.Clear()
-            Lights.Clear() : EnabledLights.Clear() : RenderTargets.Clear()
+            Lights.Clear() : EnabledLights.Clear() : RenderTargets.Clear() : Textures.Clear() : StreamSources.Clear() : Indices = Nothing
             Dim Width As Integer = Math.Max(1, PresentParameters.BackBufferWidth), Height As Integer = Math.Max(1, PresentParameters.BackBufferHeight)
             RenderTargets(0) = Surface.CreateRenderTarget(Me, Width, Height, PresentParameters.BackBufferFormat, PresentParameters.Multisample, PresentParameters.MultisampleQuality, False)
             DepthStencilSurface = If(PresentParameters.EnableAutoDepthStencil, Surface.CreateDepthStencil(Me, Width, Height, PresentParameters.AutoDepthStencilFormat, PresentParameters.Multisample, PresentParameters.MultisampleQuality, True), Nothing)
@@ -87,6 +90,18 @@ Namespace SlimDX.Direct3D9
 
         Public Sub SetTransform(ByVal State As TransformState, ByVal Value As Matrix)
             Transforms(State) = Value
+        End Sub
+
+        Public Function GetTransform(ByVal State As TransformState) As Matrix
+            Return Lookup(Transforms, State, Matrix.Identity)
+        End Function
+
+        Public Sub SetTexture(ByVal Sampler As Integer, ByVal Texture As Texture)
+            Textures(Sampler) = Texture
+        End Sub
+
+        Public Sub SetStreamSource(ByVal Stream As Integer, ByVal Buffer As VertexBuffer, ByVal OffsetInBytes As Integer, ByVal Stride As Integer)
+            StreamSources(Stream) = Buffer
         End Sub
 
         Public Sub SetLight(ByVal Index As Integer, ByVal Light As Light)
@@ -127,6 +142,13 @@ Namespace SlimDX.Direct3D9
 
         Public Sub DrawUserPrimitives(Of T As Structure)(ByVal PrimitiveType As PrimitiveType, ByVal PrimitiveCount As Integer, ByVal Data As T())
             If Data Is Nothing OrElse Data.Length < PrimitiveCount * 3 Then Throw New ArgumentException("Too few vertices for the triangle list.", NameOf(Data))
+        End Sub
+
+        ' As in Direct3D, the indices drawn must lie in the index buffer set.
+        Public Sub DrawIndexedPrimitives(ByVal PrimitiveType As PrimitiveType, ByVal BaseVertexIndex As Integer, ByVal MinimumVertexIndex As Integer, ByVal NumberOfVertices As Integer, ByVal StartIndex As Integer, ByVal PrimitiveCount As Integer)
+            If Lookup(StreamSources, 0, Nothing) Is Nothing OrElse Indices Is Nothing Then Throw New InvalidOperationException("No vertex or index buffer is set.")
+            Dim IndexCount As Integer = If(PrimitiveType = PrimitiveType.TriangleStrip, PrimitiveCount + 2, If(PrimitiveType = PrimitiveType.LineList, PrimitiveCount * 2, PrimitiveCount * 3))
+            If (StartIndex + IndexCount) * If(Indices.SixteenBit, 2, 4) > Indices.Data.Length Then Throw New ArgumentException("The primitives run past the index buffer.")
         End Sub
 
         Public Sub Present()

@@ -7,6 +7,8 @@ Namespace SlimDX.Direct3D9
         ZEnable = 7
         ZWriteEnable = 14
         AlphaTestEnable = 15
+        AlphaRef = 24
+        AlphaFunc = 25
         SourceBlend = 19
         DestinationBlend = 20
         CullMode = 22
@@ -15,6 +17,10 @@ Namespace SlimDX.Direct3D9
         Lighting = 137
         NormalizeNormals = 143
         BlendOperation = 171
+    End Enum
+
+    Public Enum Compare
+        GreaterEqual = 7
     End Enum
 
     Public Enum Cull
@@ -29,13 +35,21 @@ Namespace SlimDX.Direct3D9
     End Enum
 
     Public Enum SamplerState
+        AddressU = 1
+        AddressV = 2
         MagFilter = 5
         MinFilter = 6
     End Enum
 
     Public Enum TextureFilter
         None = 0
+        Point = 1
         Linear = 2
+    End Enum
+
+    Public Enum TextureAddress
+        Wrap = 1
+        Clamp = 3
     End Enum
 
     Public Enum TextureStage
@@ -45,25 +59,41 @@ Namespace SlimDX.Direct3D9
         AlphaOperation = 4
         AlphaArg1 = 5
         AlphaArg2 = 6
+        TexCoordIndex = 11
+        ColorArg0 = 26
+        Constant = 32
+    End Enum
+
+    Public Enum TextureCoordinateIndex
+        CameraSpaceReflectionVector = &H30000
     End Enum
 
     Public Enum TextureOperation
         Disable = 1
         Modulate = 4
+        MultiplyAdd = 25
     End Enum
 
+    <Flags>
     Public Enum TextureArgument
         Diffuse = 0
+        Current = 1
+        Texture = 2
         TFactor = 3
+        Constant = 6
+        AlphaReplicate = &H20
     End Enum
 
     Public Enum Blend
+        Zero = 1
+        One = 2
         SourceAlpha = 5
         InverseSourceAlpha = 6
     End Enum
 
     Public Enum BlendOperation
         Add = 1
+        ReverseSubtract = 3
     End Enum
 
     <Flags>
@@ -73,7 +103,9 @@ Namespace SlimDX.Direct3D9
     End Enum
 
     Public Enum PrimitiveType
+        LineList = 2
         TriangleList = 4
+        TriangleStrip = 5
     End Enum
 
     <Flags>
@@ -124,6 +156,12 @@ Namespace SlimDX.Direct3D9
 
     <Flags>
     Public Enum Usage
+        None = 0
+        [WriteOnly] = 8
+    End Enum
+
+    <Flags>
+    Public Enum VertexFormat
         None = 0
     End Enum
 

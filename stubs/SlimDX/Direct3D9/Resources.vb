@@ -94,8 +94,22 @@ Namespace SlimDX.Direct3D9
         End Sub
     End Class
 
+    ' A buffer keeps its bytes; a lock gives a stream over them (Size 0 for all from Offset on).
     Public Class VertexBuffer
         Implements IDisposable
+
+        Friend ReadOnly Data As Byte()
+
+        Public Sub New(ByVal Device As Device, ByVal SizeInBytes As Integer, ByVal Usage As Usage, ByVal Format As VertexFormat, ByVal Pool As Pool)
+            Data = New Byte(SizeInBytes - 1) {}
+        End Sub
+
+        Public Function Lock(ByVal Offset As Integer, ByVal Size As Integer, ByVal Flags As LockFlags) As DataStream
+            Return New DataStream(Data, Offset, If(Size = 0, Data.Length - Offset, Size))
+        End Function
+
+        Public Sub Unlock()
+        End Sub
 
         Public Sub Dispose() Implements IDisposable.Dispose
         End Sub
@@ -103,6 +117,21 @@ Namespace SlimDX.Direct3D9
 
     Public Class IndexBuffer
         Implements IDisposable
+
+        Friend ReadOnly Data As Byte()
+        Friend ReadOnly SixteenBit As Boolean
+
+        Public Sub New(ByVal Device As Device, ByVal SizeInBytes As Integer, ByVal Usage As Usage, ByVal Pool As Pool, ByVal SixteenBit As Boolean)
+            Data = New Byte(SizeInBytes - 1) {}
+            Me.SixteenBit = SixteenBit
+        End Sub
+
+        Public Function Lock(ByVal Offset As Integer, ByVal Size As Integer, ByVal Flags As LockFlags) As DataStream
+            Return New DataStream(Data, Offset, If(Size = 0, Data.Length - Offset, Size))
+        End Function
+
+        Public Sub Unlock()
+        End Sub
 
         Public Sub Dispose() Implements IDisposable.Dispose
         End Sub

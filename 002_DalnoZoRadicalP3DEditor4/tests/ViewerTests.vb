@@ -1,0 +1,238 @@
+Imports System.Drawing
+Imports DalnoZo
+Imports SlimDX
+Imports SlimDX.Direct3D9
+
+Public Class ViewerTests
+    Private Shared Function AddMesh(File As File, Parent As Chunk, Mesh As MeshChunk) As MeshChunk
+        Dim Group As New OldPrimGroupChunk(File, 0, "", OldPrimGroupChunk.PrimitiveTypes.TriangleList)
+        Group.Add(Mesh)
+        Call New PositionListChunk(File, {New Vector3(0, 0, 0), New Vector3(0, 1, 0), New Vector3(1, 0, 0)}).Add(Group)
+        Call New IndexListChunk(File, {0UI, 1UI, 2UI}).Add(Group)
+        Mesh.UpdateBounds()
+        Mesh.Add(Parent)
+        Return Mesh
+    End Function
+
+    ''' <summary>
+    ''' A file of the kinds of chunk the viewer draws: a mesh, a skeleton with a skin, a composite
+    ''' drawable with a prop on the skeleton's back right wheel joint, a static world mesh, ground
+    ''' collision and a collision object holding a sphere. Each mesh is one triangle.
+    ''' </summary>
+    Private Shared Function WriteModelFile() As String
+        AddTypes()
+        Dim File As New File(Nothing)
+        Dim Root As Chunk = File.RootChunk
+        AddMesh(File, Root, New MeshChunk(File, "mesh", 0))
+        Dim Skeleton As New SkeletonChunk(File, "skeleton")
+        Call New SkeletonJointChunk(File, "root", 0, 0, 0, 0, 0, 0, Matrix.Identity).Add(Skeleton)
+        Call New SkeletonJointChunk(File, "w0", 0, 0, 0, 0, 0, 0, Matrix.Translation(1, 0, 0)).Add(Skeleton)
+        Skeleton.Add(Root)
+        Dim Skin As SkinChunk = CreateChunk(File, Chunk.Types.Skin)
+        Skin.Name = "skin" : Skin.SkeletonName = "skeleton"
+        AddMesh(File, Root, Skin)
+        AddMesh(File, Root, New MeshChunk(File, "wheel", 0))
+        Dim Drawable As CompositeDrawableChunk = CreateChunk(File, Chunk.Types.CompositeDrawable)
+        Drawable.Name = "car" : Drawable.SkeletonName = "skeleton"
+        Dim Props As Chunk = CreateChunk(File, Chunk.Types.CompositeDrawablePropList)
+        Call New CompositeDrawablePropChunk(File, False, 1, "wheel").Add(Props)
+        Props.Add(Drawable)
+        Drawable.Add(Root)
+        Dim World As New StaticWorldMeshChunk(File, "world", 0, 0)
+        AddMesh(File, World, New MeshChunk(File, "ground", 0))
+        World.Add(Root)
+        Call New GroundCollisionChunk(File, {0UI, 1UI, 2UI}, {New Vector3(0, 0, 0), New Vector3(0, 0, 1), New Vector3(1, 0, 0)}, {New Vector3(0, 1, 0)}).Add(Root)
+        Dim Collision As CollisionObjectChunk = CreateChunk(File, Chunk.Types.CollisionObject)
+        Dim Volume As Chunk = CreateChunk(File, Chunk.Types.CollisionVolume)
+        Dim Sphere As CollisionSphereChunk = CreateChunk(File, Chunk.Types.CollisionSphere)
+        Sphere.SphereRadius = 2
+        Call CreateChunk(File, Chunk.Types.CollisionVector).Add(Sphere)
+        Sphere.Add(Volume) : Volume.Add(Collision) : Collision.Add(Root)
+        Dim FilePath As String = WriteTempFile("model.p3d", {})
+        File.Save(FilePath)
+        Return FilePath
+    End Function
+
+    ''' <summary>
+    ''' Opens the viewer on the chunk as the chunk editor window does, in a window of 320 by 240.
+    ''' </summary>
+    Private Shared Function OpenViewer(Chunk As Chunk, ByRef Host As Form) As ModelChunkViewer
+        Dim Viewer As New ModelChunkViewer()
+        Assert.True(Viewer.IsAvailable(Chunk))
+        Assert.True(Viewer.LoadChunk(Chunk))
+        Host = New Form With {.ClientSize = New Size(320, 240)}
+        Viewer.OnBecomeCurrent()
+        Host.Controls.Add(Viewer)
+        Viewer.Dock = DockStyle.Fill
+        Host.Show()
+        Application.DoEvents()
+        Return Viewer
+    End Function
+
+    ''' <summary>
+    ''' The names of the meshes, in the file and in the editor's own file, whose primitive groups
+    ''' the viewer has built to draw.
+    ''' </summary>
+    Private Shared Function DrawnMeshes(Viewer As ModelChunkViewer, Root As Chunk) As String()
+        Return Root.GetChildrenOfType(Of MeshChunk)(Chunk.Types.Mesh, True).Concat(Root.GetChildrenOfType(Of MeshChunk)(Chunk.Types.Skin, True)).
+            Concat(MainWindow.EditorFile.RootChunk.GetChildrenOfType(Of MeshChunk)(Chunk.Types.Mesh)).
+            Where(Function(Mesh) Viewer.GetPrimitiveGroup(Mesh.Children(0), False) IsNot Nothing).Select(Function(Mesh) Mesh.Name).OrderBy(Function(Name) Name).ToArray()
+    End Function
+
+    <Fact>
+    Public Sub DrawsAMeshOnTheDeviceAndReleasesItOnClose()
+        Dim FilePath As String = WriteModelFile()
+        RunOnUIThread(Sub()
+                          Dim Window As MainWindow = StartMainWindow()
+                          Dim Mesh As MeshChunk = Window.OpenFile(FilePath).File.RootChunk.Children(0)
+                          Dim Host As Form = Nothing
+                          Dim Viewer As ModelChunkViewer = OpenViewer(Mesh, Host)
+                          Viewer.Process()
+                          Assert.Equal(1, Viewer.Triangles)
+                          Assert.Equal(1, Viewer.GetPrimitiveGroup(Mesh.Children(0), False).PrimitiveCount)
+                          Assert.Equal(Matrix.Identity, Viewer.D3DDevice.GetTransform(TransformState.World))
+                          Assert.Equal(Matrix.Invert(Viewer.Camera), Viewer.D3DDevice.GetTransform(TransformState.View))
+                          Host.Close()
+                          Assert.Null(Viewer.D3DDevice)
+                          Window.Close()
+                      End Sub)
+    End Sub
+
+    <Theory>
+    <InlineData(2, False, "skin")>
+    <InlineData(2, True, "Arrow,skin")>
+    <InlineData(4, False, "wheel")>
+    <InlineData(5, False, "ground")>
+    <InlineData(6, False, "")>
+    <InlineData(7, False, "Sphere")>
+    Public Sub DrawsWhatEachKindOfChunkHolds(Index As Integer, Joints As Boolean, Meshes As String)
+        Dim FilePath As String = WriteModelFile()
+        RunOnUIThread(Sub()
+                          Dim Window As MainWindow = StartMainWindow()
+                          Dim Root As Chunk = Window.OpenFile(FilePath).File.RootChunk
+                          Dim Host As Form = Nothing
+                          Dim Viewer As ModelChunkViewer = OpenViewer(Root.Children(Index), Host)
+                          Viewer.SkeletonJointsToolStripMenuItem.Checked = Joints
+                          Assert.Equal(Meshes.Split({","c}, StringSplitOptions.RemoveEmptyEntries), DrawnMeshes(Viewer, Root))
+                          Assert.True(Viewer.Triangles > 0)
+                          Host.Close()
+                          Window.Close()
+                      End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub WheelsHideWithTheirMenuItem()
+        Dim FilePath As String = WriteModelFile()
+        RunOnUIThread(Sub()
+                          Dim Window As MainWindow = StartMainWindow()
+                          Dim Host As Form = Nothing
+                          Dim Viewer As ModelChunkViewer = OpenViewer(Window.OpenFile(FilePath).File.RootChunk.Children(4), Host)
+                          Assert.Equal(1, Viewer.Triangles)
+                          Viewer.BackWheelsToolStripMenuItem.PerformClick()
+                          Assert.Equal(0, Viewer.Triangles)
+                          Host.Close()
+                          Window.Close()
+                      End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub CameraAndViewportWindowsChangeTheView()
+        Dim FilePath As String = WriteModelFile()
+        RunOnUIThread(Sub()
+                          Dim Window As MainWindow = StartMainWindow()
+                          Dim Host As Form = Nothing
+                          Dim Viewer As ModelChunkViewer = OpenViewer(Window.OpenFile(FilePath).File.RootChunk.Children(0), Host)
+                          Viewer.CameraToolStripMenuItem.PerformClick()
+                          Assert.True(Viewer.Camera2.Visible)
+                          Dim Zoom As NumericUpDown = Viewer.Camera2.Controls(0).Controls.OfType(Of NumericUpDown)()(5)
+                          Zoom.Value = 10
+                          Assert.Equal(10, Viewer.Zoom)
+                          Assert.Equal(10, (GetPosition(Matrix.Invert(Viewer.D3DDevice.GetTransform(TransformState.View))) - Viewer.Centre).Length(), 3)
+
+                          AnswerViewport(200, 150)
+                          Viewer.ViewportToolStripMenuItem.PerformClick()
+                          Viewer.Process()
+                          Assert.Equal(New Size(200, 150), Viewer.ClientSize)
+                          Assert.Equal(200, Viewer.PresentParameters.BackBufferWidth)
+                          Host.Close()
+                          Window.Close()
+                      End Sub)
+    End Sub
+
+    ''' <summary>
+    ''' Fills in and accepts the next Viewport dialog.
+    ''' </summary>
+    Private Shared Sub AnswerViewport(Width As Integer, Height As Integer)
+        Dim Timer As New Windows.Forms.Timer With {.Interval = 50}
+        AddHandler Timer.Tick, Sub()
+                                   Dim Dialog As Viewport = Application.OpenForms.OfType(Of Viewport)().FirstOrDefault()
+                                   If Dialog Is Nothing Then Return
+                                   Timer.Dispose()
+                                   Dialog.NumericUpDown1.Value = Width : Dialog.NumericUpDown2.Value = Height
+                                   Dialog.DialogResult = DialogResult.OK
+                               End Sub
+        Timer.Start()
+    End Sub
+
+    <Fact>
+    Public Sub CreatesACameraChunkAtTheView()
+        Dim FilePath As String = WriteModelFile()
+        RunOnUIThread(Sub()
+                          Dim Window As MainWindow = StartMainWindow()
+                          Dim Root As Chunk = Window.OpenFile(FilePath).File.RootChunk
+                          Dim Host As Form = Nothing
+                          Dim Viewer As ModelChunkViewer = OpenViewer(Root.Children(0), Host)
+                          Viewer.OnMouseDrag(New SizeF(30, 10), MouseButtons.Left)
+                          Viewer.CreateCameraChunkToolStripMenuItem.PerformClick()
+                          Dim Camera As CameraChunk = Assert.IsType(Of CameraChunk)(Root.Children.Last())
+                          Assert.Equal(GetPosition(Viewer.Camera), Camera.Position)
+                          Assert.Equal(New Vector3(Viewer.Camera.M31, Viewer.Camera.M32, Viewer.Camera.M33), Camera.Look)
+                          Assert.Equal("Camera: ", Window.TreeView1.Nodes(0).LastNode.Text)
+                          Host.Close()
+                          Window.Close()
+                      End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub PrimitiveGroupsAreBuiltOnceAndDroppedWithTheirChunk()
+        Dim FilePath As String = WriteModelFile()
+        RunOnUIThread(Sub()
+                          Dim Window As MainWindow = StartMainWindow()
+                          Dim Root As Chunk = Window.OpenFile(FilePath).File.RootChunk
+                          Dim World As Chunk = Root.Children(5)
+                          Dim Group As Chunk = World.Children(0).Children(0)
+                          Dim Host As Form = Nothing
+                          Dim Viewer As ModelChunkViewer = OpenViewer(Root, Host)
+                          Dim Built As ModelChunkViewer.PrimitiveGroup = Viewer.GetPrimitiveGroup(Group, False)
+                          Viewer.Process()
+                          Assert.Same(Built, Viewer.GetPrimitiveGroup(Group, True))
+
+                          ' The chunk events as the chunk editor window hands them on.
+                          Dim Positions As PositionListChunk = Group.Children(0)
+                          Positions.Positions = {New Vector3(0, 0, 0), New Vector3(0, 2, 0), New Vector3(2, 0, 0)}
+                          Viewer.OnChunkChanged(Positions, ChangeReasons.Edit)
+                          Viewer.Process()
+                          Assert.NotSame(Built, Viewer.GetPrimitiveGroup(Group, False))
+                          Assert.NotNull(Viewer.GetPrimitiveGroup(Group, False))
+
+                          World.Remove(ChangeReasons.Delete)
+                          Viewer.OnChunkRemoved(World, Root, 5, ChangeReasons.Delete)
+                          Assert.Null(Viewer.GetPrimitiveGroup(Group, False))
+                          Host.Close()
+                          Window.Close()
+                      End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub FrustumHoldsSpheresInsideOrCrossingItsPlanes()
+        ' Camera at the origin looking along +Z; 90 degrees across, clip from 1 to 100.
+        Dim Frustum As New Frustum()
+        Frustum.SetModelViewProj(Matrix.PerspectiveFovLH(CSng(Math.PI / 2), 1, 1, 100))
+        Assert.True(Frustum.ContainsSphere(New Vector3(0, 0, 50), 1))
+        Assert.False(Frustum.ContainsSphere(New Vector3(0, 0, -5), 1))
+        Assert.False(Frustum.ContainsSphere(New Vector3(0, 0, 110), 5))
+        Assert.False(Frustum.ContainsSphere(New Vector3(-30, 0, 10), 5))
+        Assert.True(Frustum.ContainsSphere(New Vector3(-12, 0, 10), 5))
+        Assert.True(Frustum.ContainsSphere(New Vector3(0, 0, 103), 5))
+    End Sub
+End Class
