@@ -714,5 +714,4 @@ Partial Friend Class ModelChunkViewer
         Next
     End Sub
 
-
 End Class
