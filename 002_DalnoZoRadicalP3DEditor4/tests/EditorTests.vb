@@ -328,4 +328,50 @@ Public Class EditorTests
         Assert.Equal({"Hello", "See you"}, {Saved.GetStringFromIndex(0), Saved.GetStringFromIndex(1)})
         Assert.Equal(FrontendLanguageChunk.Languages.French, Saved.Language)
     End Sub
+
+    <Fact>
+    Public Sub TheShaderEditorSetsTheTextureColourAndBlendMode()
+        Dim FilePath As String = SaveNewFile(Sub(File)
+                                                 Add(New TextureChunk(File, New Bitmap(4, 4), "ball.png"), File.RootChunk)
+                                                 Add(New ShaderChunk(File, Chunk.Types.Shader) With {.Name = "ball_m", .PddiShaderName = "simple"}, File.RootChunk)
+                                             End Sub)
+        RunOnUIThread(Sub()
+                          Dim Window As MainWindow = StartMainWindow()
+                          Dim Editor As ShaderChunkEditor = CurrentEditor(Of ShaderChunkEditor)(EditChunk(Window, Window.OpenFile(FilePath).File.RootChunk.Children(1)))
+                          Dim Picker As ComboBox = Editor.ResourcePicker1.ComboBox1
+                          Assert.Equal({"ball.png"}, Picker.Items.Cast(Of String)())
+                          Picker.SelectedIndex = 0
+                          Editor.ColourPicker2.Colour = Color.FromArgb(255, 200, 100, 50)
+                          Editor.ComboBox2.SelectedIndex = 1
+                          Window.Save2()
+                          CloseWindows(Window)
+                      End Sub)
+        Dim Saved As ShaderChunk = ReadBack(Of ShaderChunk)(FilePath, Chunk.Types.Shader)
+        Assert.Equal("ball.png", Saved.GetTextureParam("TEX", Nothing))
+        Assert.Equal(Color.FromArgb(255, 200, 100, 50).ToArgb(), Saved.GetColourParam("DIFF", Color.White).ToArgb())
+        Assert.Equal(1UI, Saved.GetIntParam("BLMD", 0UI))
+        Assert.Equal(1UI, Saved.HasTranslucency)
+    End Sub
+
+    <Fact>
+    Public Sub ThePrimitiveGroupEditorChangesTheShaderName()
+        Dim FilePath As String = SaveNewFile(Sub(File)
+                                                 For Each Name As String In {"ball_m", "box_m"}
+                                                     Add(New ShaderChunk(File, Chunk.Types.Shader) With {.Name = Name}, File.RootChunk)
+                                                 Next
+                                                 Add(New OldPrimGroupChunk(File, 0, "ball_m", OldPrimGroupChunk.PrimitiveTypes.TriangleList), Add(New MeshChunk(File, "ball", 0), File.RootChunk))
+                                             End Sub)
+        RunOnUIThread(Sub()
+                          Dim Window As MainWindow = StartMainWindow()
+                          Dim Mesh As Chunk = Window.OpenFile(FilePath).File.RootChunk.Children(2)
+                          Dim EditorWindow As ChunkEditorWindow = EditChunk(Window, Mesh.Children(0))
+                          Assert.Equal("Primitive Group Editor", EditorNames(EditorWindow)(0))
+                          Dim Picker As ComboBox = CurrentEditor(Of OldPrimGroupChunkEditor)(EditorWindow).ResourcePicker1.ComboBox1
+                          Assert.Equal("ball_m", Picker.Text)
+                          Picker.SelectedItem = "box_m"
+                          Window.Save2()
+                          CloseWindows(Window)
+                      End Sub)
+        Assert.Equal("box_m", ReadBack(Of OldPrimGroupChunk)(FilePath, Chunk.Types.OldPrimGroup).ShaderName)
+    End Sub
 End Class
