@@ -101,6 +101,7 @@ Partial Friend Class MainWindow
         New OffsetPositionsTool(),
         New FlipWallCollisionTool(),
         New UpdateWallCollisionNormalTool(),
+        New ExportAllGroundCollisionTool(), New ImportAllGroundCollisionTool(),
         New ShowInExplorerTool(),
         New TeleportToTool(),
         New ExportModelTool(),

@@ -81,4 +81,63 @@ Module TestUtil
         Window.Show()
         Return Window
     End Function
+    Public Function AllControls(Control As Control) As IEnumerable(Of Control)
+        Return Control.Controls.Cast(Of Control)().SelectMany(Function(Child) {Child}.Concat(AllControls(Child)))
+    End Function
+
+    Public Function MenuTexts(Window As MainWindow, Chunk As Chunk) As String()
+        Window.TreeView1.SelectedNode = DirectCast(Chunk.Tag, MainWindow.ChunkTag).Node
+        Window.ToolsToolStripMenuItem.ShowDropDown()
+        Window.ToolsToolStripMenuItem.HideDropDown()
+        Return Window.ToolsToolStripMenuItem.DropDownItems.OfType(Of ToolStripMenuItem)().Select(Function(Item) Item.Text).ToArray()
+    End Function
+
+    ''' <summary>
+    ''' Selects Chunk, opens the Tools menu and clicks the item named Name, typing DialogPath into
+    ''' the file dialog it shows (under Mono a form of its own) and answering each message with
+    ''' its first button; returns the messages.
+    ''' </summary>
+    Public Function RunTool(Window As MainWindow, Chunk As Chunk, Name As String, Optional DialogPath As String = Nothing) As List(Of String)
+        Assert.Contains(Name, MenuTexts(Window, Chunk))
+        Dim Item As ToolStripItem = Window.ToolsToolStripMenuItem.DropDownItems.Cast(Of ToolStripItem)().Single(Function(I) I.Text = Name)
+        Return AnswerMessages(Sub()
+                                  Using Timer As New Windows.Forms.Timer With {.Interval = 50}
+                                      AddHandler Timer.Tick, Sub()
+                                                                 For Each Dialog As Form In Application.OpenForms.Cast(Of Form)().Where(Function(Form) Form.GetType().Name = "DialogForm").ToArray()
+                                                                     AllControls(Dialog).OfType(Of ComboBox)().Single(Function(Box) Box.GetType() Is GetType(ComboBox) AndAlso Box.DropDownStyle = ComboBoxStyle.DropDown).Text = DialogPath
+                                                                     Dialog.AcceptButton.PerformClick()
+                                                                 Next
+                                                             End Sub
+                                      Timer.Start()
+                                      Item.PerformClick()
+                                  End Using
+                              End Sub)
+    End Function
+
+    ''' <summary>
+    ''' Saves a file of Chunks, opens it in a new main window, runs Test on it, saves it and
+    ''' returns it as read back from the disk.
+    ''' </summary>
+    Public Function WithFile(Chunks As Func(Of File, Chunk()), Test As Action(Of MainWindow, File)) As File
+        Dim Made As New File(Nothing)
+        For Each Chunk As Chunk In Chunks(Made)
+            Chunk.Add(Made.RootChunk)
+        Next
+        Dim FilePath As String = WriteTempFile("model.p3d", {})
+        Made.Save(FilePath)
+        RunOnUIThread(Sub()
+                          Dim Window As MainWindow = StartMainWindow()
+                          Dim Loaded As MainWindow.LoadedFile = Window.OpenFile(FilePath)
+                          Test(Window, Loaded.File)
+                          Assert.True(Window.SaveFile(Loaded))
+                          Window.Close()
+                      End Sub)
+        Dim Saved As New File(Nothing)
+        Saved.Load(FilePath)
+        Return Saved
+    End Function
+
+    Public Function TempPath(Name As String) As String
+        Return IO.Path.Combine(IO.Path.GetDirectoryName(WriteTempFile("x", {})), Name)
+    End Function
 End Module
