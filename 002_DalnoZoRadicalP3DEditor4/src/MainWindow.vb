@@ -101,8 +101,23 @@ Partial Friend Class MainWindow
         New OffsetPositionsTool(),
         New FlipWallCollisionTool(),
         New UpdateWallCollisionNormalTool(),
+        New ExportAllGroundCollisionTool(), New ImportAllGroundCollisionTool(),
         New ShowInExplorerTool(),
         New TeleportToTool(),
+        New ExportModelTool(),
+        New ExportAllStaticWorldMeshModelsTool(),
+        New ExportAllRoadRageWorldModelsTool(),
+        New AddMissingRenderStatusChunksTool(),
+        New MakeWireframeTool(),
+        New UpdateBoundsTool(),
+        New ImportModelXMLTool(),
+        New ImportSkinTool(),
+        New ExportSkinTool(),
+        New ExportAllStaticWorldMeshModelXMLsTool(),
+        New ImportAllStaticWorldMeshModelXMLsTool(),
+        New ConvertToSkeletonTool(),
+        New ImportSkeletonModelXML(),
+        New ExportSkeletonModelXML(),
         New ImportFrontendTool(), New ExportFrontendTool(), New ExportFrontendLanguageTool(), New ImportFrontendLanguageTool(),
         New RenameCharacterTool(), New RenamePickupTool()}
     Public ReadOnly LoadedFiles As New List(Of LoadedFile)
@@ -376,7 +391,7 @@ Partial Friend Class MainWindow
         Items.Clear()
         Dim LastToolType As ToolType? = Nothing
         For Each Tool As ITool In Tools.OrderBy(Function(T) T.GetToolType())
-            If Not Tool.IsAvailable(Chunk, Chunk2) Then Continue For
+            If Chunk2 Is Nothing OrElse Not Tool.IsAvailable(Chunk, Chunk2) Then Continue For
             If LastToolType.HasValue AndAlso LastToolType.Value <> Tool.GetToolType() Then Items.Add(New ToolStripSeparator())
             LastToolType = Tool.GetToolType()
             Dim Item As New ToolStripMenuItem(Tool.GetName(Chunk, Chunk2)) With {.ShortcutKeyDisplayString = Tool.ShortcutKeyDisplayString()}
