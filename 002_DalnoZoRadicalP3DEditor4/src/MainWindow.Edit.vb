@@ -43,6 +43,8 @@ Partial Friend Class MainWindow
     ''' The chunk's edit commands, then the tools offered on the chunk itself.
     ''' </summary>
     Private Sub ContextMenuStrip1_Opening(sender As Object, e As ComponentModel.CancelEventArgs) Handles ContextMenuStrip1.Opening
+        Dim Node As TreeNode = TreeView1.GetNodeAt(TreeView1.PointToClient(Cursor.Position))
+        If Node IsNot Nothing Then TreeView1.SelectedNode = Node
         Dim Chunk As Pure3D.Chunk = GetSelectedChunk()
         If Chunk Is Nothing Then
             e.Cancel = True
@@ -54,10 +56,6 @@ Partial Friend Class MainWindow
         ContextMenuStrip1.Items.AddRange(CreateEditItems(Chunk))
         ContextMenuStrip1.Items.Add(New ToolStripSeparator())
         ContextMenuStrip1.Items.AddRange(ToolItems.DropDownItems.Cast(Of ToolStripItem)().ToArray())
-    End Sub
-
-    Private Sub TreeView1_NodeMouseClick(sender As Object, e As TreeNodeMouseClickEventArgs) Handles TreeView1.NodeMouseClick
-        If e.Button = MouseButtons.Right Then TreeView1.SelectedNode = e.Node
     End Sub
 
     ''' <summary>
