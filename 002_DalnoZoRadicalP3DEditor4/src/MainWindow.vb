@@ -102,6 +102,7 @@ Partial Friend Class MainWindow
         New FlipWallCollisionTool(),
         New UpdateWallCollisionNormalTool(),
         New ExportAllGroundCollisionTool(), New ImportAllGroundCollisionTool(),
+        New FlipAllWallCollisionTool(), New UpdateAllWallCollisionNormalsTool(), New EditPositionTool(), New EditRotationTool(),
         New ShowInExplorerTool(),
         New TeleportToTool(),
         New ExportModelTool(),

@@ -86,4 +86,54 @@ Public Class CollisionToolTests
         Assert.Equal(New Vector3(1, 2, 3), DirectCast(Children(2), BoundingBoxChunk).Low)
         Assert.Equal(New Vector3(1, 2, 3), DirectCast(Children(3), BoundingSphereChunk).Centre)
     End Sub
+
+    <Fact>
+    Public Sub FlipsAndUpdatesAllWallNormals()
+        Dim Saved As File = WithFile(Function(File)
+                                         Dim Containers As Chunk() = {CreateChunk(File, Chunk.Types.WallCollisionContainer), CreateChunk(File, Chunk.Types.WallCollisionContainer)}
+                                         Wall(File, New Vector3(0, 0, 0), New Vector3(2, 0, 0), New Vector3(0, 0, 1)).Add(Containers(0))
+                                         Wall(File, New Vector3(0, 0, 0), New Vector3(0, 0, 2), New Vector3(0.5F, 0, 0.5F)).Add(Containers(1))
+                                         Return Containers
+                                     End Function,
+                                     Sub(Window, File)
+                                         RunTool(Window, File.RootChunk, "Update All Wall Collision Container Normals")
+                                         RunTool(Window, File.RootChunk, "Flip All Wall Collision Container Normals")
+                                     End Sub)
+        Assert.Equal(New Vector3(0, 0, -1), DirectCast(Saved.RootChunk.Children(0).Children(0), WallCollisionChunk).Normal)
+        Assert.Equal(New Vector3(-1, 0, 0), DirectCast(Saved.RootChunk.Children(1).Children(0), WallCollisionChunk).Normal)
+    End Sub
+
+    ''' <summary>
+    ''' Runs the tool named Name on Chunk, typing Value into the vector of the edit window it
+    ''' shows, or cancelling it when Cancel is set.
+    ''' </summary>
+    Private Shared Sub EditVector(Window As MainWindow, Chunk As Chunk, Name As String, Value As Vector3, Optional Cancel As Boolean = False)
+        Using Timer As New Windows.Forms.Timer With {.Interval = 50}
+            AddHandler Timer.Tick, Sub()
+                                       For Each Edit As EditValueWindow In Application.OpenForms.OfType(Of EditValueWindow)().ToArray()
+                                           Edit.VectorEditor1.Value = New Vector4(Value, 0)
+                                           If Cancel Then Edit.Button2.PerformClick() Else Edit.Button1.PerformClick()
+                                       Next
+                                   End Sub
+            Timer.Start()
+            RunTool(Window, Chunk, Name)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub EditsAPositionAndARotation()
+        Dim Saved As File = WithFile(Function(File) {New CollisionVectorChunk(File, Chunk.Types.CollisionVector), New OldScenegraphTransformChunk(File, Chunk.Types.OldScenegraphTransform) With {.Transform = Matrix.Translation(1, 2, 3)}},
+                                     Sub(Window, File)
+                                         EditVector(Window, File.RootChunk.Children(0), "Edit Position...", New Vector3(4, 5, 6))
+                                         EditVector(Window, File.RootChunk.Children(1), "Edit Rotation...", New Vector3(0, 90, 0))
+                                         EditVector(Window, File.RootChunk.Children(0), "Edit Position...", New Vector3(7, 7, 7), True)
+                                         Assert.DoesNotContain("Edit Position...", MenuTexts(Window, File.RootChunk.Children(1)))
+                                     End Sub)
+        Assert.Equal(New Vector3(4, 5, 6), DirectCast(Saved.RootChunk.Children(0), CollisionVectorChunk).Vector)
+        Dim Transform As Matrix = DirectCast(Saved.RootChunk.Children(1), OldScenegraphTransformChunk).Transform
+        Dim Turned As Vector3 = Vector3.TransformCoordinate(New Vector3(1, 0, 0), Transform)
+        Assert.Equal(1, Turned.X, 4)
+        Assert.Equal(2, Turned.Y, 4)
+        Assert.Equal(2, Turned.Z, 4)
+    End Sub
 End Class
