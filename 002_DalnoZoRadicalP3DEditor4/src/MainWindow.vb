@@ -123,7 +123,8 @@ Partial Friend Class MainWindow
         New RenameCharacterTool(), New RenamePickupTool(),
         New ExportP3DXMLTool(), New ImportP3DXMLTool(),
         New ExportAllPedNodesTool(), New ImportAllPedNodesTool(),
-        New ExportAllRoadsTool(), New ImportAllRoadsTool()}
+        New ExportAllRoadsTool(), New ImportAllRoadsTool(),
+        New ExportAllWallCollisionTool(), New ImportAllWallCollisionTool()}
     Public ReadOnly LoadedFiles As New List(Of LoadedFile)
     Public Pasting As Integer = 0
     Private UpdateCount As Integer = 0

@@ -92,7 +92,7 @@ Public Class P3DXMLTests
     End Sub
 
     <Fact>
-    Public Sub ExportsAllPedNodesAndRoadsAndImportsThemIntoACopyWithoutThem()
+    Public Sub ExportsAllPedNodesRoadsAndWallCollisionAndImportsThemIntoACopyWithoutThem()
         Dim Other As New UnknownChunk(Nothing, CType(&H12345678UI, Chunk.Types)) With {.Data = {1, 2, 3, 4}}
         Dim Arrows As New UnknownChunk(Nothing, CType(&H12345679UI, Chunk.Types))
         Call New StaticWorldMeshChunk(Nothing, Chunk.Types.WorldMesh) With {.Name = "warrow"}.Add(Arrows)
@@ -101,20 +101,25 @@ Public Class P3DXMLTests
         Dim Road As New RoadNodeChunk(Nothing, Chunk.Types.RoadNode) With {.Name = "road", .StartIntersectionLocatorNode = "int1", .EndIntersectionLocatorNode = "int1", .Speed = 50}
         Call New RoadNodeSegmentChunk(Nothing, Chunk.Types.RoadNodeSegment) With {.Name = "segment", .CubeShape = "shape", .Transform = Matrix.Translation(1, 0, 0)}.Add(Road)
         Dim PedNodes As PedNodeChunk() = {New PedNodeChunk(Nothing, Chunk.Types.PedNode) With {.Positions = {New Vector3(1, 0, 0)}}, New PedNodeChunk(Nothing, Chunk.Types.PedNode) With {.Positions = {New Vector3(2, 0, 0), New Vector3(3, 0, 0)}}}
-        Dim FilePath As String = SaveTempFile("level.p3d", Other, Intersection, Shape, Road, Arrows, PedNodes(0), PedNodes(1))
-        ' The copy lacks the roads and holds an old ped node, which the import replaces.
+        Dim Walls As New UnknownChunk(Nothing, Chunk.Types.WallCollisionContainer)
+        Call New WallCollisionChunk(Nothing, Chunk.Types.WallCollision) With {.Start = New Vector3(0, 0, 0), .End = New Vector3(4, 0, 0), .Normal = New Vector3(0, 0, 1)}.Add(Walls)
+        Dim FilePath As String = SaveTempFile("level.p3d", Other, Intersection, Shape, Road, Arrows, PedNodes(0), PedNodes(1), Walls)
+        ' The copy lacks the roads and the walls and holds an old ped node, which the import replaces.
         Dim CopyPath As String = SaveTempFile("copy.p3d", Other.Clone(Nothing), Arrows.Clone(Nothing), New PedNodeChunk(Nothing, Chunk.Types.PedNode) With {.Positions = {New Vector3(9, 9, 9)}})
         Dim Folder As String = IO.Path.GetDirectoryName(FilePath)
         Dim PedNodesPath As String = IO.Path.Combine(Folder, "pednodes.p3dxml")
         Dim RoadsPath As String = IO.Path.Combine(Folder, "roads.p3dxml")
+        Dim WallsPath As String = IO.Path.Combine(Folder, "walls.p3dxml")
         RunOnUIThread(Sub()
                           Dim Window As MainWindow = StartMainWindow()
                           Dim Level As File = Window.OpenFile(FilePath).File
                           ClickTool(Window, Level, PedNodesPath, "Export All Ped Node...")
                           ClickTool(Window, Level, RoadsPath, "Export All Roads...")
+                          ClickTool(Window, Level, WallsPath, "Export All Wall Collision Container...")
                           Dim Copy As MainWindow.LoadedFile = Window.OpenFile(CopyPath)
                           ClickTool(Window, Copy.File, RoadsPath, "Import All Roads...")
                           ClickTool(Window, Copy.File, PedNodesPath, "Import All Ped Node...")
+                          ClickTool(Window, Copy.File, WallsPath, "Import All Wall Collision Container...")
                           Window.Save2()
                           Window.Close()
                       End Sub)
