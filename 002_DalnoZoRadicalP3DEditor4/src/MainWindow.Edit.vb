@@ -31,6 +31,7 @@ Partial Friend Class MainWindow
                 EditItem("&Delete", My.Resources.DeleteHS, "Delete", Util.CanDeleteChunk(Chunk), Sub() DeleteChunk(Chunk)),
                 EditItem("&Rename", My.Resources.RenameFolderHS, "F2", TypeOf Chunk Is NamedChunk AndAlso Not Chunk.IsRoot, Sub() BeginRename(Chunk)),
                 New ToolStripSeparator(),
+                EditItem("&New Chunk...", My.Resources.NewDocumentHS, Nothing, HasChunk, Sub() NewChunk(Chunk)),
                 EditItem("&Find References...", Nothing, Nothing, References.AreReferencesSupported(Chunk), Sub() FindReferences(Chunk))}
     End Function
 
@@ -123,5 +124,34 @@ Partial Friend Class MainWindow
         End While
         TreeView1.SelectedNode = GetNode(Chunk)
         Activate()
+    End Sub
+
+    ''' <summary>
+    ''' What New Chunk offers: the entries with their own way of making a chunk, then a plain entry
+    ''' for every other type.
+    ''' </summary>
+    Public ReadOnly CreatableChunks As List(Of CreatableChunk) = MakeCreatableChunks()
+
+    Private Shared Function MakeCreatableChunks() As List(Of CreatableChunk)
+        Dim Chunks As New List(Of CreatableChunk) From {New CreatableTextureChunk(), New CreatableSpriteChunk(), New CreatableRandomTextureChunk(), New CreatableLocator2Type0Chunk(), New CreatableLocator2Type2Chunk(), New CreatableLocator2Type3Chunk(), New CreatableCompositeDrawablePropChunk(), New CreatableHistoryChunk(), New CreatableTriggerChunk()}
+        For Each Type As Pure3D.Chunk.Types In [Enum].GetValues(GetType(Pure3D.Chunk.Types))
+            If Type <> Pure3D.Chunk.Types.Root AndAlso Not Chunks.Any(Function(Creatable) Creatable.Type = Type) Then Chunks.Add(New CreatableChunk(Type))
+        Next
+        Return Chunks
+    End Function
+
+    ''' <summary>
+    ''' Adds the chunks that the entry chosen in NewChunkWindow makes inside Parent.
+    ''' </summary>
+    Public Sub NewChunk(Parent As Pure3D.Chunk)
+        Using Window As New NewChunkWindow
+            Dim Entry As CreatableChunk = Window.ChooseChunk(Me, CreatableChunks, Parent)
+            Dim NewChunks As Pure3D.Chunk() = If(Entry Is Nothing, Nothing, Entry.Create(Parent))
+            If NewChunks Is Nothing Then Return
+            For Each NewChunk As Pure3D.Chunk In NewChunks
+                NewChunk.Add(Parent, -1, ChangeReasons.Create)
+            Next
+            SelectChunk(NewChunks(0))
+        End Using
     End Sub
 End Class

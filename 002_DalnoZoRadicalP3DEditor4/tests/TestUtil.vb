@@ -100,6 +100,14 @@ Module TestUtil
     Public Function RunTool(Window As MainWindow, Chunk As Chunk, Name As String, Optional DialogPath As String = Nothing) As List(Of String)
         Assert.Contains(Name, MenuTexts(Window, Chunk))
         Dim Item As ToolStripItem = Window.ToolsToolStripMenuItem.DropDownItems.Cast(Of ToolStripItem)().Single(Function(I) I.Text = Name)
+        Return AnswerFileDialogs(DialogPath, Sub() Item.PerformClick())
+    End Function
+
+    ''' <summary>
+    ''' Runs Action while typing DialogPath into each file dialog it shows (under Mono a form of
+    ''' its own) and answering each message with its first button; returns the messages.
+    ''' </summary>
+    Public Function AnswerFileDialogs(DialogPath As String, Action As Action) As List(Of String)
         Return AnswerMessages(Sub()
                                   Using Timer As New Windows.Forms.Timer With {.Interval = 50}
                                       AddHandler Timer.Tick, Sub()
@@ -109,7 +117,7 @@ Module TestUtil
                                                                  Next
                                                              End Sub
                                       Timer.Start()
-                                      Item.PerformClick()
+                                      Action()
                                   End Using
                               End Sub)
     End Function

@@ -109,4 +109,50 @@ Public Class TreeEditingTests
                           Window.Close()
                       End Sub)
     End Sub
+
+    ''' <summary>
+    ''' Runs New Chunk on Parent, choosing the entry named Name and typing DialogPath into the
+    ''' file dialog that entry may show; returns the entries offered.
+    ''' </summary>
+    Private Shared Function NewChunk(Window As MainWindow, Parent As Chunk, Name As String, Optional DialogPath As String = Nothing) As String()
+        Dim Offered As String() = Nothing
+        Using Timer As New Windows.Forms.Timer With {.Interval = 50}
+            AddHandler Timer.Tick, Sub()
+                                       For Each Chooser As NewChunkWindow In Application.OpenForms.OfType(Of NewChunkWindow)().ToArray()
+                                           Offered = Chooser.ListView1.Items.Cast(Of ListViewItem)().Select(Function(Item) Item.Text).ToArray()
+                                           Dim Chosen As ListViewItem = Chooser.ListView1.Items.Cast(Of ListViewItem)().FirstOrDefault(Function(Item) Item.Text = Name)
+                                           If Chosen IsNot Nothing Then Chosen.Selected = True
+                                           Chooser.Button1.PerformClick()
+                                       Next
+                                   End Sub
+            Timer.Start()
+            AnswerFileDialogs(DialogPath, Sub() Window.NewChunk(Parent))
+        End Using
+        Return Offered
+    End Function
+
+    <Fact>
+    Public Sub NewChunkAddsATextureFromAPNGAndALocator()
+        Dim FilePath As String = WriteSampleFile()
+        Dim PngPath As String = WriteTempFile("grass.png", {})
+        Using Bitmap As New Bitmap(8, 4)
+            Bitmap.SetPixel(1, 2, Color.Red)
+            Bitmap.Save(PngPath, Imaging.ImageFormat.Png)
+        End Using
+        RunOnUIThread(Sub()
+                          Dim Window As MainWindow = StartMainWindow()
+                          Dim LoadedFile As MainWindow.LoadedFile = Window.OpenFile(FilePath)
+                          Dim Root As Chunk = LoadedFile.File.RootChunk
+                          Dim Offered As String() = NewChunk(Window, Root, "Texture", PngPath)
+                          Assert.Contains("Locator 2 Type 3", Offered)
+                          NewChunk(Window, Root, "Locator 2 Type 3")
+                          NewChunk(Window, Root, "Locator 2 Type 0", Nothing)
+                          Assert.Same(Root.Children(5), Window.GetSelectedChunk())
+                          Reopen(Window, LoadedFile, Root)
+                          Assert.Equal({"Shader: shader", "Texture: tex", "Mesh: mesh", "Texture: grass.png", "Locator 2: ", "Locator 2: "}, Names(Root))
+                          Assert.Equal(Color.Red.ToArgb(), DirectCast(Root.Children(3), TextureChunk).GetBitmap().GetPixel(1, 2).ToArgb())
+                          Assert.Equal({3UI, 0UI}, {DirectCast(Root.Children(4), Locator2Chunk).LocatorType, DirectCast(Root.Children(5), Locator2Chunk).LocatorType})
+                          Window.Close()
+                      End Sub)
+    End Sub
 End Class
