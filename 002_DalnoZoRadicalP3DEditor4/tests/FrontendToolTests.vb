@@ -51,14 +51,8 @@ Public Class FrontendToolTests
         Assert.True(Answered)
     End Sub
 
-    ''' <summary>
-    ''' Answers Mono's file dialog: the path goes into the file name box, then Save or Open.
-    ''' </summary>
     Private Shared Sub ClickFileTool(Window As MainWindow, Chunk As Chunk, ItemText As String, FileName As String)
-        ClickTool(Of Form)(Window, Chunk, ItemText, Sub(Dialog)
-                                                       Dialog.Controls.OfType(Of ComboBox)().Single(Function(Box) Box.GetType() Is GetType(ComboBox) AndAlso Box.DropDownStyle = ComboBoxStyle.DropDown).Text = FileName
-                                                       Dialog.Controls.OfType(Of Button)().Single(Function(Button) Button.Text = "Save" OrElse Button.Text = "Open").PerformClick()
-                                                   End Sub)
+        Assert.Empty(RunTool(Window, Chunk, ItemText, FileName))
     End Sub
 
     Private Shared Sub Rename(Window As MainWindow, Chunk As Chunk, ItemText As String, NewName As String)

@@ -12,47 +12,13 @@ Public Class P3DXMLTests
         End Using
     End Function
 
-    Private Shared Iterator Function AllControls(Control As Control) As IEnumerable(Of Control)
-        For Each Child As Control In Control.Controls
-            Yield Child
-            For Each Descendant As Control In AllControls(Child)
-                Yield Descendant
-            Next
-        Next
+    ''' <summary>
+    ''' Clicks the tool (or its sub item) on the file's root chunk, answering its file dialog with
+    ''' Path; returns the messages it showed.
+    ''' </summary>
+    Private Shared Function ClickTool(Window As MainWindow, File As File, Path As String, Name As String, Optional SubItem As String = Nothing) As List(Of String)
+        Return RunTool(Window, File.RootChunk, Name, Path, SubItem)
     End Function
-
-    ''' <summary>
-    ''' Runs Action while answering each file dialog it shows (Mono's dialog window) with the next
-    ''' path, as a user types it and presses Save or Open.
-    ''' </summary>
-    Private Shared Sub AnswerFileDialogs(Paths As String(), Action As Action)
-        Dim Answered As Integer = 0
-        Using Timer As New Windows.Forms.Timer With {.Interval = 50}
-            AddHandler Timer.Tick, Sub()
-                                       For Each Dialog As Form In Application.OpenForms.Cast(Of Form)().Where(Function(Form) Form.GetType().Name = "DialogForm").ToArray()
-                                           AllControls(Dialog).OfType(Of ComboBox)().First(Function(Box) Box.DropDownStyle = ComboBoxStyle.DropDown).Text = Paths(Answered)
-                                           Answered += 1
-                                           AllControls(Dialog).OfType(Of Button)().First(Function(Button) Button.Text = "Save" OrElse Button.Text = "Open").PerformClick()
-                                       Next
-                                   End Sub
-            Timer.Start()
-            Action()
-        End Using
-        Assert.Equal(Paths.Length, Answered)
-    End Sub
-
-    ''' <summary>
-    ''' Selects the file's root chunk and clicks the tool (or its sub item) in the Tools menu,
-    ''' answering its file dialog with Path.
-    ''' </summary>
-    Private Shared Sub ClickTool(Window As MainWindow, File As File, Path As String, Name As String, Optional SubItem As String = Nothing)
-        Window.TreeView1.SelectedNode = DirectCast(File.RootChunk.Tag, MainWindow.ChunkTag).Node
-        Window.ToolsToolStripMenuItem.ShowDropDown()
-        Dim Item As ToolStripMenuItem = Window.ToolsToolStripMenuItem.DropDownItems.OfType(Of ToolStripMenuItem)().Single(Function(Tool) Tool.Text = Name)
-        If SubItem IsNot Nothing Then Item = Item.DropDownItems.OfType(Of ToolStripMenuItem)().Single(Function(Tool) Tool.Text = SubItem)
-        AnswerFileDialogs({Path}, Sub() Item.PerformClick())
-        Window.ToolsToolStripMenuItem.HideDropDown()
-    End Sub
 
     Private Shared Function SaveTempFile(Name As String, ParamArray Chunks As Chunk()) As String
         Dim File As New File(Nothing)
@@ -156,7 +122,7 @@ Public Class P3DXMLTests
         RunOnUIThread(Sub()
                           Dim Window As MainWindow = StartMainWindow()
                           Dim Target As MainWindow.LoadedFile = Window.NewFile()
-                          Messages = AnswerMessages(Sub() ClickTool(Window, Target.File, IO.Path.Combine(Folder, "broken.p3dxml"), "Import Pure3D XML", "Append..."))
+                          Messages = ClickTool(Window, Target.File, IO.Path.Combine(Folder, "broken.p3dxml"), "Import Pure3D XML", "Append...")
                           Assert.Empty(Target.File.RootChunk.Children)
                           ClickTool(Window, Target.File, XMLPath, "Import Pure3D XML", "Append...")
                           Dim Parent As Chunk = Target.File.RootChunk.Children.Single()

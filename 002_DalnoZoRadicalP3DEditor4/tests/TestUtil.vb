@@ -97,9 +97,10 @@ Module TestUtil
     ''' the file dialog it shows (under Mono a form of its own) and answering each message with
     ''' its first button; returns the messages.
     ''' </summary>
-    Public Function RunTool(Window As MainWindow, Chunk As Chunk, Name As String, Optional DialogPath As String = Nothing) As List(Of String)
+    Public Function RunTool(Window As MainWindow, Chunk As Chunk, Name As String, Optional DialogPath As String = Nothing, Optional SubItem As String = Nothing) As List(Of String)
         Assert.Contains(Name, MenuTexts(Window, Chunk))
-        Dim Item As ToolStripItem = Window.ToolsToolStripMenuItem.DropDownItems.Cast(Of ToolStripItem)().Single(Function(I) I.Text = Name)
+        Dim Item As ToolStripMenuItem = Window.ToolsToolStripMenuItem.DropDownItems.OfType(Of ToolStripMenuItem)().Single(Function(I) I.Text = Name)
+        If SubItem IsNot Nothing Then Item = Item.DropDownItems.OfType(Of ToolStripMenuItem)().Single(Function(I) I.Text = SubItem)
         Return AnswerFileDialogs(DialogPath, Sub() Item.PerformClick())
     End Function
 
