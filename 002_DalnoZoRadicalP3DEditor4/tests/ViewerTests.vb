@@ -54,19 +54,15 @@ Public Class ViewerTests
     End Function
 
     ''' <summary>
-    ''' Opens the viewer on the chunk as the chunk editor window does, in a window of 320 by 240.
+    ''' Opens the chunk in a chunk editor window, as a double click on its node does, and chooses
+    ''' the model viewer there.
     ''' </summary>
-    Private Shared Function OpenViewer(Chunk As Chunk, ByRef Host As Form) As ModelChunkViewer
-        Dim Viewer As New ModelChunkViewer()
-        Assert.True(Viewer.IsAvailable(Chunk))
-        Assert.True(Viewer.LoadChunk(Chunk))
-        Host = New Form With {.ClientSize = New Size(320, 240)}
-        Viewer.OnBecomeCurrent()
-        Host.Controls.Add(Viewer)
-        Viewer.Dock = DockStyle.Fill
-        Host.Show()
+    Private Shared Function OpenViewer(Window As MainWindow, Chunk As Chunk) As ModelChunkViewer
+        Window.EditNode(DirectCast(Chunk.Tag, MainWindow.ChunkTag).Node)
+        Dim EditorWindow As ChunkEditorWindow = Application.OpenForms.OfType(Of ChunkEditorWindow)().Last()
+        EditorWindow.ComboBox1.SelectedItem = "Model Viewer"
         Application.DoEvents()
-        Return Viewer
+        Return EditorWindow.Panel1.Controls.OfType(Of ModelChunkViewer)().Single()
     End Function
 
     ''' <summary>
@@ -85,14 +81,13 @@ Public Class ViewerTests
         RunOnUIThread(Sub()
                           Dim Window As MainWindow = StartMainWindow()
                           Dim Mesh As MeshChunk = Window.OpenFile(FilePath).File.RootChunk.Children(0)
-                          Dim Host As Form = Nothing
-                          Dim Viewer As ModelChunkViewer = OpenViewer(Mesh, Host)
+                          Dim Viewer As ModelChunkViewer = OpenViewer(Window, Mesh)
                           Viewer.Process()
                           Assert.Equal(1, Viewer.Triangles)
                           Assert.Equal(1, Viewer.GetPrimitiveGroup(Mesh.Children(0), False).PrimitiveCount)
                           Assert.Equal(Matrix.Identity, Viewer.D3DDevice.GetTransform(TransformState.World))
                           Assert.Equal(Matrix.Invert(Viewer.Camera), Viewer.D3DDevice.GetTransform(TransformState.View))
-                          Host.Close()
+                          Viewer.FindForm().Close()
                           Assert.Null(Viewer.D3DDevice)
                           Window.Close()
                       End Sub)
@@ -110,12 +105,11 @@ Public Class ViewerTests
         RunOnUIThread(Sub()
                           Dim Window As MainWindow = StartMainWindow()
                           Dim Root As Chunk = Window.OpenFile(FilePath).File.RootChunk
-                          Dim Host As Form = Nothing
-                          Dim Viewer As ModelChunkViewer = OpenViewer(Root.Children(Index), Host)
+                          Dim Viewer As ModelChunkViewer = OpenViewer(Window, Root.Children(Index))
                           Viewer.SkeletonJointsToolStripMenuItem.Checked = Joints
                           Assert.Equal(Meshes.Split({","c}, StringSplitOptions.RemoveEmptyEntries), DrawnMeshes(Viewer, Root))
                           Assert.True(Viewer.Triangles > 0)
-                          Host.Close()
+                          Viewer.FindForm().Close()
                           Window.Close()
                       End Sub)
     End Sub
@@ -125,12 +119,11 @@ Public Class ViewerTests
         Dim FilePath As String = WriteModelFile()
         RunOnUIThread(Sub()
                           Dim Window As MainWindow = StartMainWindow()
-                          Dim Host As Form = Nothing
-                          Dim Viewer As ModelChunkViewer = OpenViewer(Window.OpenFile(FilePath).File.RootChunk.Children(4), Host)
+                          Dim Viewer As ModelChunkViewer = OpenViewer(Window, Window.OpenFile(FilePath).File.RootChunk.Children(4))
                           Assert.Equal(1, Viewer.Triangles)
                           Viewer.BackWheelsToolStripMenuItem.PerformClick()
                           Assert.Equal(0, Viewer.Triangles)
-                          Host.Close()
+                          Viewer.FindForm().Close()
                           Window.Close()
                       End Sub)
     End Sub
@@ -140,8 +133,7 @@ Public Class ViewerTests
         Dim FilePath As String = WriteModelFile()
         RunOnUIThread(Sub()
                           Dim Window As MainWindow = StartMainWindow()
-                          Dim Host As Form = Nothing
-                          Dim Viewer As ModelChunkViewer = OpenViewer(Window.OpenFile(FilePath).File.RootChunk.Children(0), Host)
+                          Dim Viewer As ModelChunkViewer = OpenViewer(Window, Window.OpenFile(FilePath).File.RootChunk.Children(0))
                           Viewer.CameraToolStripMenuItem.PerformClick()
                           Assert.True(Viewer.Camera2.Visible)
                           Dim Zoom As NumericUpDown = Viewer.Camera2.Controls(0).Controls.OfType(Of NumericUpDown)()(5)
@@ -154,7 +146,7 @@ Public Class ViewerTests
                           Viewer.Process()
                           Assert.Equal(New Size(200, 150), Viewer.ClientSize)
                           Assert.Equal(200, Viewer.PresentParameters.BackBufferWidth)
-                          Host.Close()
+                          Viewer.FindForm().Close()
                           Window.Close()
                       End Sub)
     End Sub
@@ -180,15 +172,14 @@ Public Class ViewerTests
         RunOnUIThread(Sub()
                           Dim Window As MainWindow = StartMainWindow()
                           Dim Root As Chunk = Window.OpenFile(FilePath).File.RootChunk
-                          Dim Host As Form = Nothing
-                          Dim Viewer As ModelChunkViewer = OpenViewer(Root.Children(0), Host)
+                          Dim Viewer As ModelChunkViewer = OpenViewer(Window, Root.Children(0))
                           Viewer.OnMouseDrag(New SizeF(30, 10), MouseButtons.Left)
                           Viewer.CreateCameraChunkToolStripMenuItem.PerformClick()
                           Dim Camera As CameraChunk = Assert.IsType(Of CameraChunk)(Root.Children.Last())
                           Assert.Equal(GetPosition(Viewer.Camera), Camera.Position)
                           Assert.Equal(New Vector3(Viewer.Camera.M31, Viewer.Camera.M32, Viewer.Camera.M33), Camera.Look)
                           Assert.Equal("Camera: ", Window.TreeView1.Nodes(0).LastNode.Text)
-                          Host.Close()
+                          Viewer.FindForm().Close()
                           Window.Close()
                       End Sub)
     End Sub
@@ -201,24 +192,21 @@ Public Class ViewerTests
                           Dim Root As Chunk = Window.OpenFile(FilePath).File.RootChunk
                           Dim World As Chunk = Root.Children(5)
                           Dim Group As Chunk = World.Children(0).Children(0)
-                          Dim Host As Form = Nothing
-                          Dim Viewer As ModelChunkViewer = OpenViewer(Root, Host)
+                          Dim Viewer As ModelChunkViewer = OpenViewer(Window, Root)
                           Dim Built As ModelChunkViewer.PrimitiveGroup = Viewer.GetPrimitiveGroup(Group, False)
                           Viewer.Process()
                           Assert.Same(Built, Viewer.GetPrimitiveGroup(Group, True))
 
-                          ' The chunk events as the chunk editor window hands them on.
                           Dim Positions As PositionListChunk = Group.Children(0)
                           Positions.Positions = {New Vector3(0, 0, 0), New Vector3(0, 2, 0), New Vector3(2, 0, 0)}
-                          Viewer.OnChunkChanged(Positions, ChangeReasons.Edit)
-                          Viewer.Process()
+                          Positions.OnDataChanged(ChangeReasons.Edit)
+                          Viewer.Refresh()
                           Assert.NotSame(Built, Viewer.GetPrimitiveGroup(Group, False))
                           Assert.NotNull(Viewer.GetPrimitiveGroup(Group, False))
 
-                          World.Remove(ChangeReasons.Delete)
-                          Viewer.OnChunkRemoved(World, Root, 5, ChangeReasons.Delete)
+                          Window.DeleteChunk(World)
                           Assert.Null(Viewer.GetPrimitiveGroup(Group, False))
-                          Host.Close()
+                          Viewer.FindForm().Close()
                           Window.Close()
                       End Sub)
     End Sub
