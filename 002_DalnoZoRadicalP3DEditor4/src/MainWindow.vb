@@ -120,7 +120,11 @@ Partial Friend Class MainWindow
         New ImportSkeletonModelXML(),
         New ExportSkeletonModelXML(),
         New ImportFrontendTool(), New ExportFrontendTool(), New ExportFrontendLanguageTool(), New ImportFrontendLanguageTool(),
-        New RenameCharacterTool(), New RenamePickupTool()}
+        New RenameCharacterTool(), New RenamePickupTool(),
+        New ExportP3DXMLTool(), New ImportP3DXMLTool(),
+        New ExportAllPedNodesTool(), New ImportAllPedNodesTool(),
+        New ExportAllRoadsTool(), New ImportAllRoadsTool(),
+        New ExportAllWallCollisionTool(), New ImportAllWallCollisionTool()}
     Public ReadOnly LoadedFiles As New List(Of LoadedFile)
     Public Pasting As Integer = 0
     Private UpdateCount As Integer = 0
