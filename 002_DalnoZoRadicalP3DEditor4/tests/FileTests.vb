@@ -5,19 +5,6 @@ Public Class FileTests
         AddTypes()
     End Sub
 
-    Private Shared Function Load(Bytes As Byte()) As File
-        Dim File As New File(Nothing)
-        File.Load(New IO.MemoryStream(Bytes))
-        Return File
-    End Function
-
-    Private Shared Function Save(File As File) As Byte()
-        Using Stream As New IO.MemoryStream()
-            File.Save(Stream)
-            Return Stream.ToArray()
-        End Using
-    End Function
-
     <Fact>
     Public Sub WritesHeaderSizesWithDataAndChildren()
         Dim File As New File(Nothing)
@@ -26,26 +13,26 @@ Public Class FileTests
         Dim Child As New UnknownChunk(Nothing, CType(&H12345679UI, Chunk.Types)) With {.Data = {4}}
         Child.Add(Parent)
         Assert.Same(File, Child.File)
-        Assert.Equal(FileBytes(ChunkBytes(&H12345678UI, {1, 2, 3}, ChunkBytes(&H12345679UI, {4}))), Save(File))
+        Assert.Equal(FileBytes(ChunkBytes(&H12345678UI, {1, 2, 3}, ChunkBytes(&H12345679UI, {4}))), SaveBytes(File))
         Assert.Equal(12 + 15 + 13, File.RootChunk.GetSize())
     End Sub
 
     <Fact>
     Public Sub KeepsDataItsClassDoesNotRead()
         Dim Bytes As Byte() = FileBytes(ChunkBytes(Chunk.Types.BBox, Enumerable.Range(0, 28).Select(Function(I) CByte(I)).ToArray()))
-        Dim File As File = Load(Bytes)
+        Dim File As File = LoadBytes(Bytes)
         Dim Box As BoundingBoxChunk = File.RootChunk.Children(0)
         Assert.Single(Box.Warnings)
-        Assert.Equal(Bytes, Save(File))
+        Assert.Equal(Bytes, SaveBytes(File))
     End Sub
 
     <Fact>
     Public Sub AChunkItsClassCannotReadBecomesAnErrorChunk()
         Dim Bytes As Byte() = FileBytes(ChunkBytes(Chunk.Types.BBox, New Byte(7) {}))
-        Dim File As File = Load(Bytes)
+        Dim File As File = LoadBytes(Bytes)
         Dim Errors As ErrorChunk = Assert.IsType(Of ErrorChunk)(File.RootChunk.Children(0))
         Assert.IsType(Of IO.EndOfStreamException)(Errors.Exception)
-        Assert.Equal(Bytes, Save(File))
+        Assert.Equal(Bytes, SaveBytes(File))
     End Sub
 
     <Fact>
@@ -53,16 +40,16 @@ Public Class FileTests
         Dim Child As Byte() = ChunkBytes(&H12345679UI, {4, 5})
         Child(8) += CByte(1)
         Dim Bytes As Byte() = FileBytes(ChunkBytes(&H12345678UI, {1}, Child))
-        Dim File As File = Load(Bytes)
+        Dim File As File = LoadBytes(Bytes)
         Dim Errors As ErrorChunk = Assert.IsType(Of ErrorChunk)(File.RootChunk.Children(0))
         Assert.Empty(Errors.Children)
-        Assert.Equal(Bytes, Save(File))
+        Assert.Equal(Bytes, SaveBytes(File))
     End Sub
 
     <Fact>
     Public Sub RefusesFilesThatAreNotPure3DOrAreCutShort()
         Dim Bytes As Byte() = SampleFileBytes()
-        Assert.Throws(Of IO.InvalidDataException)(Sub() Load({1, 2, 3, 4, 5, 6, 7, 8, 9, 10, 11, 12}))
-        Assert.Throws(Of IO.InvalidDataException)(Sub() Load(Bytes.Take(Bytes.Length - 1).ToArray()))
+        Assert.Throws(Of IO.InvalidDataException)(Sub() LoadBytes({1, 2, 3, 4, 5, 6, 7, 8, 9, 10, 11, 12}))
+        Assert.Throws(Of IO.InvalidDataException)(Sub() LoadBytes(Bytes.Take(Bytes.Length - 1).ToArray()))
     End Sub
 End Class

@@ -27,19 +27,6 @@ Public Class GeometryChunkTests
         End Using
     End Function
 
-    Private Shared Function Load(Bytes As Byte()) As File
-        Dim File As New File(Nothing)
-        File.Load(New IO.MemoryStream(Bytes))
-        Return File
-    End Function
-
-    Private Shared Function Save(File As File) As Byte()
-        Using Stream As New IO.MemoryStream()
-            File.Save(Stream)
-            Return Stream.ToArray()
-        End Using
-    End Function
-
     <Fact>
     Public Sub AMeshWithAnOldPrimGroupRoundTrips()
         Dim Bytes As Byte() = FileBytes(ChunkBytes(Chunk.Types.Mesh, Data("Crate", 0, 1),
@@ -52,7 +39,7 @@ Public Class GeometryChunkTests
             ChunkBytes(Chunk.Types.BBox, Data(0F, 0F, 0F, 2F, 4F, 0F)),
             ChunkBytes(Chunk.Types.BSphere, Data(1F, 2F, 0F, 2.236068F)),
             ChunkBytes(Chunk.Types.RenderStatus, Data(1))))
-        Dim File As File = Load(Bytes)
+        Dim File As File = LoadBytes(Bytes)
         Dim Mesh As MeshChunk = Assert.IsType(Of MeshChunk)(File.RootChunk.Children(0))
         Assert.Equal("Crate", Mesh.Name)
         Dim Group As OldPrimGroupChunk = Assert.IsType(Of OldPrimGroupChunk)(Assert.Single(Mesh.GetOldPrimGroups()))
@@ -64,7 +51,7 @@ Public Class GeometryChunkTests
         Dim Indices As IIndexListChunk = DirectCast(Group, IOldPrimGroupChunk).GetIndexList()
         Assert.Equal(2UI, Indices.GetIndexAt(1))
         Assert.Equal(1UI, Assert.IsType(Of RenderStatusChunk)(Mesh.Children(3)).CastShadow)
-        Assert.Equal(Bytes, Save(File))
+        Assert.Equal(Bytes, SaveBytes(File))
     End Sub
 
     <Fact>
@@ -83,7 +70,7 @@ Public Class GeometryChunkTests
                 ChunkBytes(Chunk.Types.PositionList, Data(3, 0F, 0F, 0F, 1F, 0F, 0F, 0F, 1F, 0F)),
                 ChunkBytes(Chunk.Types.Topology, Data(1, 0, 2, 1, 0, 0, 0)),
                 ChunkBytes(Chunk.Types.SortOrder, Data(0.5F))))
-        Dim File As File = Load(Bytes)
+        Dim File As File = LoadBytes(Bytes)
         Dim Skin As SkinChunk = Assert.IsType(Of SkinChunk)(File.RootChunk.Children(0))
         Assert.Equal({"Hand", "3", "Hand_skel"}, {Skin.Name, Skin.Version.ToString(), DirectCast(Skin, ISkinChunk).SkeletonName})
         Dim Group As PrimGroupChunk = Assert.IsType(Of PrimGroupChunk)(Skin.GetOldPrimGroups()(0))
@@ -98,7 +85,7 @@ Public Class GeometryChunkTests
         Dim Shadow As ShadowSkinChunk = Assert.IsType(Of ShadowSkinChunk)(File.RootChunk.Children(1))
         Assert.Equal({"HandShadow", "Hand_skel"}, {Shadow.Name, DirectCast(Shadow, ISkinChunk).SkeletonName})
         Assert.Equal(0.5F, Assert.IsType(Of SortOrderChunk)(Shadow.Children(2)).SortOrder)
-        Assert.Equal(Bytes, Save(File))
+        Assert.Equal(Bytes, SaveBytes(File))
     End Sub
 
     <Fact>
@@ -149,10 +136,10 @@ Public Class GeometryChunkTests
         Assert.Equal(4, Mesh.Children.Count)
         Assert.Equal(New Vector3(8, 0, 2), Box.High)
 
-        Dim Reloaded As File = Load(Save(File))
+        Dim Reloaded As File = LoadBytes(SaveBytes(File))
         Dim Mesh2 As MeshChunk = Reloaded.RootChunk.Children(0)
         Assert.Single(Mesh2.GetOldPrimGroups())
-        Assert.Equal(Data("Ramp", 0, 1), Save(Reloaded).Skip(24).Take(13))
+        Assert.Equal(Data("Ramp", 0, 1), SaveBytes(Reloaded).Skip(24).Take(13))
         Assert.Equal(VertexTypes.UV2 Or VertexTypes.Normal Or VertexTypes.Position, DirectCast(Mesh2.GetOldPrimGroups()(0), OldPrimGroupChunk).VertexType)
     End Sub
 End Class

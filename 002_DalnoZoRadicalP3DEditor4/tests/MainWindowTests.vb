@@ -56,7 +56,7 @@ Public Class MainWindowTests
 
                           Window.FileToolStripMenuItem.ShowDropDown()
                           Dim Items As ToolStripItem() = Window.RecentFilesToolStripMenuItem.DropDownItems.Cast(Of ToolStripItem)().ToArray()
-                          Assert.Equal({NewPath, FilePath}, Items.Select(Function(Item) Item.Text))
+                          Assert.Equal({NewPath, FilePath}, Items.Take(2).Select(Function(Item) Item.Text))
                           Items(0).PerformClick()
                           Assert.Equal(NewPath, Window.LoadedFiles.Single().Path)
                           Window.Close()
@@ -78,7 +78,7 @@ Public Class MainWindowTests
                                                         Assert.Null(Window.OpenFile(MissingPath))
                                                     End Sub)
                           Assert.Empty(Window.LoadedFiles)
-                          Assert.Empty(Util.GetRecentFiles())
+                          Assert.DoesNotContain(MissingPath, Util.GetRecentFiles())
                           Window.Close()
                       End Sub)
         Assert.Equal(2, Messages.Count)

@@ -10,19 +10,6 @@ Public Class MaterialChunkTests
         AddTypes()
     End Sub
 
-    Private Shared Function Load(Bytes As Byte()) As File
-        Dim File As New File(Nothing)
-        File.Load(New IO.MemoryStream(Bytes))
-        Return File
-    End Function
-
-    Private Shared Function Save(File As File) As Byte()
-        Using Stream As New IO.MemoryStream()
-            File.Save(Stream)
-            Return Stream.ToArray()
-        End Using
-    End Function
-
     ''' <summary>
     ''' Chunk data from values: strings as Pure3D strings, Byte() as they are, numbers as their
     ''' little-endian bytes (Integer, UInteger, UShort, Single), Single() as floats (vectors, matrices).
@@ -103,7 +90,7 @@ Public Class MaterialChunkTests
                        TextureBytes("font0", Png),
                        ChunkBytes(Chunk.Types.TextureGlyphList, Data(2UI, 0UI, New Single() {0, 0.5F, 0.25F, 1, 1, 2, 10, 13}, 65UI,
                                                                      0UI, New Single() {0.25F, 0.5F, 0.5F, 1, 0, 1, 9, 10}, 66UI))))
-        Dim File As File = Load(Bytes)
+        Dim File As File = LoadBytes(Bytes)
 
         Dim Shader As ShaderChunk = Assert.IsType(Of ShaderChunk)(File.RootChunk.Children(0))
         Assert.Equal("lightmap", Shader.PddiShaderName)
@@ -139,7 +126,7 @@ Public Class MaterialChunkTests
         Assert.Equal(New Vector2(0.25F, 0.5F), Glyph.BottomLeft)
         Assert.Equal({0.0F, 1.0F, 9.0F, 10.0F}, {Glyph.LeftBearing, Glyph.RightBearing, Glyph.Width, Glyph.Advance})
 
-        Assert.Equal(Bytes, Save(File))
+        Assert.Equal(Bytes, SaveBytes(File))
     End Sub
 
     ''' <summary>
@@ -186,7 +173,7 @@ Public Class MaterialChunkTests
         Assert.Equal(FileBytes(ChunkBytes(Chunk.Types.Shader, Data("", 0UI, "", 0UI, 0UI, 0UI, 3UI),
                                           ChunkBytes(Chunk.Types.ShaderIntParam, Data(FourCC("BLMD"), 3UI)),
                                           ChunkBytes(Chunk.Types.ShaderTextureParam, Data(FourCC("TEX"), "a.bmp")),
-                                          ChunkBytes(Chunk.Types.ShaderColourParam, Data(FourCC("DIFF"), Color.Red.ToArgb())))), Save(File))
+                                          ChunkBytes(Chunk.Types.ShaderColourParam, Data(FourCC("DIFF"), Color.Red.ToArgb())))), SaveBytes(File))
     End Sub
 
     <Fact>
@@ -226,7 +213,7 @@ Public Class MaterialChunkTests
                        ChunkBytes(Chunk.Types.SkeletonJoint, Data("Pelvis", 0UI, 7, 1, 2, 3, 4, Pose))),
             ChunkBytes(Chunk.Types.Skeleton2, Data("hero2", 1UI, 1UI, 5UI),
                        ChunkBytes(Chunk.Types.SkeletonJoint2, Data("Root", 0UI, Pose))))
-        Dim File As File = Load(Bytes)
+        Dim File As File = LoadBytes(Bytes)
 
         Dim Skeleton As SkeletonChunk = Assert.IsType(Of SkeletonChunk)(File.RootChunk.Children(0))
         Dim Joints As Chunk() = Skeleton.GetJoints()
@@ -243,7 +230,7 @@ Public Class MaterialChunkTests
         Dim Skeleton2 As Skeleton2Chunk = Assert.IsType(Of Skeleton2Chunk)(File.RootChunk.Children(1))
         Assert.Equal({1UI, 5UI}, {Skeleton2.Version, Skeleton2.Unknown})
         Assert.IsType(Of SkeletonJoint2Chunk)(Assert.Single(Skeleton2.GetJoints()))
-        Assert.Equal(Bytes, Save(File))
+        Assert.Equal(Bytes, SaveBytes(File))
     End Sub
 
     <Fact>
@@ -259,9 +246,9 @@ Public Class MaterialChunkTests
         Call New SkeletonJoint2Chunk(File, "Pelvis", 0UI, Matrix.Identity).Add(Skeleton, -1, ChangeReasons.Create)
         Assert.Equal(3UI, Source.Parent)
 
-        Dim Saved As Byte() = Save(File)
+        Dim Saved As Byte() = SaveBytes(File)
         Assert.Equal(2UI, BitConverter.ToUInt32(Saved, 12 + 12 + 5 + 4))
-        Dim Loaded As Skeleton2Chunk = Load(Saved).RootChunk.Children(0)
+        Dim Loaded As Skeleton2Chunk = LoadBytes(Saved).RootChunk.Children(0)
         Assert.Equal(3UI, DirectCast(Loaded.GetJoints()(0), ISkeletonJointChunk).Parent)
     End Sub
 
@@ -276,7 +263,7 @@ Public Class MaterialChunkTests
                                              ChunkBytes(Chunk.Types.CompositeDrawableSortOrder, Data(0.5F))))),
             ChunkBytes(Chunk.Types.CompositeDrawable2, Data("tree", "tree_skel"),
                        ChunkBytes(Chunk.Types.CompositeDrawablePrimitive, Data("trunk", 4UI))))
-        Dim File As File = Load(Bytes)
+        Dim File As File = LoadBytes(Bytes)
 
         Dim Drawable As CompositeDrawableChunk = Assert.IsType(Of CompositeDrawableChunk)(File.RootChunk.Children(0))
         Assert.Equal("car_skel", Drawable.SkeletonName)
@@ -289,13 +276,13 @@ Public Class MaterialChunkTests
         Dim Drawable2 As CompositeDrawable2Chunk = Assert.IsType(Of CompositeDrawable2Chunk)(File.RootChunk.Children(1))
         Assert.Same(Drawable2, Drawable2.GetPrimitiveList())
         Assert.Equal(4UI, Assert.IsType(Of CompositeDrawablePrimitiveChunk)(Drawable2.Children(0)).SkeletonJointID)
-        Assert.Equal(Bytes, Save(File))
+        Assert.Equal(Bytes, SaveBytes(File))
 
         ' A new prop, as the New Chunk window makes one, is counted in its list.
         Dim NewProp As New CompositeDrawablePropChunk(File, 0, 0, "")
         Call New CompositeDrawableSortOrderChunk(File, 0.5F).Add(NewProp, -1, ChangeReasons.Create)
         NewProp.Add(Drawable.GetPropList())
-        Assert.Equal(2UI, Load(Save(File)).RootChunk.Children(0).GetChildOfType(Of Chunk)(Chunk.Types.CompositeDrawablePropList).Children.Count)
+        Assert.Equal(2UI, LoadBytes(SaveBytes(File)).RootChunk.Children(0).GetChildOfType(Of Chunk)(Chunk.Types.CompositeDrawablePropList).Children.Count)
     End Sub
 
     <Fact>
@@ -325,7 +312,7 @@ Public Class MaterialChunkTests
             ChunkBytes(Chunk.Types.ExportInfo, Data("info"),
                        ChunkBytes(Chunk.Types.ExportInfoNamedString, Data("Tool", "p3dexp")),
                        ChunkBytes(Chunk.Types.ExportInfoNamedInt, Data("Build", 42UI))))
-        Dim File As File = Load(Bytes)
+        Dim File As File = LoadBytes(Bytes)
         Dim Root As Chunk = File.RootChunk
 
         Dim Branch As OldScenegraphBranchChunk = Root.Children(0).Children(0).GetChildOfType(Of OldScenegraphBranchChunk)(Chunk.Types.OldScenegraphBranch, "root", False)
@@ -358,7 +345,7 @@ Public Class MaterialChunkTests
         Assert.Equal("p3dexp", Assert.IsType(Of ExportInfoNamedStringChunk)(Root.Children(8).Children(0)).Value)
         Assert.Equal(42UI, Assert.IsType(Of ExportInfoNamedIntChunk)(Root.Children(8).Children(1)).Value)
 
-        Assert.Equal(Bytes, Save(File))
+        Assert.Equal(Bytes, SaveBytes(File))
     End Sub
 
     Private Class Sample

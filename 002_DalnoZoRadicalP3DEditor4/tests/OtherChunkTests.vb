@@ -12,19 +12,6 @@ Public Class OtherChunkTests
         End Using
     End Function
 
-    Private Shared Function Load(Bytes As Byte()) As File
-        Dim File As New File(Nothing)
-        File.Load(New IO.MemoryStream(Bytes))
-        Return File
-    End Function
-
-    Private Shared Function Save(File As File) As Byte()
-        Using Stream As New IO.MemoryStream()
-            File.Save(Stream)
-            Return Stream.ToArray()
-        End Using
-    End Function
-
     <Fact>
     Public Sub FrontendChunksRoundTrip()
         Dim Project As Byte() = Data(Sub(W)
@@ -57,7 +44,7 @@ Public Class OtherChunkTests
         Dim Layer As Byte() = ChunkBytes(Chunk.Types.FrontendLayer, Data(Sub(W) WriteString(W, "Foreground")), ChunkBytes(Chunk.Types.FrontendMultiSprite, Sprite), ChunkBytes(Chunk.Types.FrontendMultiText, Text))
         Dim Bytes As Byte() = FileBytes(ChunkBytes(Chunk.Types.FrontendProject, Project, ChunkBytes(Chunk.Types.FrontendScreen, Screen), ChunkBytes(Chunk.Types.FrontendPage, Page, Layer)),
                                         ChunkBytes(Chunk.Types.FrontendImageResource, Image), ChunkBytes(Chunk.Types.FrontendTextStyleResource, Style))
-        Dim File As File = Load(Bytes)
+        Dim File As File = LoadBytes(Bytes)
 
         Dim ProjectChunk As FrontendProjectChunk = Assert.IsType(Of FrontendProjectChunk)(File.RootChunk.Children(0))
         Assert.Equal({"frontend.prj", "PC", "pages\", "resource\", "screens\"}, {ProjectChunk.Name, ProjectChunk.Platform, ProjectChunk.PagePath, ProjectChunk.ResourcePath, ProjectChunk.ScreenPath})
@@ -81,7 +68,7 @@ Public Class OtherChunkTests
         Assert.Equal("art\logo.png", Assert.IsType(Of FrontendImageResourceChunk)(File.RootChunk.Children(1)).Filename)
         Assert.Equal("font.p3d", Assert.IsType(Of FrontendTextStyleResourceChunk)(File.RootChunk.Children(2)).InventoryName)
         Assert.All(New Chunk() {ProjectChunk, ScreenChunk, PageChunk, SpriteChunk, TextChunk, File.RootChunk.Children(1), File.RootChunk.Children(2)}, Sub(C) Assert.Empty(C.Warnings))
-        Assert.Equal(Bytes, Save(File))
+        Assert.Equal(Bytes, SaveBytes(File))
     End Sub
 
     <Fact>
@@ -92,7 +79,7 @@ Public Class OtherChunkTests
                                           W.Write(226UI) : W.Write(531UI) : W.Write(0UI) : W.Write(12UI) : W.Write(Buffer)
                                       End Sub)
         Dim Bytes As Byte() = FileBytes(ChunkBytes(Chunk.Types.FrontendTextBible, Data(Sub(W) WriteString(W, "srr2")), ChunkBytes(Chunk.Types.FrontendLanguage, Language)))
-        Dim File As File = Load(Bytes)
+        Dim File As File = LoadBytes(Bytes)
         Dim LanguageChunk As FrontendLanguageChunk = Assert.IsType(Of FrontendLanguageChunk)(File.RootChunk.Children(0).Children(0))
         Assert.Equal(FrontendLanguageChunk.Languages.French, LanguageChunk.Language)
         Assert.Equal(1000UI, LanguageChunk.Modulo)
@@ -100,7 +87,7 @@ Public Class OtherChunkTests
         Assert.Equal(531UI, LanguageChunk.Hashes(1))
         Assert.Equal({"Start", "Options"}, {LanguageChunk.GetStringFromIndex(0), LanguageChunk.GetStringFromIndex(1)})
         Assert.Empty(LanguageChunk.Warnings)
-        Assert.Equal(Bytes, Save(File))
+        Assert.Equal(Bytes, SaveBytes(File))
     End Sub
 
     <Fact>
@@ -120,12 +107,12 @@ Public Class OtherChunkTests
                                          W.Write(System.Text.Encoding.ASCII.GetBytes("ALGN")) : W.Write(0.25F) : W.Write(New Byte() {AscW("L"c), 0, 0, 0}) : W.Write(4UI) : W.Write(15UI)
                                      End Sub)
         Dim Bytes As Byte() = FileBytes(ChunkBytes(Chunk.Types.OldParticleSystem, {1, 0, 0, 0}, ChunkBytes(Chunk.Types.OldSpriteEmitter, Emitter, ChunkBytes(Chunk.Types.OldBaseEmitter, {2, 0, 0, 0}))))
-        Dim File As File = Load(Bytes)
+        Dim File As File = LoadBytes(Bytes)
         Dim EmitterChunk As OldSpriteEmitterChunk = Assert.IsType(Of OldSpriteEmitterChunk)(File.RootChunk.Children(0).Children(0))
         Assert.Equal({"smoke", "smoke_m", "ALGN", "L"}, {EmitterChunk.Name, EmitterChunk.ShaderName, EmitterChunk.AngleMode, EmitterChunk.TextureAnimMode})
         Assert.Equal(0.25F, EmitterChunk.Angle)
         Assert.Equal({4UI, 15UI}, {EmitterChunk.NumTextureFrames, EmitterChunk.TextureFrameRate})
         Assert.Empty(EmitterChunk.Warnings)
-        Assert.Equal(Bytes, Save(File))
+        Assert.Equal(Bytes, SaveBytes(File))
     End Sub
 End Class

@@ -43,6 +43,19 @@ Module TestUtil
         Return FileBytes(ChunkBytes(&H12345678UI, {1, 2, 3}, ChunkBytes(&H12345679UI, {4})), ChunkBytes(Chunk.Types.BBox, New Byte(23) {}))
     End Function
 
+    Public Function LoadBytes(Bytes As Byte()) As File
+        Dim File As New File(Nothing)
+        File.Load(New IO.MemoryStream(Bytes))
+        Return File
+    End Function
+
+    Public Function SaveBytes(File As File) As Byte()
+        Using Stream As New IO.MemoryStream()
+            File.Save(Stream)
+            Return Stream.ToArray()
+        End Using
+    End Function
+
     Public Function WriteTempFile(Name As String, Bytes As Byte()) As String
         Dim Folder As String = IO.Path.Combine(IO.Path.GetTempPath(), "P3DEditorTests", Guid.NewGuid().ToString())
         IO.Directory.CreateDirectory(Folder)

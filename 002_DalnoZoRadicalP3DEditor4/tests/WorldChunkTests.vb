@@ -33,19 +33,6 @@ Public Class WorldChunkTests
         Return Text.Encoding.ASCII.GetBytes(Value).Concat(New Byte(3 - Value.Length Mod 4) {}).ToArray()
     End Function
 
-    Private Shared Function Load(Bytes As Byte()) As File
-        Dim File As New File(Nothing)
-        File.Load(New IO.MemoryStream(Bytes))
-        Return File
-    End Function
-
-    Private Shared Function Save(File As File) As Byte()
-        Using Stream As New IO.MemoryStream()
-            File.Save(Stream)
-            Return Stream.ToArray()
-        End Using
-    End Function
-
     <Fact>
     Public Sub WorldChunksRoundTrip()
         Dim Mesh As Byte() = ChunkBytes(Chunk.Types.StaticWorldMesh, Data("road_m1", 0UI, 1UI), ChunkBytes(Chunk.Types.Mesh, Data("road_m1", 0UI, 0UI)))
@@ -58,7 +45,7 @@ Public Class WorldChunkTests
         Dim Camera As Byte() = ChunkBytes(Chunk.Types.Camera, Data("cam1", 2UI, 1.2F, 4 / 3.0F, 0.1F, 1000.0F, New Vector3(1, 2, 3), New Vector3(0, 0, 1), New Vector3(0, 1, 0)))
         Dim Ground2 As Byte() = ChunkBytes(Chunk.Types.GroundCollision2, {}, ChunkBytes(Chunk.Types.GroundCollision3, Data(3UI)))
         Dim Bytes As Byte() = FileBytes(Mesh, Ground, Sectors, Cell, Camera, Ground2)
-        Dim Root As Chunk = Load(Bytes).RootChunk
+        Dim Root As Chunk = LoadBytes(Bytes).RootChunk
 
         Assert.All(Root.Children, Sub(Child) Assert.Empty(Child.Warnings))
         Dim WorldMesh = Assert.IsType(Of StaticWorldMeshChunk)(Root.Children(0))
@@ -79,7 +66,7 @@ Public Class WorldChunkTests
         Assert.Equal(New Vector3(0, 0, 1), Cam.Look)
         Assert.Equal(1000.0F, Cam.FarClip)
         Assert.Equal(3UI, Assert.IsType(Of GroundCollision3Chunk)(Assert.IsType(Of GroundCollision2Chunk)(Root.Children(5)).Children(0)).SurfaceType)
-        Assert.Equal(Bytes, Save(Root.File))
+        Assert.Equal(Bytes, SaveBytes(Root.File))
     End Sub
 
     <Fact>
@@ -94,7 +81,7 @@ Public Class WorldChunkTests
         Dim Ph As Byte() = ChunkBytes(Chunk.Types.Ph, {}, ChunkBytes(Chunk.Types.PhVolume, {}, PhSphere))
         Dim Wall As Byte() = ChunkBytes(Chunk.Types.WallCollisionContainer, {}, ChunkBytes(Chunk.Types.WallCollision, Data(New Vector3(0, 0, 0), New Vector3(10, 0, 0), New Vector3(0, 0, 1))))
         Dim Bytes As Byte() = FileBytes(CollisionObject, Ph, Wall)
-        Dim Root As Chunk = Load(Bytes).RootChunk
+        Dim Root As Chunk = LoadBytes(Bytes).RootChunk
 
         Dim Objects = Assert.IsType(Of CollisionObjectChunk)(Root.Children(0))
         Assert.Equal("carBV", Objects.Name)
@@ -111,7 +98,7 @@ Public Class WorldChunkTests
         Assert.Equal(New Vector3(5, 6, 7), Assert.IsType(Of CollisionVectorChunk)(PhSphereChunk.Children(0)).Vector)
         Dim WallChunk = Assert.IsType(Of WallCollisionChunk)(Root.Children(2).Children(0))
         Assert.Equal({New Vector3(10, 0, 0), New Vector3(0, 0, 1)}, {WallChunk.End, WallChunk.Normal})
-        Assert.Equal(Bytes, Save(Root.File))
+        Assert.Equal(Bytes, SaveBytes(Root.File))
     End Sub
 
     <Fact>
@@ -133,7 +120,7 @@ Public Class WorldChunkTests
             ChunkBytes(Chunk.Types.IntersectionLocatorNode, Data("i1", New Vector3(5, 0, 5), 8.0F, 1UI)),
             ChunkBytes(Chunk.Types.CubeShape, Data("shape1", 0UI, 2UI, 1UI, New Vector3(0, 0, 1), New Vector3(0, 1, 0), New Vector3(0, -1, 0))),
             ChunkBytes(Chunk.Types.RoadNode, Data("r1", 0UI, "i1", "i2", 4UI, New Byte() {50, 1, 0, 0}), Segment))
-        Dim Root As Chunk = Load(Bytes).RootChunk
+        Dim Root As Chunk = LoadBytes(Bytes).RootChunk
         Dim Locators As Locator2Chunk() = Root.GetChildrenOfType(Of Locator2Chunk)(Chunk.Types.Locator2)
 
         Assert.Equal(6, Locators.Length)
@@ -160,7 +147,7 @@ Public Class WorldChunkTests
         Dim Road = Assert.IsType(Of RoadNodeChunk)(Root.Children(9))
         Assert.Equal({"i1", "i2"}, {Road.StartIntersectionLocatorNode, Road.EndIntersectionLocatorNode})
         Assert.Equal("shape1", Assert.IsType(Of RoadNodeSegmentChunk)(Road.Children(0)).CubeShape)
-        Assert.Equal(Bytes, Save(Root.File))
+        Assert.Equal(Bytes, SaveBytes(Root.File))
     End Sub
 
     <Fact>
@@ -170,7 +157,7 @@ Public Class WorldChunkTests
         Locator.Add(File.RootChunk)
         Call New TriggerChunk(File, "t", 0, New Vector3(1, 1, 1), Matrix.Identity).Add(Locator)
         Dim Expected As Byte() = Data("start", 3UI, 1UI, 0.0F, New Vector3(1, 2, 3), 1UI)
-        Assert.Equal(Expected, Save(File).Skip(24).Take(Expected.Length))
+        Assert.Equal(Expected, SaveBytes(File).Skip(24).Take(Expected.Length))
 
         Dim Zone As New Locator2Chunk.Locator2Type5Data With {.DynaLoadData = "abcd"}
         Assert.Equal(DataString("abcd"), Zone.DynaLoadDataData)
@@ -180,9 +167,9 @@ Public Class WorldChunkTests
     <Fact>
     Public Sub LocatorDataOfTheWrongLengthKeepsItsBytes()
         Dim Bytes As Byte() = FileBytes(ChunkBytes(Chunk.Types.Locator2, Data("l", 2UI, 1UI, 0UI, New Vector3(0, 0, 0), 0UI)))
-        Dim File As File = Load(Bytes)
+        Dim File As File = LoadBytes(Bytes)
         Assert.IsType(Of ErrorChunk)(File.RootChunk.Children(0))
-        Assert.Equal(Bytes, Save(File))
+        Assert.Equal(Bytes, SaveBytes(File))
     End Sub
 
     <Fact>
