@@ -438,6 +438,12 @@ Partial Friend Class MainWindow
     ''' </summary>
     Private Function CreateNode(Chunk As Pure3D.Chunk) As TreeNode
         Dim Node As New TreeNode(GetChunkDisplayName(Chunk)) With {.Tag = Chunk}
+        ' A chunk its class could not read is shown in red, one read with warnings in orange.
+        If TypeOf Chunk Is ErrorChunk Then
+            Node.ForeColor = Color.Red
+        ElseIf Chunk.Warnings.Count > 0 Then
+            Node.ForeColor = Color.DarkOrange
+        End If
         If TypeOf Chunk.Tag Is ChunkTag Then
             DirectCast(Chunk.Tag, ChunkTag).Node = Node
         Else

@@ -78,6 +78,9 @@ Public Class MainWindowTests
                                                         Assert.Null(Window.OpenFile(MissingPath))
                                                     End Sub)
                           Assert.Empty(Window.LoadedFiles)
+                          Dim ShortBox As TreeNode = Window.OpenFile(WriteTempFile("short.p3d", FileBytes(ChunkBytes(&H12345678UI, {}, ChunkBytes(Chunk.Types.BBox, {1, 2, 3}))))).File.RootChunk.Children(0).Children(0).Tag.Node
+                          Assert.Equal(Drawing.Color.Red, ShortBox.ForeColor)
+                          Assert.True(ShortBox.Parent.IsExpanded)
                           Assert.DoesNotContain(MissingPath, Util.GetRecentFiles())
                           Window.Close()
                       End Sub)
