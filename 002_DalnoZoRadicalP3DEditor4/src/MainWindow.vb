@@ -98,33 +98,20 @@ Partial Friend Class MainWindow
     ''' The tools of the Tools menu.
     ''' </summary>
     Public ReadOnly Tools As New List(Of ITool) From {
-        New OffsetPositionsTool(),
-        New FlipWallCollisionTool(),
-        New UpdateWallCollisionNormalTool(),
-        New ExportAllGroundCollisionTool(), New ImportAllGroundCollisionTool(),
-        New FlipAllWallCollisionTool(), New UpdateAllWallCollisionNormalsTool(), New EditPositionTool(), New EditRotationTool(),
-        New ShowInExplorerTool(),
-        New TeleportToTool(),
-        New ExportModelTool(),
-        New ExportAllStaticWorldMeshModelsTool(),
-        New ExportAllRoadRageWorldModelsTool(),
-        New AddMissingRenderStatusChunksTool(),
-        New MakeWireframeTool(),
-        New UpdateBoundsTool(),
-        New ImportModelXMLTool(),
-        New ImportSkinTool(),
-        New ExportSkinTool(),
-        New ExportAllStaticWorldMeshModelXMLsTool(),
-        New ImportAllStaticWorldMeshModelXMLsTool(),
-        New ConvertToSkeletonTool(),
-        New ImportSkeletonModelXML(),
-        New ExportSkeletonModelXML(),
-        New ImportFrontendTool(), New ExportFrontendTool(), New ExportFrontendLanguageTool(), New ImportFrontendLanguageTool(),
+        New ExportModelTool(), New ExportAllStaticWorldMeshModelsTool(), New ExportAllRoadRageWorldModelsTool(),
+        New AddMissingRenderStatusChunksTool(), New MakeWireframeTool(), New UpdateBoundsTool(),
+        New ImportModelXMLTool(), New ImportSkinTool(), New ExportSkinTool(),
+        New ExportAllStaticWorldMeshModelXMLsTool(), New ImportAllStaticWorldMeshModelXMLsTool(),
+        New ConvertToSkeletonTool(), New ImportSkeletonModelXML(), New ExportSkeletonModelXML(),
         New RenameCharacterTool(), New RenamePickupTool(),
+        New EditPositionTool(), New EditRotationTool(), New OffsetPositionsTool(),
+        New ExportAllGroundCollisionTool(), New ImportAllGroundCollisionTool(),
+        New FlipAllWallCollisionTool(), New UpdateAllWallCollisionNormalsTool(), New FlipWallCollisionTool(), New UpdateWallCollisionNormalTool(),
+        New ExportAllWallCollisionTool(), New ImportAllWallCollisionTool(),
+        New ExportAllPedNodesTool(), New ImportAllPedNodesTool(), New ExportAllRoadsTool(), New ImportAllRoadsTool(),
+        New ImportFrontendTool(), New ExportFrontendTool(), New ExportFrontendLanguageTool(), New ImportFrontendLanguageTool(),
         New ExportP3DXMLTool(), New ImportP3DXMLTool(),
-        New ExportAllPedNodesTool(), New ImportAllPedNodesTool(),
-        New ExportAllRoadsTool(), New ImportAllRoadsTool(),
-        New ExportAllWallCollisionTool(), New ImportAllWallCollisionTool()}
+        New ShowInExplorerTool(), New TeleportToTool()}
     Public ReadOnly LoadedFiles As New List(Of LoadedFile)
     Public Pasting As Integer = 0
     Private UpdateCount As Integer = 0
