@@ -28,7 +28,7 @@ Partial Friend Class MainWindow
                 EditItem("Paste &Before", My.Resources.PasteHS, "Ctrl+Shift+V", HasChunk AndAlso CanPaste(Identifiers, Chunk.ParentChunk), Sub() Util.PasteBeforeChunk(Chunk)),
                 EditItem("&Paste Inside", My.Resources.PasteHS, "Ctrl+V", CanPaste(Identifiers, Chunk), Sub() Util.PasteInsideChunk(Chunk)),
                 EditItem("D&uplicate", Nothing, "Ctrl+D", Util.CanCopyChunk(Chunk), Sub() Util.DuplicateChunk(Chunk)),
-                EditItem("&Delete", My.Resources.DeleteHS, "Delete", Util.CanDeleteChunk(Chunk), Sub() DeleteChunk(Chunk)),
+                EditItem("&Delete", My.Resources.DeleteHS, "Delete", Util.CanDeleteChunk(Chunk), Sub() Util.DeleteChunk(Chunk)),
                 EditItem("&Rename", My.Resources.RenameFolderHS, "F2", TypeOf Chunk Is NamedChunk AndAlso Not Chunk.IsRoot, Sub() BeginRename(Chunk)),
                 New ToolStripSeparator(),
                 EditItem("&New Chunk...", My.Resources.NewDocumentHS, Nothing, HasChunk, Sub() NewChunk(Chunk)),
@@ -63,16 +63,12 @@ Partial Friend Class MainWindow
     ''' The edit commands' keys, as their menu items show them.
     ''' </summary>
     Private Sub TreeView1_KeyDown(sender As Object, e As KeyEventArgs) Handles TreeView1.KeyDown
+        If Not (e.Control OrElse e.KeyCode = Keys.Delete OrElse e.KeyCode = Keys.F2) Then Return
         Dim Shortcut As String = If(e.Control, "Ctrl+", "") & If(e.Shift, "Shift+", "") & e.KeyCode.ToString()
         Dim Item As ToolStripItem = CreateEditItems(GetSelectedChunk()).FirstOrDefault(Function(EditItem) TypeOf EditItem Is ToolStripMenuItem AndAlso DirectCast(EditItem, ToolStripMenuItem).ShortcutKeyDisplayString = Shortcut)
         If Item Is Nothing Then Return
         e.Handled = True
         If Item.Enabled Then DirectCast(Item.Tag, Action)()
-    End Sub
-
-    Public Sub DeleteChunk(Chunk As Pure3D.Chunk)
-        Util.CloseFindReferencesWindows(Chunk)
-        Util.DeleteChunk(Chunk)
     End Sub
 
     ''' <summary>

@@ -74,6 +74,7 @@ Partial Friend Class MainWindow
     ''' </summary>
     Private Shared Sub OnFileUnloaded(LoadedFile As LoadedFile)
         Util.CloseChunkEditorWindows(LoadedFile.File.RootChunk)
+        Util.CloseFindReferencesWindows(LoadedFile.File.RootChunk)
         For Each Window As ChunkEditorWindow In Util.GetChunkEditorWindows(Nothing)
             Window.UnloadFiles({LoadedFile})
         Next

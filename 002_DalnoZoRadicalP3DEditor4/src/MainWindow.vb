@@ -114,6 +114,9 @@ Partial Friend Class MainWindow
         New ShowInExplorerTool(), New TeleportToTool()}
     Public ReadOnly LoadedFiles As New List(Of LoadedFile)
     Public Pasting As Integer = 0
+    ' The View options, kept here from the settings since the tree asks for them at every node.
+    Private Shared ShowAllChunks As Boolean = True
+    Private Shared LegacyNames As Boolean = False
     Private UpdateCount As Integer = 0
 
     ''' <summary>
@@ -139,8 +142,10 @@ Partial Friend Class MainWindow
 
     Public Sub Initialise(CommandLine As List(Of String))
         Text = My.Application.Info.Title
-        ShowAllChunksToolStripMenuItem.Checked = My.Application.P3DEditorSettings.GetBoolean(Nothing, "Show All Chunks", True)
-        LegacyNamesToolStripMenuItem.Checked = ShouldUseLegacyNames()
+        ShowAllChunks = My.Application.P3DEditorSettings.GetBoolean(Nothing, "Show All Chunks", True)
+        LegacyNames = My.Application.P3DEditorSettings.GetBoolean(Nothing, "Legacy Names", False)
+        ShowAllChunksToolStripMenuItem.Checked = ShowAllChunks
+        LegacyNamesToolStripMenuItem.Checked = LegacyNames
         OnGamePathChanged()
         For Each Argument As String In CommandLine
             OpenFile(Argument)
@@ -152,7 +157,7 @@ Partial Friend Class MainWindow
     End Sub
 
     Public Shared Function ShouldUseLegacyNames() As Boolean
-        Return My.Application.P3DEditorSettings.GetBoolean(Nothing, "Legacy Names", False)
+        Return LegacyNames
     End Function
 
     ''' <summary>
@@ -184,7 +189,7 @@ Partial Friend Class MainWindow
     ''' otherwise only where Util.IsSimpleChunk allows it.
     ''' </summary>
     Public Shared Function IsChunkVisible(Type As Pure3D.Chunk.Types, ParentChunk As Pure3D.Chunk) As Boolean
-        Return My.Application.P3DEditorSettings.GetBoolean(Nothing, "Show All Chunks", True) OrElse Util.IsSimpleChunk(Type, ParentChunk)
+        Return ShowAllChunks OrElse Util.IsSimpleChunk(Type, ParentChunk)
     End Function
 
     Public Shared Function IsChunkVisible(Chunk As Pure3D.Chunk) As Boolean
@@ -357,7 +362,8 @@ Partial Friend Class MainWindow
 #Region "View, Settings and Tools"
 
     Private Sub ShowAllChunksToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles ShowAllChunksToolStripMenuItem.Click
-        My.Application.P3DEditorSettings.Set(Nothing, "Show All Chunks", ShowAllChunksToolStripMenuItem.Checked)
+        ShowAllChunks = ShowAllChunksToolStripMenuItem.Checked
+        My.Application.P3DEditorSettings.Set(Nothing, "Show All Chunks", ShowAllChunks)
         For Each LoadedFile As LoadedFile In LoadedFiles
             Dim OldNode As TreeNode = DirectCast(LoadedFile.File.RootChunk.Tag, ChunkTag).Node
             Dim Node As TreeNode = CreateNode(LoadedFile.File.RootChunk)
@@ -368,7 +374,8 @@ Partial Friend Class MainWindow
     End Sub
 
     Private Sub LegacyNamesToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles LegacyNamesToolStripMenuItem.Click
-        My.Application.P3DEditorSettings.Set(Nothing, "Legacy Names", LegacyNamesToolStripMenuItem.Checked)
+        LegacyNames = LegacyNamesToolStripMenuItem.Checked
+        My.Application.P3DEditorSettings.Set(Nothing, "Legacy Names", LegacyNames)
     End Sub
 
     Private Sub BrowseForGameToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles BrowseForGameToolStripMenuItem.Click
@@ -478,6 +485,7 @@ Partial Friend Class MainWindow
 
     Public Sub OnChunkRemoved(Chunk As Pure3D.Chunk, ParentChunk As Pure3D.Chunk, Index As Integer, Reason As ChangeReasons) Implements IChunkListener.OnChunkRemoved
         ForwardChunkEvent(Sub(Listener) Listener.OnChunkRemoved(Chunk, ParentChunk, Index, Reason))
+        If Reason = ChangeReasons.Delete Then Util.CloseFindReferencesWindows(Chunk)
         OnImageChanged(ParentChunk)
         Dim Node As TreeNode = GetNode(Chunk)
         If Node IsNot Nothing Then Node.Remove()

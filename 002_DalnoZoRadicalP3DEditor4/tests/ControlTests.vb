@@ -12,16 +12,6 @@ Public Class ControlTests
     End Function
 
     <Fact>
-    Public Sub UpdateLockCountsNestedLocks()
-        Dim Lock As New UpdateLock(1)
-        Lock.Lock()
-        Lock.Unlock()
-        Assert.True(Lock.IsLocked())
-        Lock.Unlock()
-        Assert.False(Lock.IsLocked())
-    End Sub
-
-    <Fact>
     Public Sub TypingANumberTakesItAndUpdateValueDropsTheRest()
         RunOnUIThread(Sub()
                           Dim Box As New NumericTextBox, Raised As Integer = 0

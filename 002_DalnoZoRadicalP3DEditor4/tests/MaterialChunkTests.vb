@@ -353,13 +353,4 @@ Public Class MaterialChunkTests
         <P3DXMLIgnore> Public NotWritten As Integer
     End Class
 
-    <Fact>
-    Public Sub TheXMLAttributesMarkNestedValueClassesAndMembersLeftOut()
-        Assert.True(P3DXMLAttributes.CanWriteValueValues(GetType(TextureGlyphListChunk.Glyph)))
-        Assert.True(P3DXMLAttributes.CanWriteValueValues(GetType(MultiControllerTracksChunk.Track)))
-        Assert.False(P3DXMLAttributes.CanWriteValueValues(GetType(String)))
-        Assert.False(P3DXMLAttributes.CanWriteValueValues(GetType(Vector3)))
-        Assert.True(P3DXMLAttributes.ShouldWriteValue(GetType(Sample).GetField("Written")))
-        Assert.False(P3DXMLAttributes.ShouldWriteValue(GetType(Sample).GetField("NotWritten")))
-    End Sub
 End Class

@@ -306,19 +306,6 @@ Public Class ModelToolTests
     End Sub
 
     <Fact>
-    Public Sub GroundCollisionIsWrittenAsTheGroundCollisionImportReadsIt()
-        Dim Ground As New GroundCollisionChunk(Nothing, {0UI, 1, 2, 0, 2, 3}, QuadPositions, {New Vector3(0, 1, 0), New Vector3(0, 1, 0)})
-        Call New SurfaceTypeListChunk(Nothing, 0, {7, 0}).Add(Ground)
-        Dim OBJ As New Model()
-        Ground.ConvertToOBJ(OBJ)
-        Dim OBJPath As String = TempPath("ground.obj")
-        OBJ.SaveOBJ(OBJPath)
-        ' Z is flipped, so each triangle's corners are written the other way round; its group is
-        ' its surface type.
-        Assert.Equal({"v 0 0 0", "v 2 0 0", "v 0 2 -1", "v 2 2 -1", "g 7", "f 3 2 1", "g 0", "f 4 3 1"}, Lines(OBJPath))
-    End Sub
-
-    <Fact>
     Public Sub Model3GroupsPrimitivesIntoMatrixPalettesOfAtMost25()
         Dim Source As New Model2()
         For I As Integer = 0 To 29

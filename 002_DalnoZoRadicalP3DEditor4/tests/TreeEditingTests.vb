@@ -57,7 +57,7 @@ Public Class TreeEditingTests
                           Assert.Equal({"Shader: shader", "Texture: tex", "Mesh: mesh", "Mesh: mesh"}, Names(Root))
                           Assert.True(Util.CutChunk(Root.Children(3), True))
                           Assert.True(Util.PasteBeforeChunk(Root.Children(0)))
-                          Window.DeleteChunk(Root.Children(3))
+                          Util.DeleteChunk(Root.Children(3))
                           Window.RenameChunk(Root.Children(2), "brick")
                           Dim Nodes As TreeNodeCollection = Window.TreeView1.Nodes(0).Nodes
                           Assert.Equal({"Mesh: mesh", "Shader: shader", "Texture: brick"}, Nodes.Cast(Of TreeNode)().Select(Function(Node) Node.Text))
@@ -79,7 +79,7 @@ Public Class TreeEditingTests
                           References.ListBox1.SelectedIndex = 0
                           References.ListBox1.GetType().GetMethod("OnDoubleClick", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(References.ListBox1, {EventArgs.Empty})
                           Assert.Same(Root.Children(0).Children(0), Window.GetSelectedChunk())
-                          Window.DeleteChunk(Root.Children(1))
+                          Util.DeleteChunk(Root.Children(1))
                           Assert.True(References.IsDisposed)
                           Window.Close()
                       End Sub)
@@ -98,13 +98,14 @@ Public Class TreeEditingTests
                           Dim Paste As ToolStripItem = Window.EditToolStripMenuItem.DropDownItems.Cast(Of ToolStripItem)().First(Function(Item) Item.Text = "&Paste Inside")
                           Assert.False(Paste.Enabled)
                           Util.CopyChunk(Root.Children(1), True)
-                          Editor.Application.P3DEditorSettings.Set(Nothing, "Show All Chunks", False)
+                          Window.ShowAllChunksToolStripMenuItem.PerformClick()
                           Try
+                              Window.TreeView1.SelectedNode = Window.TreeView1.Nodes(0).Nodes(2)
                               Window.EditToolStripMenuItem.ShowDropDown()
                               Paste = Window.EditToolStripMenuItem.DropDownItems.Cast(Of ToolStripItem)().First(Function(Item) Item.Text = "&Paste Inside")
                               Assert.False(Paste.Enabled)
                           Finally
-                              Editor.Application.P3DEditorSettings.Set(Nothing, "Show All Chunks", True)
+                              Window.ShowAllChunksToolStripMenuItem.PerformClick()
                           End Try
                           Window.Close()
                       End Sub)

@@ -204,7 +204,7 @@ Public Class ViewerTests
                           Assert.NotSame(Built, Viewer.GetPrimitiveGroup(Group, False))
                           Assert.NotNull(Viewer.GetPrimitiveGroup(Group, False))
 
-                          Window.DeleteChunk(World)
+                          Util.DeleteChunk(World)
                           Assert.Null(Viewer.GetPrimitiveGroup(Group, False))
                           Viewer.FindForm().Close()
                           Window.Close()

@@ -199,18 +199,25 @@ Namespace DalnoZo.Radical.Pure3D
             Return HeaderSize + GetData().Length + If(ChildData Is Nothing, 0, ChildData.Length) + _Children.Sum(Function(Child) Child.GetSize())
         End Function
 
+        ''' <summary>
+        ''' Writes the chunk; its children are written first to memory, so that each chunk's data is
+        ''' made once.
+        ''' </summary>
         Public Sub Write(Stream As Stream)
             Dim Data As Byte() = GetData()
-            Dim Writer As New BinaryWriter(Stream)
-            Writer.Write(CUInt(Type))
-            Writer.Write(CUInt(HeaderSize + Data.Length))
-            Writer.Write(CUInt(GetSize()))
-            Writer.Write(Data)
-            If ChildData IsNot Nothing Then Writer.Write(ChildData)
-            Writer.Flush()
-            For Each Child As Chunk In _Children
-                Child.Write(Stream)
-            Next
+            Using ChildStream As New MemoryStream()
+                If ChildData IsNot Nothing Then ChildStream.Write(ChildData, 0, ChildData.Length)
+                For Each Child As Chunk In _Children
+                    Child.Write(ChildStream)
+                Next
+                Dim Writer As New BinaryWriter(Stream)
+                Writer.Write(CUInt(Type))
+                Writer.Write(CUInt(HeaderSize + Data.Length))
+                Writer.Write(CUInt(HeaderSize + Data.Length + ChildStream.Length))
+                Writer.Write(Data)
+                ChildStream.WriteTo(Stream)
+                Writer.Flush()
+            End Using
         End Sub
 
         ''' <summary>

@@ -153,7 +153,7 @@ Namespace DalnoZo.Radical.Pure3D
     Public MustInherit Class ShaderParamChunk
         Inherits Chunk
 
-        Public Param As String = ""
+        <FourCC> Public Param As String = ""
 
         Public Sub New(File As File, Type As Types)
             MyBase.New(File, Type)

@@ -460,7 +460,7 @@ Namespace DalnoZo.Radical.Pure3D
         Inherits Chunk
 
         Public Version As UInteger
-        Public Param As String = ""
+        <FourCC> Public Param As String = ""
         Public Frames As UShort() = {}
         Public Values As String() = {}
 
@@ -497,7 +497,7 @@ Namespace DalnoZo.Radical.Pure3D
         Inherits Chunk
 
         Public Version As UInteger
-        Public Param As String = ""
+        <FourCC> Public Param As String = ""
         Public Frames As UShort() = {}
         Public Values As Vector3() = {}
 

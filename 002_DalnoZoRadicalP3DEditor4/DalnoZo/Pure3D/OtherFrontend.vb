@@ -294,8 +294,8 @@ Namespace DalnoZo.Radical.Pure3D
         End Enum
 
         Public Language As Languages = Languages.English
-        Public Modulo As UInteger
-        Public Hashes As UInteger() = {}
+        <Hex> Public Modulo As UInteger
+        <Hex> Public Hashes As UInteger() = {}
         Public Offsets As UInteger() = {}
         Public Buffer As Byte() = {}
 
