@@ -49,17 +49,11 @@ Public Class CollisionToolTests
     ''' point to a new one), or cancelling it when Cancel is set.
     ''' </summary>
     Private Shared Sub OffsetPositions(Window As MainWindow, Chunk As Chunk, Offset As Vector3, Optional Cancel As Boolean = False)
-        Using Timer As New Windows.Forms.Timer With {.Interval = 50}
-            AddHandler Timer.Tick, Sub()
-                                       For Each Offsets As OffsetWindow In Application.OpenForms.OfType(Of OffsetWindow)().ToArray()
+        AnswerWindows(Of OffsetWindow)(Sub(Offsets)
                                            Offsets.VectorEditor1.Value = New Vector4(1, 1, 1, 0)
                                            Offsets.VectorEditor2.Value = New Vector4(1 + Offset.X, 1 + Offset.Y, 1 + Offset.Z, 0)
                                            If Cancel Then Offsets.Button2.PerformClick() Else Offsets.Button1.PerformClick()
-                                       Next
-                                   End Sub
-            Timer.Start()
-            RunTool(Window, Chunk, "Offset Positions...")
-        End Using
+                                       End Sub, Sub() RunTool(Window, Chunk, "Offset Positions..."))
     End Sub
 
     <Fact>
@@ -108,16 +102,10 @@ Public Class CollisionToolTests
     ''' shows, or cancelling it when Cancel is set.
     ''' </summary>
     Private Shared Sub EditVector(Window As MainWindow, Chunk As Chunk, Name As String, Value As Vector3, Optional Cancel As Boolean = False)
-        Using Timer As New Windows.Forms.Timer With {.Interval = 50}
-            AddHandler Timer.Tick, Sub()
-                                       For Each Edit As EditValueWindow In Application.OpenForms.OfType(Of EditValueWindow)().ToArray()
-                                           Edit.VectorEditor1.Value = New Vector4(Value, 0)
-                                           If Cancel Then Edit.Button2.PerformClick() Else Edit.Button1.PerformClick()
-                                       Next
-                                   End Sub
-            Timer.Start()
-            RunTool(Window, Chunk, Name)
-        End Using
+        AnswerWindows(Of EditValueWindow)(Sub(Edit)
+                                              Edit.VectorEditor1.Value = New Vector4(Value, 0)
+                                              If Cancel Then Edit.Button2.PerformClick() Else Edit.Button1.PerformClick()
+                                          End Sub, Sub() RunTool(Window, Chunk, Name))
     End Sub
 
     <Fact>

@@ -7,10 +7,6 @@ Imports SlimDX
 ''' the colour picker and the image panel.
 ''' </summary>
 Public Class ControlTests
-    Private Shared Function Boxes(Control As Control) As NumericTextBox()
-        Return Control.Controls.OfType(Of NumericTextBox)().ToArray()
-    End Function
-
     <Fact>
     Public Sub TypingANumberTakesItAndUpdateValueDropsTheRest()
         RunOnUIThread(Sub()

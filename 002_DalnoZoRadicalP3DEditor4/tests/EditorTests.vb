@@ -62,32 +62,10 @@ Public Class EditorTests
     End Function
 
     ''' <summary>
-    ''' The number boxes of a vector or matrix editor, row by row.
-    ''' </summary>
-    Private Shared Function Boxes(Editor As Control) As NumericTextBox()
-        Return Editor.Controls.OfType(Of NumericTextBox)().ToArray()
-    End Function
-
-    ''' <summary>
     ''' Raises a protected event method (OnKeyDown and the like) on a control, as its input would.
     ''' </summary>
     Private Shared Sub Raise(Control As Control, Method As String, e As EventArgs)
         Control.GetType().GetMethod(Method, BindingFlags.Instance Or BindingFlags.NonPublic, Nothing, {e.GetType()}, Nothing).Invoke(Control, {e})
-    End Sub
-
-    ''' <summary>
-    ''' Runs Action while Answer is given each EditValueWindow that it opens.
-    ''' </summary>
-    Private Shared Sub AnswerEditValue(Answer As Action(Of EditValueWindow), Action As Action)
-        Using Timer As New Timer With {.Interval = 50}
-            AddHandler Timer.Tick, Sub()
-                                       For Each Dialog As EditValueWindow In Application.OpenForms.OfType(Of EditValueWindow)().ToArray()
-                                           If Dialog.Visible Then Answer(Dialog)
-                                       Next
-                                   End Sub
-            Timer.Start()
-            Action()
-        End Using
     End Sub
 
     <Fact>
@@ -133,10 +111,10 @@ Public Class EditorTests
                           Dim Editor As ValueChunkEditor = CurrentEditor(Of ValueChunkEditor)(EditChunk(Window, Root.Children(0)))
                           Assert.Equal({"Low = 1, 2, 3", "High = 4, 5, 6"}, Editor.ListBox1.Items.Cast(Of String)())
                           Editor.ListBox1.SelectedIndex = 1
-                          AnswerEditValue(Sub(Dialog)
-                                              Dialog.VectorEditor1.Value = New Vector4(7, 8, 9, 0)
-                                              Dialog.Button1.PerformClick()
-                                          End Sub, Sub() Raise(Editor.ListBox1, "OnKeyDown", New KeyEventArgs(Keys.Enter)))
+                          AnswerWindows(Of EditValueWindow)(Sub(Dialog)
+                                                                Dialog.VectorEditor1.Value = New Vector4(7, 8, 9, 0)
+                                                                Dialog.Button1.PerformClick()
+                                                            End Sub, Sub() Raise(Editor.ListBox1, "OnKeyDown", New KeyEventArgs(Keys.Enter)))
                           Assert.Equal("High = 7, 8, 9", Editor.ListBox1.Items(1))
                           Window.Save2()
 
@@ -315,10 +293,10 @@ Public Class EditorTests
                           Dim List As ListView = Editor.ExplorerThemedListView1
                           Assert.Equal({"Hello", "Goodbye"}, List.Items.Cast(Of ListViewItem)().Select(Function(Item) Item.SubItems(1).Text))
                           List.Items(1).Selected = True
-                          AnswerEditValue(Sub(Dialog)
-                                              Dialog.TextBox1.Text = "See you"
-                                              Dialog.Button1.PerformClick()
-                                          End Sub, Sub() Raise(List, "OnDoubleClick", EventArgs.Empty))
+                          AnswerWindows(Of EditValueWindow)(Sub(Dialog)
+                                                                Dialog.TextBox1.Text = "See you"
+                                                                Dialog.Button1.PerformClick()
+                                                            End Sub, Sub() Raise(List, "OnDoubleClick", EventArgs.Empty))
                           Assert.Equal("See you", List.Items(1).SubItems(1).Text)
                           Editor.ComboBox1.SelectedIndex = 2
                           Window.Save2()

@@ -21,45 +21,23 @@ Public Class FrontendToolTests
         Return File.RootChunk
     End Function
 
-    Private Shared Function Bytes(Chunk As Chunk) As Byte()
-        Using Stream As New IO.MemoryStream()
-            Chunk.Write(Stream)
-            Return Stream.ToArray()
-        End Using
-    End Function
-
     ''' <summary>
-    ''' Selects the chunk, opens the Tools menu and clicks the item, answering the first window
-    ''' of type T that the tool shows with Answer.
+    ''' Runs the tool named ItemText on the chunk, typing NewName into the first rename window it
+    ''' shows, or cancelling that window when NewName is Nothing.
     ''' </summary>
-    Private Shared Sub ClickTool(Of T As Form)(Window As MainWindow, Chunk As Chunk, ItemText As String, Answer As Action(Of T))
-        Window.TreeView1.SelectedNode = DirectCast(Chunk.Tag, MainWindow.ChunkTag).Node
-        Window.ToolsToolStripMenuItem.ShowDropDown()
-        Dim Item As ToolStripItem = Window.ToolsToolStripMenuItem.DropDownItems.Cast(Of ToolStripItem)().Single(Function(I) I.Text = ItemText)
-        Window.ToolsToolStripMenuItem.HideDropDown()
+    Private Shared Sub Rename(Window As MainWindow, Chunk As Chunk, ItemText As String, NewName As String)
         Dim Answered As Boolean = False
-        Using Timer As New Windows.Forms.Timer With {.Interval = 50}
-            AddHandler Timer.Tick, Sub()
-                                       Dim Shown As T = Application.OpenForms.OfType(Of T)().FirstOrDefault(Function(F) Not TypeOf F Is MainWindow AndAlso Not TypeOf F Is TaskMessage)
-                                       If Answered OrElse Shown Is Nothing Then Return
-                                       Answered = True
-                                       Answer(Shown)
-                                   End Sub
-            Timer.Start()
-            Assert.Empty(AnswerMessages(AddressOf Item.PerformClick))
-        End Using
+        AnswerWindows(Of RenameCarWindow)(Sub(RenameWindow)
+                                              If Answered Then Return
+                                              Answered = True
+                                              RenameWindow.TextBox1.Text = If(NewName, "ignored")
+                                              If NewName Is Nothing Then RenameWindow.CancelButton2.PerformClick() Else RenameWindow.OKButton.PerformClick()
+                                          End Sub, Sub() Assert.Empty(RunTool(Window, Chunk, ItemText)))
         Assert.True(Answered)
     End Sub
 
     Private Shared Sub ClickFileTool(Window As MainWindow, Chunk As Chunk, ItemText As String, FileName As String)
         Assert.Empty(RunTool(Window, Chunk, ItemText, FileName))
-    End Sub
-
-    Private Shared Sub Rename(Window As MainWindow, Chunk As Chunk, ItemText As String, NewName As String)
-        ClickTool(Of RenameCarWindow)(Window, Chunk, ItemText, Sub(RenameWindow)
-                                                                  RenameWindow.TextBox1.Text = If(NewName, "ignored")
-                                                                  If NewName Is Nothing Then RenameWindow.CancelButton2.PerformClick() Else RenameWindow.OKButton.PerformClick()
-                                                              End Sub)
     End Sub
 
     <Fact>

@@ -44,34 +44,13 @@ Public Class GameLinkTests
         Return Window
     End Function
 
-    Private Shared Function ToolItems(Window As MainWindow) As ToolStripItem()
-        Window.ToolsToolStripMenuItem.ShowDropDown()
-        Window.ToolsToolStripMenuItem.HideDropDown()
-        Return Window.ToolsToolStripMenuItem.DropDownItems.Cast(Of ToolStripItem)().ToArray()
-    End Function
-
-    Private Shared Function TeleportItem(Window As MainWindow) As ToolStripItem
-        Return ToolItems(Window).SingleOrDefault(Function(Item) Item.Text = "Teleport To In Game")
-    End Function
-
     <Fact>
     Public Sub BrowseForGameSavesThePathForTheNextStart()
         RunOnUIThread(Sub()
                           Dim Window As MainWindow = StartMainWindow()
                           Editor.Application.SharedSettings.Set(Nothing, "Game EXE Path", "")
                           Editor.Application.GameEXEPath = Nothing
-                          Using Timer As New Timer With {.Interval = 100}
-                              AddHandler Timer.Tick, Sub()
-                                                         Dim Dialog As Form = Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(Form) Form.Text = "Browse For Game")
-                                                         If Dialog Is Nothing Then Return
-                                                         Timer.Stop()
-                                                         Dim Controls As Control() = AllControls(Dialog).ToArray()
-                                                         Controls.OfType(Of ComboBox)().First(Function(Box) Box.DropDownStyle = ComboBoxStyle.DropDown).Text = GameEXEPath
-                                                         Controls.OfType(Of Button)().First(Function(Button) Button.Text = "Open").PerformClick()
-                                                     End Sub
-                              Timer.Start()
-                              Window.BrowseForGameToolStripMenuItem.PerformClick()
-                          End Using
+                          AnswerFileDialogs(GameEXEPath, Sub() Window.BrowseForGameToolStripMenuItem.PerformClick())
                           Assert.Equal(GameEXEPath, Window.BrowseForGameToolStripMenuItem.ToolTipText)
                           Editor.Application.GameEXEPath = Nothing
                           Editor.Application.InitialiseSettings()
@@ -81,15 +60,6 @@ Public Class GameLinkTests
                       End Sub)
     End Sub
 
-    Private Shared Iterator Function AllControls(Parent As Control) As IEnumerable(Of Control)
-        For Each Child As Control In Parent.Controls
-            Yield Child
-            For Each Descendant As Control In AllControls(Child)
-                Yield Descendant
-            Next
-        Next
-    End Function
-
     <Fact>
     Public Sub TeleportMovesThePlayerOnFootAndTheCarWhenInOne()
         For Each InCar As Boolean In {False, True}
@@ -97,7 +67,7 @@ Public Class GameLinkTests
             Try
                 RunOnUIThread(Sub()
                                   Dim Window As MainWindow = StartWithLocator()
-                                  Assert.Empty(AnswerMessages(Sub() TeleportItem(Window).PerformClick()))
+                                  Assert.Empty(RunTool(Window, Window.GetSelectedChunk(), "Teleport To In Game"))
                                   Window.Close()
                               End Sub)
                 Dim State As Dictionary(Of String, String) = ReadGameState(Game)
@@ -126,7 +96,7 @@ Public Class GameLinkTests
         Dim Messages As List(Of String) = Nothing
         RunOnUIThread(Sub()
                           Dim Window As MainWindow = StartWithLocator()
-                          Assert.Null(TeleportItem(Window))
+                          Assert.DoesNotContain("Teleport To In Game", MenuTexts(Window, Window.GetSelectedChunk()))
                           Dim Position As Vector3, Rotation As Single
                           Assert.Equal("Could not find a running instance of The Simpsons: Hit & Run.", Assert.ThrowsAny(Of Exception)(Sub() Util.GetLocationFromGame(Position, Rotation)).Message)
                           Window.Close()
@@ -136,11 +106,10 @@ Public Class GameLinkTests
             Try
                 RunOnUIThread(Sub()
                                   Dim Window As MainWindow = StartWithLocator()
-                                  Dim Item As ToolStripItem = TeleportItem(Window)
                                   If Line.StartsWith("Hacks") Then
-                                      Assert.Null(Item)
+                                      Assert.DoesNotContain("Teleport To In Game", MenuTexts(Window, Window.GetSelectedChunk()))
                                   Else
-                                      Messages = AnswerMessages(Sub() Item.PerformClick())
+                                      Messages = RunTool(Window, Window.GetSelectedChunk(), "Teleport To In Game")
                                   End If
                                   Window.Close()
                               End Sub)
@@ -159,10 +128,9 @@ Public Class GameLinkTests
         Environment.SetEnvironmentVariable("PATH", StandInFolder & IO.Path.PathSeparator & Environment.GetEnvironmentVariable("PATH"))
         RunOnUIThread(Sub()
                           Dim Window As MainWindow = StartMainWindow()
-                          Window.NewFile()
-                          Assert.DoesNotContain(ToolItems(Window), Function(Item) Item.Text.StartsWith("Show In "))
-                          Window.OpenFile(FilePath)
-                          ToolItems(Window).Single(Function(Item) Item.Text.StartsWith("Show In ")).PerformClick()
+                          Assert.DoesNotContain(MenuTexts(Window, Window.NewFile().File.RootChunk), Function(Text) Text.StartsWith("Show In "))
+                          Dim Root As Chunk = Window.OpenFile(FilePath).File.RootChunk
+                          RunTool(Window, Root, MenuTexts(Window, Root).Single(Function(Text) Text.StartsWith("Show In ")))
                           Window.Close()
                       End Sub)
         Dim Expected As String = IO.Path.GetDirectoryName(FilePath) & vbTab & FilePath

@@ -5,13 +5,6 @@ Public Class P3DXMLTests
         AddTypes()
     End Sub
 
-    Private Shared Function Bytes(Chunk As Chunk) As Byte()
-        Using Stream As New IO.MemoryStream()
-            Chunk.Write(Stream)
-            Return Stream.ToArray()
-        End Using
-    End Function
-
     ''' <summary>
     ''' Clicks the tool (or its sub item) on the file's root chunk, answering its file dialog with
     ''' Path; returns the messages it showed.

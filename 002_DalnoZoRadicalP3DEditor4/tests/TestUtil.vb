@@ -56,6 +56,16 @@ Module TestUtil
         End Using
     End Function
 
+    ''' <summary>
+    ''' A chunk's bytes as it writes them.
+    ''' </summary>
+    Public Function Bytes(Chunk As Chunk) As Byte()
+        Using Stream As New IO.MemoryStream()
+            Chunk.Write(Stream)
+            Return Stream.ToArray()
+        End Using
+    End Function
+
     Public Function WriteTempFile(Name As String, Bytes As Byte()) As String
         Dim Folder As String = IO.Path.Combine(IO.Path.GetTempPath(), "P3DEditorTests", Guid.NewGuid().ToString())
         IO.Directory.CreateDirectory(Folder)
@@ -65,21 +75,30 @@ Module TestUtil
     End Function
 
     ''' <summary>
-    ''' Runs Action while answering each message dialog it shows with its first button; returns
-    ''' the messages shown.
+    ''' Runs Action while a timer gives Answer each visible window of type T that is open.
     ''' </summary>
-    Public Function AnswerMessages(Action As Action) As List(Of String)
-        Dim Messages As New List(Of String)
+    Public Sub AnswerWindows(Of T As Form)(Answer As Action(Of T), Action As Action)
         Using Timer As New Windows.Forms.Timer With {.Interval = 50}
             AddHandler Timer.Tick, Sub()
-                                       For Each Message As TaskMessage In Application.OpenForms.OfType(Of TaskMessage)().ToArray()
-                                           Messages.Add(Message.Message)
-                                           Message.Buttons(0).PerformClick()
+                                       For Each Shown As T In Application.OpenForms.OfType(Of T)().Where(Function(Form) Form.Visible).ToArray()
+                                           Answer(Shown)
                                        Next
                                    End Sub
             Timer.Start()
             Action()
         End Using
+    End Sub
+
+    ''' <summary>
+    ''' Runs Action while answering each message dialog it shows with its first button; returns
+    ''' the messages shown.
+    ''' </summary>
+    Public Function AnswerMessages(Action As Action) As List(Of String)
+        Dim Messages As New List(Of String)
+        AnswerWindows(Of TaskMessage)(Sub(Message)
+                                          Messages.Add(Message.Message)
+                                          Message.Buttons(0).PerformClick()
+                                      End Sub, Action)
         Return Messages
     End Function
 
@@ -96,6 +115,13 @@ Module TestUtil
     End Function
     Public Function AllControls(Control As Control) As IEnumerable(Of Control)
         Return Control.Controls.Cast(Of Control)().SelectMany(Function(Child) {Child}.Concat(AllControls(Child)))
+    End Function
+
+    ''' <summary>
+    ''' The number boxes of a vector or matrix editor, row by row.
+    ''' </summary>
+    Public Function Boxes(Editor As Control) As NumericTextBox()
+        Return Editor.Controls.OfType(Of NumericTextBox)().ToArray()
     End Function
 
     Public Function MenuTexts(Window As MainWindow, Chunk As Chunk) As String()
@@ -122,18 +148,11 @@ Module TestUtil
     ''' its own) and answering each message with its first button; returns the messages.
     ''' </summary>
     Public Function AnswerFileDialogs(DialogPath As String, Action As Action) As List(Of String)
-        Return AnswerMessages(Sub()
-                                  Using Timer As New Windows.Forms.Timer With {.Interval = 50}
-                                      AddHandler Timer.Tick, Sub()
-                                                                 For Each Dialog As Form In Application.OpenForms.Cast(Of Form)().Where(Function(Form) Form.GetType().Name = "DialogForm").ToArray()
-                                                                     AllControls(Dialog).OfType(Of ComboBox)().Single(Function(Box) Box.GetType() Is GetType(ComboBox) AndAlso Box.DropDownStyle = ComboBoxStyle.DropDown).Text = DialogPath
-                                                                     Dialog.AcceptButton.PerformClick()
-                                                                 Next
-                                                             End Sub
-                                      Timer.Start()
-                                      Action()
-                                  End Using
-                              End Sub)
+        Return AnswerMessages(Sub() AnswerWindows(Of Form)(Sub(Dialog)
+                                                               If Dialog.GetType().Name <> "DialogForm" Then Return
+                                                               AllControls(Dialog).OfType(Of ComboBox)().Single(Function(Box) Box.GetType() Is GetType(ComboBox) AndAlso Box.DropDownStyle = ComboBoxStyle.DropDown).Text = DialogPath
+                                                               Dialog.AcceptButton.PerformClick()
+                                                           End Sub, Action))
     End Function
 
     ''' <summary>

@@ -117,18 +117,12 @@ Public Class TreeEditingTests
     ''' </summary>
     Private Shared Function NewChunk(Window As MainWindow, Parent As Chunk, Name As String, Optional DialogPath As String = Nothing) As String()
         Dim Offered As String() = Nothing
-        Using Timer As New Windows.Forms.Timer With {.Interval = 50}
-            AddHandler Timer.Tick, Sub()
-                                       For Each Chooser As NewChunkWindow In Application.OpenForms.OfType(Of NewChunkWindow)().ToArray()
-                                           Offered = Chooser.ListView1.Items.Cast(Of ListViewItem)().Select(Function(Item) Item.Text).ToArray()
-                                           Dim Chosen As ListViewItem = Chooser.ListView1.Items.Cast(Of ListViewItem)().FirstOrDefault(Function(Item) Item.Text = Name)
-                                           If Chosen IsNot Nothing Then Chosen.Selected = True
-                                           Chooser.Button1.PerformClick()
-                                       Next
-                                   End Sub
-            Timer.Start()
-            AnswerFileDialogs(DialogPath, Sub() Window.NewChunk(Parent))
-        End Using
+        AnswerWindows(Of NewChunkWindow)(Sub(Chooser)
+                                             Offered = Chooser.ListView1.Items.Cast(Of ListViewItem)().Select(Function(Item) Item.Text).ToArray()
+                                             Dim Chosen As ListViewItem = Chooser.ListView1.Items.Cast(Of ListViewItem)().FirstOrDefault(Function(Item) Item.Text = Name)
+                                             If Chosen IsNot Nothing Then Chosen.Selected = True
+                                             Chooser.Button1.PerformClick()
+                                         End Sub, Sub() AnswerFileDialogs(DialogPath, Sub() Window.NewChunk(Parent)))
         Return Offered
     End Function
 

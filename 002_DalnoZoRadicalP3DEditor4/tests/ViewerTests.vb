@@ -141,29 +141,16 @@ Public Class ViewerTests
                           Assert.Equal(10, Viewer.Zoom)
                           Assert.Equal(10, (GetPosition(Matrix.Invert(Viewer.D3DDevice.GetTransform(TransformState.View))) - Viewer.Centre).Length(), 3)
 
-                          AnswerViewport(200, 150)
-                          Viewer.ViewportToolStripMenuItem.PerformClick()
+                          AnswerWindows(Of Viewport)(Sub(Dialog)
+                                                         Dialog.NumericUpDown1.Value = 200 : Dialog.NumericUpDown2.Value = 150
+                                                         Dialog.DialogResult = DialogResult.OK
+                                                     End Sub, Sub() Viewer.ViewportToolStripMenuItem.PerformClick())
                           Viewer.Process()
                           Assert.Equal(New Size(200, 150), Viewer.ClientSize)
                           Assert.Equal(200, Viewer.PresentParameters.BackBufferWidth)
                           Viewer.FindForm().Close()
                           Window.Close()
                       End Sub)
-    End Sub
-
-    ''' <summary>
-    ''' Fills in and accepts the next Viewport dialog.
-    ''' </summary>
-    Private Shared Sub AnswerViewport(Width As Integer, Height As Integer)
-        Dim Timer As New Windows.Forms.Timer With {.Interval = 50}
-        AddHandler Timer.Tick, Sub()
-                                   Dim Dialog As Viewport = Application.OpenForms.OfType(Of Viewport)().FirstOrDefault()
-                                   If Dialog Is Nothing Then Return
-                                   Timer.Dispose()
-                                   Dialog.NumericUpDown1.Value = Width : Dialog.NumericUpDown2.Value = Height
-                                   Dialog.DialogResult = DialogResult.OK
-                               End Sub
-        Timer.Start()
     End Sub
 
     <Fact>
