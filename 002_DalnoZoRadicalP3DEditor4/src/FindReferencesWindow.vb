@@ -26,11 +26,24 @@ Friend Class FindReferencesWindow
         For Each Child As Pure3D.Chunk In Parent.Children
             If Child IsNot Chunk AndAlso References.IsReferencedByChunk(Chunk, Child) Then
                 Referrers.Add(Child)
-                ListBox1.Items.Add(DirectCast(Child.File.Tag, MainWindow.LoadedFile).GetDisplayName(False) & ": " & MainWindow.GetChunkDisplayName(Child))
+                ListBox1.Items.Add(DirectCast(Child.File.Tag, MainWindow.LoadedFile).GetDisplayName(False) & ": " & GetChunkPath(Child))
             End If
             AddReferrers(Child)
         Next
     End Sub
+
+    ''' <summary>
+    ''' The display names of the chunk and its parents below the root, e.g. "Shader: a > Shader
+    ''' Texture Param".
+    ''' </summary>
+    Private Shared Function GetChunkPath(Chunk As Pure3D.Chunk) As String
+        Dim Path As String = MainWindow.GetChunkDisplayName(Chunk)
+        While Not Chunk.ParentChunk.IsRoot
+            Chunk = Chunk.ParentChunk
+            Path = MainWindow.GetChunkDisplayName(Chunk) & " > " & Path
+        End While
+        Return Path
+    End Function
 
     Private Sub ListBox1_DoubleClick(sender As Object, e As EventArgs)
         If ListBox1.SelectedIndex < 0 OrElse ListBox1.SelectedIndex >= Referrers.Count Then Return

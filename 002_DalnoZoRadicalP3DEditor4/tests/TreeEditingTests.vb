@@ -75,7 +75,7 @@ Public Class TreeEditingTests
                           Dim Root As Chunk = Window.OpenFile(FilePath).File.RootChunk
                           Window.FindReferences(Root.Children(1))
                           Dim References As FindReferencesWindow = Util.GetFindReferencesWindow(Root.Children(1))
-                          Assert.Equal({"sample.p3d: Shader Texture Param"}, References.ListBox1.Items.Cast(Of String)())
+                          Assert.Equal({"sample.p3d: Shader: shader > Shader Texture Param"}, References.ListBox1.Items.Cast(Of String)())
                           References.ListBox1.SelectedIndex = 0
                           References.ListBox1.GetType().GetMethod("OnDoubleClick", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(References.ListBox1, {EventArgs.Empty})
                           Assert.Same(Root.Children(0).Children(0), Window.GetSelectedChunk())
