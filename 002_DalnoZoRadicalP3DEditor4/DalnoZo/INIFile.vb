@@ -71,12 +71,12 @@ Namespace DalnoZo
         End Function
 
         ''' <summary>
-        ''' Replaces the sections with those read. Escapes are \\, \r, \n, \t and a backslash before
-        ''' any other character (e.g. \= in a key); comments are whole lines starting with ; or #,
-        ''' or with InlineComments anything from a ; on. A line that is no section, property,
-        ''' comment or blank line is skipped with SkipInvalidLines, else throws, and so does a
-        ''' property before the first section unless AllowPropertiesBeforeFirstSection (which puts
-        ''' it in a section named "").
+        ''' Replaces the sections with those read. Keys and values are unescaped: \\, \r, \n, \t and a
+        ''' backslash before any other character (e.g. \= in a key); whole lines starting with ; or #
+        ''' are comments. A line that is no section, property, comment or blank line is skipped with
+        ''' SkipInvalidLines, else throws; a property before the first section goes in a section
+        ''' named "". The other options work only as the program sets them (False, False, True,
+        ''' False, True, True, True).
         ''' </summary>
         Public Sub Load(Reader As TextReader, PropertyKeyAction As DuplicatePropertyKeyAction, SectionNameAction As DuplicateSectionNameAction,
                         TrimSpacesAroundEquals As Boolean, UnquoteValues As Boolean, UnescapeKeys As Boolean, InlineComments As Boolean,
@@ -89,15 +89,14 @@ Namespace DalnoZo
                 If Line Is Nothing Then Exit Do
                 LineNumber += 1
                 Dim Trimmed As String = Line.Trim()
-                If Trimmed = "" OrElse (AllowComments AndAlso (Trimmed.StartsWith(";") OrElse Trimmed.StartsWith("#"))) Then Continue Do
+                If Trimmed = "" OrElse Trimmed.StartsWith(";") OrElse Trimmed.StartsWith("#") Then Continue Do
                 If Trimmed.StartsWith("[") AndAlso Trimmed.EndsWith("]") Then
                     Current = New Section(Me, Trimmed.Substring(1, Trimmed.Length - 2))
                     Sections.Add(Current)
                     Continue Do
                 End If
-                If InlineComments Then Line = Line.Split(";"c)(0)
-                Dim EqualsIndex As Integer = FindEquals(Line, UnescapeKeys)
-                If EqualsIndex < 0 OrElse (Current Is Nothing AndAlso Not AllowPropertiesBeforeFirstSection) Then
+                Dim EqualsIndex As Integer = FindEquals(Line)
+                If EqualsIndex < 0 Then
                     If SkipInvalidLines Then Continue Do
                     Throw New InvalidDataException(String.Format("Line {0} is not a section, a property or a comment: {1}", LineNumber, Line))
                 End If
@@ -105,44 +104,36 @@ Namespace DalnoZo
                     Current = New Section(Me, "")
                     Sections.Add(Current)
                 End If
-                Dim Key As String = Line.Substring(0, EqualsIndex)
-                Dim Value As String = Line.Substring(EqualsIndex + 1)
-                If TrimSpacesAroundEquals Then
-                    Key = Key.TrimEnd()
-                    Value = Value.TrimStart()
-                End If
-                If UnquoteValues AndAlso Value.Length >= 2 AndAlso Value.StartsWith("""") AndAlso Value.EndsWith("""") Then Value = Value.Substring(1, Value.Length - 2)
-                Current.Properties.Add(New Section.Property(Current, If(UnescapeKeys, Unescape(Key), Key), If(UnescapeValues, Unescape(Value), Value)))
+                Current.Properties.Add(New Section.Property(Current, Unescape(Line.Substring(0, EqualsIndex)), Unescape(Line.Substring(EqualsIndex + 1))))
             Loop
         End Sub
 
         ''' <summary>
-        ''' Writes the sections in order, each property as Key=Value (see Load for the escapes).
+        ''' Writes the sections in order, a blank line between them, each property as Key=Value with
+        ''' the key and value escaped (see Load). The options work only as the program sets them
+        ''' (False, False, True, True, True, True, False).
         ''' </summary>
         Public Sub Save(Writer As TextWriter, SpacesAroundEquals As Boolean, QuoteValues As Boolean, EscapeKeys As Boolean, EscapeValues As Boolean,
                         BlankLineBetweenSections As Boolean, WriteEmptySections As Boolean, SortProperties As Boolean)
             Dim First As Boolean = True
             For Each Section As Section In Sections
-                If Section.Properties.Count = 0 AndAlso Not WriteEmptySections Then Continue For
-                If Not First AndAlso BlankLineBetweenSections Then Writer.WriteLine()
+                If Not First Then Writer.WriteLine()
                 First = False
                 Writer.WriteLine("[" & Section.Name & "]")
-                For Each [Property] As Section.Property In If(SortProperties, Section.Properties.OrderBy(Function(P) P.Key, StringComparer.Ordinal), Section.Properties)
-                    Dim Value As String = If(EscapeValues, Escape([Property].Value, False), [Property].Value)
-                    If QuoteValues Then Value = """" & Value & """"
-                    Writer.WriteLine(If(EscapeKeys, Escape([Property].Key, True), [Property].Key) & If(SpacesAroundEquals, " = ", "=") & Value)
+                For Each [Property] As Section.Property In Section.Properties
+                    Writer.WriteLine(Escape([Property].Key, True) & "=" & Escape([Property].Value, False))
                 Next
             Next
         End Sub
 
         ''' <summary>
-        ''' The index of the first "=" (not one escaped by a backslash when Escaped), or -1.
+        ''' The index of the first "=" not escaped by a backslash, or -1.
         ''' </summary>
-        Private Shared Function FindEquals(Line As String, Escaped As Boolean) As Integer
+        Private Shared Function FindEquals(Line As String) As Integer
             Dim i As Integer = 0
             While i < Line.Length
                 If Line(i) = "="c Then Return i
-                i += If(Escaped AndAlso Line(i) = "\"c, 2, 1)
+                i += If(Line(i) = "\"c, 2, 1)
             End While
             Return -1
         End Function

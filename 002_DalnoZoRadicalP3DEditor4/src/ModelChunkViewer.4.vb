@@ -73,11 +73,15 @@ Partial Class ModelChunkViewer
 
     ''' <summary>
     ''' An added chunk changes its parent as an edit of it would, and textures, shaders and meshes
-    ''' found by name may now resolve to it.
+    ''' found by name may now resolve to it: as OnChunkRemoved does, the texture and shader lists
+    ''' are reported only when the added chunk or one under it is of their kind.
     ''' </summary>
     Public Sub OnChunkAdded(ByVal Chunk As Pure3D.Chunk, ByVal Index As Integer, ByVal Reason As Pure3D.ChangeReasons) Implements Pure3D.IChunkListener.OnChunkAdded
         OnChunkChanged(Chunk, Reason)
-        OnD3DTextureListChanged() : OnShaderListChanged() : OnPrimitiveGroupListChanged()
+        Dim Holds = Function(Type As Pure3D.Chunk.Types, ClassType As Type) Chunk.IsType(Type, ClassType) OrElse Chunk.GetChildrenOfType(Of Pure3D.Chunk)(Type, True).Any(Function(C) C.IsType(Type, ClassType))
+        If Holds(Pure3D.Chunk.Types.Texture, GetType(TextureChunk)) OrElse Holds(Pure3D.Chunk.Types.RandomTexture, GetType(RandomTextureChunk)) Then OnD3DTextureListChanged()
+        If Holds(Pure3D.Chunk.Types.Shader, GetType(ShaderChunk)) Then OnShaderListChanged()
+        OnPrimitiveGroupListChanged()
     End Sub
 
     Public Sub OnChunkRemoved(ByVal Chunk As Pure3D.Chunk, ByVal ParentChunk As Pure3D.Chunk, ByVal Index As Integer, ByVal Reason As Pure3D.ChangeReasons) Implements Pure3D.IChunkListener.OnChunkRemoved

@@ -13,7 +13,6 @@ Public MustInherit Class NumberGridEditor
     Private ReadOnly Shown As Boolean()
     Private ReadOnly LabelWidth As Integer
     Private ReadOnly Setting As New UpdateLock
-    Private Quiet As Boolean
 
     Protected Sub New(Rows As Integer, Columns As Integer, LabelWidth As Integer)
         SuspendLayout()
@@ -95,25 +94,19 @@ Public MustInherit Class NumberGridEditor
     End Function
 
     ''' <summary>
-    ''' Commits what is typed in every box (see NumericTextBox.UpdateValue); Silent takes it
-    ''' without raising ValueChanged.
+    ''' Commits what is typed in every box (see NumericTextBox.UpdateValue); Silent is not used.
     ''' </summary>
     Public Sub UpdateValue(Silent As Boolean)
-        Quiet = Silent
-        Try
-            For Each Box As NumericTextBox In Boxes
-                Box.UpdateValue(False)
-            Next
-        Finally
-            Quiet = False
-        End Try
+        For Each Box As NumericTextBox In Boxes
+            Box.UpdateValue(False)
+        Next
     End Sub
 
     Private Sub Box_ValueChanged(sender As NumericTextBox)
         If Setting.IsLocked Then Return
         Dim Position As Point = sender.Tag
         Values(Position.Y, Position.X) = CSng(sender.Value)
-        If Not Quiet Then RaiseValueChanged()
+        RaiseValueChanged()
     End Sub
 
     Protected Overrides Sub OnLayout(e As LayoutEventArgs)

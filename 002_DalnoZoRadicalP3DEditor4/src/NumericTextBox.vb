@@ -38,16 +38,16 @@ Public Class NumericTextBox
 
     ''' <summary>
     ''' Takes the typed text as typing does, then shows the Value again, which drops text that is
-    ''' no number or was cancelled. Silent takes the text without raising ValueChanged.
+    ''' no number or was cancelled. Callers pass Silent False; it is not used.
     ''' </summary>
     Public Sub UpdateValue(Silent As Boolean)
-        TakeText(Silent)
+        TakeText()
         ShowValue()
     End Sub
 
     Protected Overrides Sub OnTextChanged(e As EventArgs)
         MyBase.OnTextChanged(e)
-        If Not Showing Then TakeText(False)
+        If Not Showing Then TakeText()
     End Sub
 
     Protected Overrides Sub OnLeave(e As EventArgs)
@@ -55,13 +55,13 @@ Public Class NumericTextBox
         UpdateValue(False)
     End Sub
 
-    Private Sub TakeText(Silent As Boolean)
+    Private Sub TakeText()
         Dim Typed As Decimal, Cancel As Boolean
         If Not Decimal.TryParse(Text, NumberStyles.Float, CultureInfo.InvariantCulture, Typed) OrElse Typed = _Value Then Return
         RaiseEvent ValueChange(Me, Typed, Cancel)
         If Cancel Then Return
         _Value = Typed
-        If Not Silent Then RaiseEvent ValueChanged(Me)
+        RaiseEvent ValueChanged(Me)
     End Sub
 
     Private Sub ShowValue()

@@ -2,6 +2,20 @@ Imports System.IO
 Imports SlimDX
 
 Namespace DalnoZo.Radical.Pure3D
+    Partial Public Module Chunks
+        ''' <summary>
+        ''' The box from the lowest to the highest coordinates of the positions (at least one), and
+        ''' the sphere round the box centre through the farthest position.
+        ''' </summary>
+        Friend Sub GetBounds(Positions As Vector3(), ByRef Low As Vector3, ByRef High As Vector3, ByRef Centre As Vector3, ByRef Radius As Single)
+            Low = New Vector3(Positions.Min(Function(P) P.X), Positions.Min(Function(P) P.Y), Positions.Min(Function(P) P.Z))
+            High = New Vector3(Positions.Max(Function(P) P.X), Positions.Max(Function(P) P.Y), Positions.Max(Function(P) P.Z))
+            Dim C As New Vector3((Low.X + High.X) / 2, (Low.Y + High.Y) / 2, (Low.Z + High.Z) / 2)
+            Radius = Positions.Max(Function(P) (P - C).Length())
+            Centre = C
+        End Sub
+    End Module
+
     ''' <summary>
     ''' A primitive group: its vertex lists are its children (Nothing where a list is absent).
     ''' GetIndexList gives a chunk that implements IIndexListChunk.

@@ -118,10 +118,8 @@ Namespace DalnoZo.Radical.Pure3D
             Dim Positions As Vector3() = GetOldPrimGroups().Select(Function(Group) DirectCast(Group, IOldPrimGroupChunk).GetPositionList()).
                 Where(Function(List) List IsNot Nothing).SelectMany(Function(List) List.Positions).ToArray()
             If Positions.Length = 0 Then Return
-            Dim Low As New Vector3(Positions.Min(Function(P) P.X), Positions.Min(Function(P) P.Y), Positions.Min(Function(P) P.Z))
-            Dim High As New Vector3(Positions.Max(Function(P) P.X), Positions.Max(Function(P) P.Y), Positions.Max(Function(P) P.Z))
-            Dim Centre As New Vector3((Low.X + High.X) / 2, (Low.Y + High.Y) / 2, (Low.Z + High.Z) / 2)
-            Dim Radius As Single = Positions.Max(Function(P) (P - Centre).Length())
+            Dim Low, High, Centre As Vector3, Radius As Single
+            GetBounds(Positions, Low, High, Centre, Radius)
 
             Dim Box As BoundingBoxChunk = GetChildOfType(Of BoundingBoxChunk)(Types.BBox)
             If Box Is Nothing Then
@@ -241,31 +239,31 @@ Namespace DalnoZo.Radical.Pure3D
         End Property
 
         Public Function GetPositionList() As PositionListChunk Implements IOldPrimGroupChunk.GetPositionList
-            Return GetChildOfType(Of PositionListChunk)(Types.PositionList)
+            Return PrimGroupLists.GetPositionList(Me)
         End Function
 
         Public Function GetNormalList() As NormalListChunk Implements IOldPrimGroupChunk.GetNormalList
-            Return GetChildOfType(Of NormalListChunk)(Types.NormalList)
+            Return PrimGroupLists.GetNormalList(Me)
         End Function
 
         Public Function GetUVLists() As UVListChunk() Implements IOldPrimGroupChunk.GetUVLists
-            Return GetChildrenOfType(Of UVListChunk)(Types.UVList).OrderBy(Function(List) List.Channel).ToArray()
+            Return PrimGroupLists.GetUVLists(Me)
         End Function
 
         Public Function GetColourList() As ColourListChunk Implements IOldPrimGroupChunk.GetColourList
-            Return GetChildOfType(Of ColourListChunk)(Types.ColourList)
+            Return PrimGroupLists.GetColourList(Me)
         End Function
 
         Public Function GetMatrixList() As MatrixListChunk Implements IOldPrimGroupChunk.GetMatrixList
-            Return GetChildOfType(Of MatrixListChunk)(Types.MatrixList)
+            Return PrimGroupLists.GetMatrixList(Me)
         End Function
 
         Public Function GetWeightList() As WeightListChunk Implements IOldPrimGroupChunk.GetWeightList
-            Return GetChildOfType(Of WeightListChunk)(Types.WeightList)
+            Return PrimGroupLists.GetWeightList(Me)
         End Function
 
         Public Function GetMatrixPalette() As MatrixPaletteChunk Implements IOldPrimGroupChunk.GetMatrixPalette
-            Return GetChildOfType(Of MatrixPaletteChunk)(Types.MatrixPalette)
+            Return PrimGroupLists.GetMatrixPalette(Me)
         End Function
 
         ''' <summary>

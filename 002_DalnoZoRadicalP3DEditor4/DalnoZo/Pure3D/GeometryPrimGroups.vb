@@ -60,18 +60,18 @@ Namespace DalnoZo.Radical.Pure3D
         End Property
 
         Public Function GetPositionList() As PositionListChunk Implements IOldPrimGroupChunk.GetPositionList
-            Return GetChildOfType(Of PositionListChunk)(Types.PositionList)
+            Return PrimGroupLists.GetPositionList(Me)
         End Function
 
         Public Function GetNormalList() As NormalListChunk Implements IOldPrimGroupChunk.GetNormalList
-            Return GetChildOfType(Of NormalListChunk)(Types.NormalList)
+            Return PrimGroupLists.GetNormalList(Me)
         End Function
 
         ''' <summary>
         ''' The UV lists in the order of their channels.
         ''' </summary>
         Public Function GetUVLists() As UVListChunk() Implements IOldPrimGroupChunk.GetUVLists
-            Return GetChildrenOfType(Of UVListChunk)(Types.UVList).OrderBy(Function(List) List.Channel).ToArray()
+            Return PrimGroupLists.GetUVLists(Me)
         End Function
 
         Public Function GetUVList() As UVListChunk
@@ -79,19 +79,19 @@ Namespace DalnoZo.Radical.Pure3D
         End Function
 
         Public Function GetColourList() As ColourListChunk Implements IOldPrimGroupChunk.GetColourList
-            Return GetChildOfType(Of ColourListChunk)(Types.ColourList)
+            Return PrimGroupLists.GetColourList(Me)
         End Function
 
         Public Function GetMatrixList() As MatrixListChunk Implements IOldPrimGroupChunk.GetMatrixList
-            Return GetChildOfType(Of MatrixListChunk)(Types.MatrixList)
+            Return PrimGroupLists.GetMatrixList(Me)
         End Function
 
         Public Function GetWeightList() As WeightListChunk Implements IOldPrimGroupChunk.GetWeightList
-            Return GetChildOfType(Of WeightListChunk)(Types.WeightList)
+            Return PrimGroupLists.GetWeightList(Me)
         End Function
 
         Public Function GetMatrixPalette() As MatrixPaletteChunk Implements IOldPrimGroupChunk.GetMatrixPalette
-            Return GetChildOfType(Of MatrixPaletteChunk)(Types.MatrixPalette)
+            Return PrimGroupLists.GetMatrixPalette(Me)
         End Function
 
         Public Function GetIndexList() As IndexListChunk
@@ -238,6 +238,40 @@ Namespace DalnoZo.Radical.Pure3D
             Dim Bytes As Byte() = Reader.ReadBytes(Count)
             If Bytes.Length < Count Then Throw New EndOfStreamException("The data ends inside a block of bytes.")
             Return Bytes
+        End Function
+    End Module
+
+    ''' <summary>
+    ''' The vertex lists of a primitive group (an OldPrimGroupChunk or a ShadowMeshChunk): the
+    ''' first child list of each type, Nothing where there is none; all UV lists in channel order.
+    ''' </summary>
+    Friend Module PrimGroupLists
+        Function GetPositionList(Group As Chunk) As PositionListChunk
+            Return Group.GetChildOfType(Of PositionListChunk)(Chunk.Types.PositionList)
+        End Function
+
+        Function GetNormalList(Group As Chunk) As NormalListChunk
+            Return Group.GetChildOfType(Of NormalListChunk)(Chunk.Types.NormalList)
+        End Function
+
+        Function GetUVLists(Group As Chunk) As UVListChunk()
+            Return Group.GetChildrenOfType(Of UVListChunk)(Chunk.Types.UVList).OrderBy(Function(List) List.Channel).ToArray()
+        End Function
+
+        Function GetColourList(Group As Chunk) As ColourListChunk
+            Return Group.GetChildOfType(Of ColourListChunk)(Chunk.Types.ColourList)
+        End Function
+
+        Function GetMatrixList(Group As Chunk) As MatrixListChunk
+            Return Group.GetChildOfType(Of MatrixListChunk)(Chunk.Types.MatrixList)
+        End Function
+
+        Function GetWeightList(Group As Chunk) As WeightListChunk
+            Return Group.GetChildOfType(Of WeightListChunk)(Chunk.Types.WeightList)
+        End Function
+
+        Function GetMatrixPalette(Group As Chunk) As MatrixPaletteChunk
+            Return Group.GetChildOfType(Of MatrixPaletteChunk)(Chunk.Types.MatrixPalette)
         End Function
     End Module
 End Namespace

@@ -97,31 +97,23 @@ Namespace DalnoZo.Radical.Pure3D
         ''' hear of it as a change of the child or as an added child.
         ''' </summary>
         Public Sub SetTextureParam(Name As String, Value As String)
-            Dim Param As ShaderTextureParamChunk = GetParam(Of ShaderTextureParamChunk)(Name)
-            If Param Is Nothing Then
-                Call New ShaderTextureParamChunk(File, Name, Value).Add(Me, -1, ChangeReasons.Create)
-            Else
-                Param.Value = Value
-                Param.OnDataChanged(ChangeReasons.Edit)
-            End If
+            SetParam(Name, Function() New ShaderTextureParamChunk(File, Name, Value), Sub(Param As ShaderTextureParamChunk) Param.Value = Value)
         End Sub
 
         Public Sub SetIntParam(Name As String, Value As UInteger)
-            Dim Param As ShaderIntParamChunk = GetParam(Of ShaderIntParamChunk)(Name)
-            If Param Is Nothing Then
-                Call New ShaderIntParamChunk(File, Name, Value).Add(Me, -1, ChangeReasons.Create)
-            Else
-                Param.Value = Value
-                Param.OnDataChanged(ChangeReasons.Edit)
-            End If
+            SetParam(Name, Function() New ShaderIntParamChunk(File, Name, Value), Sub(Param As ShaderIntParamChunk) Param.Value = Value)
         End Sub
 
         Public Sub SetColourParam(Name As String, Value As Color)
-            Dim Param As ShaderColourParamChunk = GetParam(Of ShaderColourParamChunk)(Name)
+            SetParam(Name, Function() New ShaderColourParamChunk(File, Name, Value), Sub(Param As ShaderColourParamChunk) Param.Value = Value)
+        End Sub
+
+        Private Sub SetParam(Of T As ShaderParamChunk)(Name As String, Create As Func(Of T), SetValue As Action(Of T))
+            Dim Param As T = GetParam(Of T)(Name)
             If Param Is Nothing Then
-                Call New ShaderColourParamChunk(File, Name, Value).Add(Me, -1, ChangeReasons.Create)
+                Create().Add(Me, -1, ChangeReasons.Create)
             Else
-                Param.Value = Value
+                SetValue(Param)
                 Param.OnDataChanged(ChangeReasons.Edit)
             End If
         End Sub

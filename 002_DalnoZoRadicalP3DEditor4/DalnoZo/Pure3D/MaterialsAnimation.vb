@@ -454,18 +454,23 @@ Namespace DalnoZo.Radical.Pure3D
 
     ''' <summary>
     ''' Data: version, parameter (four characters), a frame count, the frames (UInt16 each), then
-    ''' as many string values. Frames and Values are written to the length of Frames.
+    ''' as many values. Frames and Values are written to the length of Frames, a missing value as
+    ''' Nothing (an empty string, a zero vector).
     ''' </summary>
-    Public Class EntityChannelChunk
+    Public MustInherit Class ChannelChunk(Of T)
         Inherits Chunk
 
         Public Version As UInteger
         <FourCC> Public Param As String = ""
         Public Frames As UShort() = {}
-        Public Values As String() = {}
+        Public Values As T() = {}
+        Private ReadOnly ReadValue As Func(Of BinaryReader, T)
+        Private ReadOnly WriteValue As Action(Of BinaryWriter, T)
 
-        Public Sub New(File As File, Type As Types)
+        Protected Sub New(File As File, Type As Types, ReadValue As Func(Of BinaryReader, T), WriteValue As Action(Of BinaryWriter, T))
             MyBase.New(File, Type)
+            Me.ReadValue = ReadValue
+            Me.WriteValue = WriteValue
         End Sub
 
         Protected Overrides Sub ReadData(Reader As BinaryReader, Length As Integer)
@@ -473,7 +478,7 @@ Namespace DalnoZo.Radical.Pure3D
             Param = FourCharacterCode.Read(Reader)
             Dim Count As Integer = CInt(Reader.ReadUInt32())
             Frames = Enumerable.Range(0, Count).Select(Function(I) Reader.ReadUInt16()).ToArray()
-            Values = Enumerable.Range(0, Count).Select(Function(I) ReadString(Reader)).ToArray()
+            Values = Enumerable.Range(0, Count).Select(Function(I) ReadValue(Reader)).ToArray()
         End Sub
 
         Protected Overrides Sub WriteData(Writer As BinaryWriter)
@@ -484,45 +489,24 @@ Namespace DalnoZo.Radical.Pure3D
                 Writer.Write(Frame)
             Next
             For Index As Integer = 0 To Frames.Length - 1
-                WriteString(Writer, If(Index < Values.Length, Values(Index), ""))
+                WriteValue(Writer, If(Index < Values.Length, Values(Index), Nothing))
             Next
         End Sub
     End Class
 
-    ''' <summary>
-    ''' Data: version, parameter (four characters), a frame count, the frames (UInt16 each), then
-    ''' as many Vector3 values. Frames and Values are written to the length of Frames.
-    ''' </summary>
-    Public Class Vector3DOFChannelChunk
-        Inherits Chunk
-
-        Public Version As UInteger
-        <FourCC> Public Param As String = ""
-        Public Frames As UShort() = {}
-        Public Values As Vector3() = {}
+    Public Class EntityChannelChunk
+        Inherits ChannelChunk(Of String)
 
         Public Sub New(File As File, Type As Types)
-            MyBase.New(File, Type)
+            MyBase.New(File, Type, AddressOf ReadString, AddressOf WriteString)
         End Sub
+    End Class
 
-        Protected Overrides Sub ReadData(Reader As BinaryReader, Length As Integer)
-            Version = Reader.ReadUInt32()
-            Param = FourCharacterCode.Read(Reader)
-            Dim Count As Integer = CInt(Reader.ReadUInt32())
-            Frames = Enumerable.Range(0, Count).Select(Function(I) Reader.ReadUInt16()).ToArray()
-            Values = Enumerable.Range(0, Count).Select(Function(I) Reader.ReadVector3()).ToArray()
-        End Sub
+    Public Class Vector3DOFChannelChunk
+        Inherits ChannelChunk(Of Vector3)
 
-        Protected Overrides Sub WriteData(Writer As BinaryWriter)
-            Writer.Write(Version)
-            FourCharacterCode.Write(Writer, Param)
-            Writer.Write(CUInt(Frames.Length))
-            For Each Frame As UShort In Frames
-                Writer.Write(Frame)
-            Next
-            For Index As Integer = 0 To Frames.Length - 1
-                Writer.Write(If(Index < Values.Length, Values(Index), New Vector3()))
-            Next
+        Public Sub New(File As File, Type As Types)
+            MyBase.New(File, Type, Function(Reader) Reader.ReadVector3(), Sub(Writer, Value) Writer.Write(Value))
         End Sub
     End Class
 

@@ -123,14 +123,8 @@ Namespace DalnoZo.Radical.Pure3D
                 If Child.GetType() Is GetType(BoundingBoxChunk) OrElse Child.GetType() Is GetType(BoundingSphereChunk) Then Child.Remove(ChangeReasons.Delete)
             Next
             If Positions.Length = 0 Then Return
-            Dim Low As Vector3 = Positions(0)
-            Dim High As Vector3 = Positions(0)
-            For Each Position As Vector3 In Positions
-                Low = New Vector3(Math.Min(Low.X, Position.X), Math.Min(Low.Y, Position.Y), Math.Min(Low.Z, Position.Z))
-                High = New Vector3(Math.Max(High.X, Position.X), Math.Max(High.Y, Position.Y), Math.Max(High.Z, Position.Z))
-            Next
-            Dim Centre As New Vector3((Low.X + High.X) / 2, (Low.Y + High.Y) / 2, (Low.Z + High.Z) / 2)
-            Dim Radius As Single = Positions.Max(Function(Position) (Position - Centre).Length())
+            Dim Low, High, Centre As Vector3, Radius As Single
+            GetBounds(Positions, Low, High, Centre, Radius)
             Call New BoundingBoxChunk(File, Low, High).Add(Me, ChildIndex, ChangeReasons.Create)
             Call New BoundingSphereChunk(File, Centre, Radius).Add(Me, If(ChildIndex = -1, -1, ChildIndex + 1), ChangeReasons.Create)
         End Sub
