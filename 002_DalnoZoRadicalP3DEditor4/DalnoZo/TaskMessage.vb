@@ -54,7 +54,7 @@ Namespace DalnoZo
             If SystemIcon IsNot Nothing Then
                 Layout.Controls.Add(New PictureBox With {.Image = SystemIcon.ToBitmap(), .Size = New Size(32, 32), .Margin = New Padding(0, 0, 12, 0)}, 0, 0)
             End If
-            Layout.Controls.Add(New Label With {.Text = Message, .AutoSize = True, .MaximumSize = New Size(480, 0), .Margin = New Padding(0, 8, 0, 16)}, 1, 0)
+            Layout.Controls.Add(New Label With {.Text = Message, .UseMnemonic = False, .AutoSize = True, .MaximumSize = New Size(480, 0), .Margin = New Padding(0, 8, 0, 16)}, 1, 0)
             Dim ButtonPanel As New FlowLayoutPanel With {.AutoSize = True, .FlowDirection = FlowDirection.RightToLeft, .Dock = DockStyle.Right}
             For Each ButtonResult As TaskMessageResult In GetButtonResults(Buttons).Reverse()
                 Dim NewButton As New Button With {.Text = ButtonResult.ToString(), .Tag = ButtonResult}

@@ -274,7 +274,13 @@ Friend Class ChunkEditorWindow
         ' The same index is removed from the combo and from AvailableEditors so the two lists stay
         ' paired.
         Dim Index As Integer = AvailableEditors.IndexOf(Editor)
-        ComboBox1.Items.RemoveAt(Index)
+        ' Mono raises SelectedIndexChanged here when the selected item goes; the lock skips it.
+        UpdateLock.Lock()
+        Try
+            ComboBox1.Items.RemoveAt(Index)
+        Finally
+            UpdateLock.Unlock()
+        End Try
         AvailableEditors.RemoveAt(Index)
         If AvailableEditors.Count > 0 Then
             If ComboBox1.SelectedIndex = -1 Then

@@ -488,7 +488,10 @@ Partial Friend Class MainWindow
         If Reason = ChangeReasons.Delete Then Util.CloseFindReferencesWindows(Chunk)
         OnImageChanged(ParentChunk)
         Dim Node As TreeNode = GetNode(Chunk)
-        If Node IsNot Nothing Then Node.Remove()
+        If Node Is Nothing Then Return
+        ' Windows selects another node when the selected one goes, Mono none; its parent is taken.
+        If Node.IsSelected Then TreeView1.SelectedNode = Node.Parent
+        Node.Remove()
     End Sub
 
     Public Sub OnChunkRenamed(Chunk As Pure3D.Chunk, OldName As String, Reason As ChangeReasons) Implements IChunkListener.OnChunkRenamed

@@ -57,7 +57,7 @@ Public Class NumericTextBox
 
     Private Sub TakeText()
         Dim Typed As Decimal, Cancel As Boolean
-        If Not Decimal.TryParse(Text, NumberStyles.Float, CultureInfo.InvariantCulture, Typed) OrElse Typed = _Value Then Return
+        If Not TryParse(Text, Typed) OrElse Typed = _Value Then Return
         RaiseEvent ValueChange(Me, Typed, Cancel)
         If Cancel Then Return
         _Value = Typed
@@ -66,7 +66,18 @@ Public Class NumericTextBox
 
     Private Sub ShowValue()
         Showing = True
-        Text = _Value.ToString("0.############################", CultureInfo.InvariantCulture)
+        Text = ToText(_Value)
         Showing = False
     End Sub
+
+    ''' <summary>
+    ''' How Text reads as a number and how a Value is shown; HexTextBox reads and shows hex.
+    ''' </summary>
+    Protected Overridable Function TryParse(Text As String, ByRef Value As Decimal) As Boolean
+        Return Decimal.TryParse(Text, NumberStyles.Float, CultureInfo.InvariantCulture, Value)
+    End Function
+
+    Protected Overridable Function ToText(Value As Decimal) As String
+        Return Value.ToString("0.############################", CultureInfo.InvariantCulture)
+    End Function
 End Class

@@ -37,11 +37,18 @@ Public Class EditorTests
     ''' Selects the chunk's node and runs Edit Chunk; returns the window it opened.
     ''' </summary>
     Private Shared Function EditChunk(Window As MainWindow, Chunk As Chunk) As ChunkEditorWindow
-        Window.TreeView1.SelectedNode = DirectCast(Chunk.Tag, MainWindow.ChunkTag).Node
-        Window.EditToolStripMenuItem.ShowDropDown()
-        Window.EditToolStripMenuItem.DropDownItems.Cast(Of ToolStripItem)().First(Function(Item) Item.Text = "&Edit Chunk...").PerformClick()
+        ClickEditItem(Window, Chunk, "&Edit Chunk...")
         Return Application.OpenForms.OfType(Of ChunkEditorWindow)().Last()
     End Function
+
+    ''' <summary>
+    ''' Selects the chunk's node and clicks the Edit menu's item of that text.
+    ''' </summary>
+    Private Shared Sub ClickEditItem(Window As MainWindow, Chunk As Chunk, Text As String)
+        Window.TreeView1.SelectedNode = DirectCast(Chunk.Tag, MainWindow.ChunkTag).Node
+        Window.EditToolStripMenuItem.ShowDropDown()
+        Window.EditToolStripMenuItem.DropDownItems.Cast(Of ToolStripItem)().First(Function(Item) Item.Text = Text).PerformClick()
+    End Sub
 
     ''' <summary>
     ''' Closes the main window and the windows it opened (Mono leaves owned windows open).
@@ -221,19 +228,25 @@ Public Class EditorTests
     End Sub
 
     <Fact>
-    Public Sub TheImageViewerShowsTheTextureAndFollowsItsImage()
+    Public Sub TheImageViewerShowsTheTextureFollowsItsImageAndGoesWhenItIsDeleted()
         Dim FilePath As String = SaveNewFile(Sub(File) Add(New TextureChunk(File, New Bitmap(4, 2), "tex.png"), File.RootChunk))
         RunOnUIThread(Sub()
                           Dim Window As MainWindow = StartMainWindow()
                           Dim Texture As TextureChunk = Window.OpenFile(FilePath).File.RootChunk.Children(0)
-                          Dim Panel As DraggableScrollableImagePanel = CurrentEditor(Of ImageChunkViewer)(EditChunk(Window, Texture)).DraggableScrollableImagePanel1
+                          Dim EditorWindow As ChunkEditorWindow = EditChunk(Window, Texture)
+                          Dim Panel As DraggableScrollableImagePanel = CurrentEditor(Of ImageChunkViewer)(EditorWindow).DraggableScrollableImagePanel1
                           Assert.Equal(New Size(4, 2), Panel.Image.Size)
                           Dim ImageData As ImageDataChunk = Texture.Children(0).Children(0)
                           ImageData.Data = New ImageChunk(Nothing, New Bitmap(8, 8), "").GetChildOfType(Of ImageDataChunk)(Chunk.Types.ImageData).Data
                           ImageData.OnDataChanged()
                           Assert.Equal(New Size(8, 8), Panel.Image.Size)
+                          ClickEditItem(Window, Texture.Children(0), "&Delete")
+                          Assert.IsType(Of ValueChunkEditor)(CurrentEditor(Of Control)(EditorWindow))
+                          Assert.Equal({"Value Editor"}, EditorNames(EditorWindow))
+                          Window.Save2()
                           CloseWindows(Window)
                       End Sub)
+        Assert.Empty(ReadBack(Of TextureChunk)(FilePath, Chunk.Types.Texture).Children)
     End Sub
 
     <Fact>
@@ -280,9 +293,9 @@ Public Class EditorTests
     End Sub
 
     <Fact>
-    Public Sub TheFrontendLanguageEditorChangesAStringAndTheLanguage()
+    Public Sub TheFrontendLanguageEditorChangesAStringTheLanguageAndTheModulo()
         Dim FilePath As String = SaveNewFile(Sub(File)
-                                                 Dim Chunk As FrontendLanguageChunk = Add(New FrontendLanguageChunk(File, Chunk.Types.FrontendLanguage) With {.Name = "E"}, File.RootChunk)
+                                                 Dim Chunk As FrontendLanguageChunk = Add(New FrontendLanguageChunk(File, Chunk.Types.FrontendLanguage) With {.Name = "E", .Modulo = &H3F1UI}, File.RootChunk)
                                                  Dim Language As New Simpsons.HitAndRun.FrontendLanguage()
                                                  Language.Entries.AddRange({New Simpsons.HitAndRun.FrontendLanguage.Entry(1, "Hello"), New Simpsons.HitAndRun.FrontendLanguage.Entry(2, "Goodbye")})
                                                  Language.Save(Chunk)
@@ -299,12 +312,15 @@ Public Class EditorTests
                                                             End Sub, Sub() Raise(List, "OnDoubleClick", EventArgs.Empty))
                           Assert.Equal("See you", List.Items(1).SubItems(1).Text)
                           Editor.ComboBox1.SelectedIndex = 2
+                          Assert.Equal("0x3F1", Editor.HexTextBox1.Text)
+                          Editor.HexTextBox1.Text = "0x3F2"
                           Window.Save2()
                           CloseWindows(Window)
                       End Sub)
         Dim Saved As FrontendLanguageChunk = ReadBack(Of FrontendLanguageChunk)(FilePath, Chunk.Types.FrontendLanguage)
         Assert.Equal({"Hello", "See you"}, {Saved.GetStringFromIndex(0), Saved.GetStringFromIndex(1)})
         Assert.Equal(FrontendLanguageChunk.Languages.French, Saved.Language)
+        Assert.Equal(&H3F2UI, Saved.Modulo)
     End Sub
 
     <Fact>
