@@ -430,6 +430,7 @@ namespace DalnoZo.Radical.Simpsons.HitAndRun.ModLauncherSupport
                         Format.HotkeyPrefix = System.Drawing.Text.HotkeyPrefix.Show;
 
                         SizeF TextSize = Graphics.MeasureString(NewText, Control.Font, new SizeF(0, 0), Format);
+                        Format.Dispose();
 
                         int OldWidth, LargeWidth, SmallWidth, MinimumWidth;
 

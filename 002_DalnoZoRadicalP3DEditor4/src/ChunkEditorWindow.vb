@@ -538,8 +538,8 @@ Friend Class CreatableCompositeDrawablePropChunk
         MyBase.New(Chunk.Types.CompositeDrawableProp)
     End Sub
     Public Overrides Function Create(ByVal ParentChunk As Chunk) As Chunk()
-        ' The new prop is added to a new sort-order chunk with value 0.5, and only the prop is
-        ' returned to the caller.
+        ' A new sort-order chunk with value 0.5 is added under the new prop (Add attaches the
+        ' chunk it is called on), and only the prop is returned to the caller.
         Dim NewChunk As New CompositeDrawablePropChunk(ParentChunk.File, 0, 0, "")
         Dim SortingChunk As New CompositeDrawableSortOrderChunk(ParentChunk.File, 0.5F)
         SortingChunk.Add(NewChunk, -1, ChangeReasons.Create)

@@ -4,6 +4,8 @@ Imports System.Windows.Forms
 
 Friend Class EditValueWindow
     Private Values As New List(Of Object)
+    ' The value the dropdown editor opened with, returned while no entry is chosen.
+    Private InitialValue As Object
 
     Private Sub Button1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button1.Click
         ' The designer gives this button a DialogResult of Cancel, so this handler is what makes
@@ -133,6 +135,7 @@ Friend Class EditValueWindow
         Me.Initialise(Title)
 
         Me.Label1.Visible = True
+        Me.InitialValue = Value
         ' Equals is looked up on the runtime type of Value, so Value must not be Nothing. Each key
         ' is compared against it.
         Dim Method As System.Reflection.MethodInfo = Value.GetType.GetMethod("Equals")
@@ -142,7 +145,7 @@ Friend Class EditValueWindow
             ' the selection back to a key.
             Me.Values.Add(Item.Key)
             ' If several keys match, the last one stays selected. If none match, SelectedIndex
-            ' stays -1 until the user picks an entry.
+            ' stays -1 until the user picks an entry, and OK keeps the value it opened with.
             If CBool(Method.Invoke(Item.Key, New Object() {Value})) Then
                 Me.ComboBox1.SelectedIndex = Me.ComboBox1.Items.Count - 1
             End If
@@ -205,7 +208,7 @@ Friend Class EditValueWindow
     End Function
 
     Public Function GetValueEnum() As Object
-        Return Me.Values(Me.ComboBox1.SelectedIndex)
+        Return If(Me.ComboBox1.SelectedIndex = -1, Me.InitialValue, Me.Values(Me.ComboBox1.SelectedIndex))
     End Function
 
     Public Function GetValueColour() As System.Drawing.Color

@@ -62,8 +62,8 @@ Public Overrides Sub OnClick(ByVal Chunk As Boolean, ByVal Chunk2 As Pure3D.Chun
 				' With no resolver, DTDs and external entities named in the file are not fetched
 				' while loading.
 				Doc.XmlResolver = Nothing
-				Doc.Load(Prompt.FileName)
 				Try
+					Doc.Load(Prompt.FileName)
 					FrontendUtil.UpdateFrontendScreenChunk(ScreenChunk, Doc.DocumentElement, Nothing, Nothing, Nothing, 0, ChangeReasons.Edit)
 				Catch Ex As Exception
 					TaskMessage.Show(My.Forms.MainWindow, TaskMessage.TaskMessageIcon.Error, TaskMessage.TaskMessageButtons.OK, Ex.Message, Nothing, False, False)
@@ -72,8 +72,8 @@ Public Overrides Sub OnClick(ByVal Chunk As Boolean, ByVal Chunk2 As Pure3D.Chun
 				Dim PageChunk As FrontendPageChunk = Chunk2
 				Dim Doc As New XmlDocument
 				Doc.XmlResolver = Nothing
-				Doc.Load(Prompt.FileName)
 				Try
+					Doc.Load(Prompt.FileName)
 					FrontendUtil.UpdateFrontendPageChunk(PageChunk, Doc.DocumentElement, ChangeReasons.Edit)
 				Catch Ex As Exception
 					TaskMessage.Show(My.Forms.MainWindow, TaskMessage.TaskMessageIcon.Error, TaskMessage.TaskMessageButtons.OK, Ex.Message, Nothing, False, False)

@@ -411,6 +411,10 @@ Friend Class ImportAllGroundCollisionTool
             Dim Top As Integer = CInt(Math.Floor((Triangle.BoundingBox.Minimum.Z + ImportAllGroundCollisionTool.Tolerance) / Me.CellSizeZ))
             Dim Right As Integer = CInt(Math.Ceiling((Triangle.BoundingBox.Maximum.X - ImportAllGroundCollisionTool.Tolerance) / Me.CellSizeX))
             Dim Bottom As Integer = CInt(Math.Ceiling((Triangle.BoundingBox.Maximum.Z - ImportAllGroundCollisionTool.Tolerance) / Me.CellSizeZ))
+            ' A triangle narrower than twice Tolerance across a cell boundary, such as a wall
+            ' standing on X = 0, gets no column above; it goes in the cell its minimum lies in.
+            If Right <= Left Then Left = CInt(Math.Floor(Triangle.BoundingBox.Minimum.X / Me.CellSizeX)) : Right = Left + 1
+            If Bottom <= Top Then Top = CInt(Math.Floor(Triangle.BoundingBox.Minimum.Z / Me.CellSizeZ)) : Bottom = Top + 1
 
             For TZ = Top To Bottom - 1
                 For TX = Left To Right - 1

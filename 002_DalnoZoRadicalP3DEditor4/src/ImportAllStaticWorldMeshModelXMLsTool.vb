@@ -62,7 +62,6 @@ Friend Class ImportAllStaticWorldMeshModelXMLsTool : Implements MainWindow.ITool
             d.Filter = "Meldara' Pure3D Editor Model XML Files (*.xml)|*.xml|All Files (*.*)|*.*"
             If ShowFileDialogue(d, Nothing) = Windows.Forms.DialogResult.OK Then
                 Dim XDocument As New XmlDocument
-                XDocument.Load(d.FileName)
 
                 Dim Model2 As New Model2
                 Dim OverwriteExisting As Boolean = False
@@ -71,6 +70,7 @@ Friend Class ImportAllStaticWorldMeshModelXMLsTool : Implements MainWindow.ITool
                 ' The file is loaded and converted before anything is deleted. A bad file, or an
                 ' AddShader returning False, ends the tool with the chunk tree unchanged.
                 Try
+                    XDocument.Load(d.FileName)
                     Model2.Load(XDocument, OverwriteExisting, False, False)
 
                     ' Textures stays Nothing for every AddShader call.

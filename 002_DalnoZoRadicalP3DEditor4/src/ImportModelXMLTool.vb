@@ -375,7 +375,13 @@ Friend Class ImportModelXMLTool
             .Filter = "Meldara' Pure3D Editor Model XML Files (*.xml)|*.xml|All Files (*.*)|*.*"
             If DalnoZo.Util.ShowFileDialogue(dialogue) = System.Windows.Forms.DialogResult.OK Then
                 ' With no resolver, external DTDs and entities are not fetched while loading.
-                Dim Document As New System.Xml.XmlDocument : Document.XmlResolver = Nothing : Document.Load(.FileName)
+                Dim Document As New System.Xml.XmlDocument : Document.XmlResolver = Nothing
+                Try
+                    Document.Load(.FileName)
+                Catch ex As Exception
+                    TaskMessage.Show(MainWindow, TaskMessage.TaskMessageIcon.Error, TaskMessage.TaskMessageButtons.OK, ex.Message)
+                    Return
+                End Try
                 Read(Chunk2, Document)
             End If
         End With : End Using

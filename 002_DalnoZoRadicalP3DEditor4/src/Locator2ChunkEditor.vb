@@ -57,6 +57,8 @@ Friend Class Locator2ChunkEditor
                 CheckBox2.Checked = (data.ParkedCar.HasValue AndAlso data.ParkedCar.Value <> 0)
                 If data.FreeCar IsNot Nothing Then
                     TextBox3.Text = data.FreeCar
+                Else
+                    TextBox3.Text = ""
                 End If
                 GroupBox2.Visible = True
                 AllControls.Add(GroupBox2)

@@ -40,7 +40,6 @@ Partial Friend Class ImportSkinTool
                 Dim Document As New Xml.XmlDocument
                 ' No external resources such as DTDs are fetched while loading.
                 Document.XmlResolver = Nothing
-                Document.Load(FileDialog.FileName)
                 Dim Skin As New Skin
                 Dim SkinChunk As Pure3D.SkinChunk = DirectCast(Chunk2, Pure3D.SkinChunk)
                 ' If the skeleton is not found, the load proceeds without it.
@@ -48,6 +47,7 @@ Partial Friend Class ImportSkinTool
                 If SkeletonChunk IsNot Nothing Then Skin.AddSkeletonChunk(SkeletonChunk)
                 Dim Skin2 As New Skin2
                 Try
+                    Document.Load(FileDialog.FileName)
                     Skin.Load(Document)
                     Dim Warnings As New List(Of String)
                     For Each Mesh As Skin.Mesh In Skin.Meshes

@@ -222,10 +222,11 @@ Friend Class Model2
 						Shader2.Load(DirectCast(N, System.Xml.XmlElement), Skin, VertexPrimitives)
 					Else
 						Dim ShaderName As String = NameA.Value
-						' Throws if this shader name was not loaded first. Write emits model
-						' shaders before meshes for this reason. A repeated name makes Shaders.Add
-						' throw.
-						Dim Shader As Model2.Shader = Model.Shaders(ShaderName)
+						' Write emits model shaders before meshes, so this name was loaded first
+						' unless its shader chunk was not found when writing: the name then gets a
+						' model shader of its own. A repeated name makes Shaders.Add throw.
+						Dim Shader As Model2.Shader = Nothing
+						If Not Model.Shaders.TryGetValue(ShaderName, Shader) Then Shader = New Model2.Shader With {.Name = ShaderName} : Model.Shaders.Add(ShaderName, Shader)
 						Dim S2 As New Mesh.Shader(Me, Shader, ShaderName)
 						S2.Load(DirectCast(N, System.Xml.XmlElement), Skin, VertexPrimitives)
 						Shaders.Add(ShaderName, S2)
@@ -852,6 +853,8 @@ Friend Class Model2
 					Dim Joint As New Joint(Me)
 					Joint.Load(DirectCast(N, System.Xml.XmlElement))
 					Joints.Add(Joint)
+					' A joint of the same name from AddSkeletonChunk keeps its index.
+					If Not Joints2.ContainsKey(Joint.Name) Then Joints2.Add(Joint.Name, Joint)
 				ElseIf String.Equals(N.Name, "Shader", StringComparison.InvariantCulture) = True Then
 					If Shadow = False Then
 						Dim S As New Shader

@@ -57,7 +57,8 @@ Partial Friend Class ModelChunkViewer
 
             Dim Normal As Vector3
 
-            For VertexIdx As Integer = 0 To Vertices.Count - 1
+            ' Leftover indices that do not fill a triangle are not drawn, as below.
+            For VertexIdx As Integer = 0 To IndexList.Indices.Count \ 3 * 3 - 1
                 If VertexIdx >= IndexList.Indices.Length Then Return
                 ' A position index past the list leaves the sub before anything is drawn or
                 ' counted.
@@ -65,6 +66,7 @@ Partial Friend Class ModelChunkViewer
                 ' The first vertex of each triangle sets a flat normal that the next two reuse, so
                 ' indices must come in threes.
                 If VertexIdx Mod 3 = 0 Then
+                    If IndexList.Indices(VertexIdx + 1) >= PositionList.Positions.Length OrElse IndexList.Indices(VertexIdx + 2) >= PositionList.Positions.Length Then Return
                     Normal = Util.GetTriangeNormal(PositionList.Positions(IndexList.Indices(VertexIdx)), PositionList.Positions(IndexList.Indices(VertexIdx + 1)), PositionList.Positions(IndexList.Indices(VertexIdx + 2)))
                 End If
                 Vertices(VertexIdx).Position = PositionList.Positions(IndexList.Indices(VertexIdx))

@@ -366,7 +366,7 @@ Partial Class ModelChunkViewer
             Dim JointInterface As Pure3D.ISkeletonJointChunk = JointChunk
             Dim JointAbsoluteMatrix As Matrix
             Try
-                JointAbsoluteMatrix = GetSkeletonJointAbsoluteMatrix(SkeletonChunk, JointChunk, JointChunk.ParentChunk.Children.IndexOf(JointChunk))
+                JointAbsoluteMatrix = GetSkeletonJointAbsoluteMatrix(SkeletonChunk, JointChunk, CUInt(Array.IndexOf(JointChunks, JointChunk)))
             Catch e As NullReferenceException
                 Continue For
             Catch e As StackOverflowException

@@ -311,8 +311,8 @@ Partial Friend Class ModelChunkViewer
         If CollisionObjectChunk IsNot Nothing Then
             Dim CollisionEntityBuffer As ModelChunkViewer.Entity = Me.CreateCollisionObjectEntity(CollisionObjectChunk)
 
+            ' The caller adds it to the list it fills.
             If CollisionEntityBuffer IsNot Nothing Then
-                Me.CollisionEntities.Add(CollisionEntityBuffer)
                 CollisionEntity = CollisionEntityBuffer
             End If
         End If

@@ -76,7 +76,7 @@ Partial Friend Class ModelChunkViewer
 
         PrimitiveGroups.BoundingSphereCentre = New Vector3(0.0F, 0.0F, 0.0F)
         Dim LargestLength As Single = Max(CollisionOBBChunk.Length1, Max(CollisionOBBChunk.Length2, CollisionOBBChunk.Length3))
-        PrimitiveGroups.BoundingSphereRadius = (LargestLength * 3.0F) ^ (1 / 3)
+        PrimitiveGroups.BoundingSphereRadius = LargestLength * Sqrt(3.0F)
 
         Return PrimitiveGroups
     End Function

@@ -291,12 +291,14 @@ Partial Class ModelChunkViewer
         renderO = D3DDevice.GetRenderTarget(0) : renderDS = D3DDevice.DepthStencilSurface
         D3DDevice.SetRenderTarget(0, renderTF) : D3DDevice.DepthStencilSurface = renderDSO
         ' Both passes clear to black rather than BackgroundColour, so the background does not leak
-        ' into the transparent PNG.
+        ' into the transparent PNG. As in Process, the drawing lies inside one scene.
         D3DDevice.Clear(ClearFlags.Target Or ClearFlags.ZBuffer, Color.Black.ToArgb(), 1.0F, 0)
+        D3DDevice.BeginScene()
         Render(Width, Height, RenderMode.Colour)
         D3DDevice.SetRenderTarget(0, renderOF)
         D3DDevice.Clear(ClearFlags.Target Or ClearFlags.ZBuffer, Color.Black.ToArgb(), 1.0F, 0)
         Render(Width, Height, RenderMode.Alpha)
+        D3DDevice.EndScene()
 
         Dim Pitch As Integer
         Dim Texture As DataRectangle, Opacity As DataRectangle
@@ -366,10 +368,14 @@ Partial Class ModelChunkViewer
         Data.Dispose()
 
 
-        Using Fs As New IO.FileStream(Path, IO.FileMode.Create, IO.FileAccess.Write, IO.FileShare.None) : Bmp.Save(Fs, Imaging.ImageFormat.Png) : End Using
-        Bmp.Dispose()
+        ' A file that cannot be written still lets the bitmap and the surfaces go.
+        Try
+            Using Fs As New IO.FileStream(Path, IO.FileMode.Create, IO.FileAccess.Write, IO.FileShare.None) : Bmp.Save(Fs, Imaging.ImageFormat.Png) : End Using
+        Finally
+            Bmp.Dispose()
 
-        renderTF.UnlockRectangle() : renderTF.Dispose() : renderOF.UnlockRectangle() : renderOF.Dispose() : renderDSO.Dispose()
+            renderTF.UnlockRectangle() : renderTF.Dispose() : renderOF.UnlockRectangle() : renderOF.Dispose() : renderDSO.Dispose()
+        End Try
     End Sub
 
     Private Sub SaveImageToolStripMenuItem_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles SaveImageToolStripMenuItem.Click

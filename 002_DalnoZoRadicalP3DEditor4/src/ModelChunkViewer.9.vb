@@ -402,11 +402,11 @@ Partial Class ModelChunkViewer
             ' One vertex per index, drawn as an unindexed triangle list. Triangle n takes
             ' Normals(n), so each triangle is flat-shaded.
             Dim Verts(GroundCollision.Indices.Count - 1) As OldPrimGroupVertex
-            Dim LoopTo0 As Integer = Verts.Count - 1
+            Dim LoopTo0 As Integer = GroundCollision.Indices.Count \ 3 * 3 - 1
             Dim i As Integer
             For i = 0 To LoopTo0
-                ' Any out-of-range index, or a triangle without a normal, returns before drawing,
-                ' so the whole mesh is skipped rather than just the bad triangle.
+                ' Any out-of-range index, or a whole triangle without a normal, returns before
+                ' drawing, so the whole mesh is skipped rather than just the bad triangle.
                 If i >= GroundCollision.Indices.Length OrElse i \ 3 >= GroundCollision.Normals.Length OrElse CLng(GroundCollision.Indices(i)) >= GroundCollision.Positions.Length Then Return
                 Verts(i).Position = GroundCollision.Positions(CInt(GroundCollision.Indices(i)))
                 Verts(i).Normal = GroundCollision.Normals(i \ 3)

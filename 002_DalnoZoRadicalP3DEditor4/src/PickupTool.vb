@@ -6,6 +6,8 @@ Imports DalnoZo.Radical.Simpsons.HitAndRun
 ''' the name and the action, and may narrow which pickups qualify.
 ''' </summary>
 Friend MustInherit Class PickupTool : Implements MainWindow.ITool
+    ' The pickups the submenu was last built from, which IsEnabled checks one by one.
+    Private SubItemPickups As Simpsons.HitAndRun.Util.Pickup()
     Public MustOverride Function GetName(ByVal Chunk As Boolean, ByVal Chunk2 As Pure3D.Chunk) As String Implements MainWindow.ITool.GetName
     Public MustOverride Sub OnClick(ByVal Chunk As Chunk, ByVal Pickup As Simpsons.HitAndRun.Util.Pickup)
     ''' <summary>
@@ -45,8 +47,9 @@ Friend MustInherit Class PickupTool : Implements MainWindow.ITool
     End Function
     Public Function GetSubItemNames(ByVal Chunk As Boolean, ByVal Chunk2 As Pure3D.Chunk) As String() Implements MainWindow.ITool.GetSubItemNames
         Dim Pickups As Simpsons.HitAndRun.Util.Pickup() = Simpsons.HitAndRun.Util.LoadPickups(Chunk2)
-        ' A submenu appears only with two or more pickups. It lists every pickup, including those
-        ' the per-pickup IsAvailable would reject.
+        SubItemPickups = Pickups
+        ' A submenu appears only with two or more pickups. It lists every pickup; those the
+        ' per-pickup IsAvailable rejects are disabled by IsEnabled.
         If Pickups.Count > 1 Then
             Dim Result As New List(Of String)
             For Each Pickup As Simpsons.HitAndRun.Util.Pickup In Pickups
@@ -58,6 +61,6 @@ Friend MustInherit Class PickupTool : Implements MainWindow.ITool
         End If
     End Function
     Public Function IsEnabled(ByVal SubItemIndex As Integer) As Boolean Implements MainWindow.ITool.IsEnabled
-        Return True
+        Return SubItemIndex = -1 OrElse IsAvailable(SubItemPickups(SubItemIndex))
     End Function
 End Class

@@ -140,12 +140,12 @@ Friend Class ImportSkeletonModelXML : Inherits SkeletonTool
                 Next
 
                 ' The imported skeletons are inserted after the selected one, which is then
-                ' removed.
+                ' removed. A file holding none leaves the selected one in place.
                 Dim p = Chunk3.ParentChunk
                 Dim i = p.Children.IndexOf(Chunk3)
                 P3DXML.Import.Add(Chunks, p, i + 1, False)
 
-                Chunk3.Remove(ChangeReasons.Delete)
+                If Chunks.Length > 0 Then Chunk3.Remove(ChangeReasons.Delete)
             End If
         End Using
     End Sub

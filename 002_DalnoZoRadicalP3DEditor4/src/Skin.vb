@@ -26,7 +26,8 @@ Class Skin
         If Not Shaders.TryGetValue(Name, Shader) Then
             Dim ShaderChunk As ShaderChunk = References.GetReferencedChunk(Of ShaderChunk)(Nothing, { Types.Shader }, Name)
             Shader = New Skin.Shader
-            Shader.Load(ShaderChunk)
+            ' A shader chunk that is not found leaves just the name.
+            If ShaderChunk IsNot Nothing Then Shader.Load(ShaderChunk) Else Shader.Name = Name
 
             Shaders.Add(Name, Shader)
         End If
@@ -513,7 +514,8 @@ Class Skin
             Public Sub Write(ByVal XMLWriter As XmlWriter)
 
                 XMLWriter.WriteStartElement("Shader")
-                XMLWriter.WriteAttributeString("Name", Shader.Name)
+                ' The unnamed group (Shader2) is written without a Name, and Load sends it back there.
+                If Shader IsNot Nothing Then XMLWriter.WriteAttributeString("Name", Shader.Name)
 
                 For Each Vertex As Vertex In Vertices
                     Vertex.Write(XMLWriter)

@@ -102,6 +102,7 @@ Friend Class TextureFontChunkEditor
             ' A failed preview only hides the box and leaves the previous image in place.
             PictureBox1.Visible = ( B IsNot Nothing )
             If B IsNot Nothing Then
+                If PictureBox1.Image IsNot Nothing Then PictureBox1.Image.Dispose()
                 PictureBox1.Image = B
             End If
         Else

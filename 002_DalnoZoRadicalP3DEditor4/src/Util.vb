@@ -476,15 +476,15 @@ Partial Module Util
     End Function
 
     ''' <summary>
-    ''' Returns Nothing when the clipboard has no "Pure3DChunk" data; DirectCast passes Nothing
-    ''' through.
+    ''' Returns Nothing when the clipboard has no "Pure3DChunk" data, or holds it as a stream of
+    ''' unknown layout rather than the chunks' byte arrays; TryCast gives Nothing for both.
     ''' </summary>
     Private Function GetClipboardChunkByteArrays() As Byte()()
         Dim Data As Object = Clipboard.GetData("Pure3DChunk")
         If TypeOf Data Is IO.MemoryStream Then
             Data = Clipboard.GetData("Pure3DChunk")
         End If
-        Return DirectCast(Data, Byte()())
+        Return TryCast(Data, Byte()())
     End Function
 
     ''' <summary>
@@ -628,7 +628,7 @@ Partial Module Util
 
         Chunk.Clone(Chunk.File).Add(Chunk.ParentChunk, Chunk.ParentChunk.Children.IndexOf(Chunk) + 1, ChangeReasons.Create)
 
-        Return False
+        Return True
     End Function
 
     ''' <summary>

@@ -256,9 +256,9 @@ Friend Class ValueChunkEditor : Implements MainWindow.IChunkEditor, IChunkListen
                                 Dim Constant As UInteger = CType(Field.GetRawConstantValue(), UInteger)
                                 ' Constants are taken greedily in declaration order, and leftover
                                 ' bits are shown as a number. For example, with A = 1 and B = 2, a
-                                ' value of 7 reads "A Or B Or 4". A constant of 0 always matches
-                                ' here.
-                                If (RemainingValue And Constant) = Constant Then
+                                ' value of 7 reads "A Or B Or 4". A constant of 0 is shown only
+                                ' for a value of 0.
+                                If (RemainingValue And Constant) = Constant AndAlso (Constant <> 0 OrElse CType(ItemValue, UInteger) = 0) Then
                                     RemainingValue = RemainingValue And (Not Constant)
                                     If TotalText.Length > 0 Then TotalText += " Or "
                                     TotalText += GetMemberDisplayName(Field, True, MainWindow.ShouldUseLegacyNames())
@@ -436,11 +436,12 @@ Friend Class ValueChunkEditor : Implements MainWindow.IChunkEditor, IChunkListen
                 Dim ValueValue As Object = Value.GetValue()
                 Dim Data() As Byte
                 ' Byte arrays open as they are. Anything else is converted with CStr and shown as
-                ' UTF-16 little-endian, two bytes per character, so "AB" becomes 41 00 42 00.
-                If GetType(Byte()).IsAssignableFrom(ValueValue.GetType) Then
+                ' UTF-16 little-endian, two bytes per character, so "AB" becomes 41 00 42 00. No
+                ' value opens as no bytes.
+                If TypeOf ValueValue Is Byte() Then
                     Data = DirectCast(ValueValue, Byte())
                 Else
-                    Data = System.Text.Encoding.Unicode.GetBytes(CStr(ValueValue))
+                    Data = System.Text.Encoding.Unicode.GetBytes(If(CStr(ValueValue), ""))
                 End If
                 MainWindow.ShowHex(Data, Value.GetDisplayName())
             Else

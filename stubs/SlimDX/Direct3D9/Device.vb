@@ -140,12 +140,15 @@ Namespace SlimDX.Direct3D9
             InScene = False
         End Sub
 
+        ' As in Direct3D, drawing is only taken between BeginScene and EndScene.
         Public Sub DrawUserPrimitives(Of T As Structure)(ByVal PrimitiveType As PrimitiveType, ByVal PrimitiveCount As Integer, ByVal Data As T())
+            If Not InScene Then Throw New InvalidOperationException("Drawing outside BeginScene and EndScene.")
             If Data Is Nothing OrElse Data.Length < PrimitiveCount * 3 Then Throw New ArgumentException("Too few vertices for the triangle list.", NameOf(Data))
         End Sub
 
         ' As in Direct3D, the indices drawn must lie in the index buffer set.
         Public Sub DrawIndexedPrimitives(ByVal PrimitiveType As PrimitiveType, ByVal BaseVertexIndex As Integer, ByVal MinimumVertexIndex As Integer, ByVal NumberOfVertices As Integer, ByVal StartIndex As Integer, ByVal PrimitiveCount As Integer)
+            If Not InScene Then Throw New InvalidOperationException("Drawing outside BeginScene and EndScene.")
             If Lookup(StreamSources, 0, Nothing) Is Nothing OrElse Indices Is Nothing Then Throw New InvalidOperationException("No vertex or index buffer is set.")
             Dim IndexCount As Integer = If(PrimitiveType = PrimitiveType.TriangleStrip, PrimitiveCount + 2, If(PrimitiveType = PrimitiveType.LineList, PrimitiveCount * 2, PrimitiveCount * 3))
             If (StartIndex + IndexCount) * If(Indices.SixteenBit, 2, 4) > Indices.Data.Length Then Throw New ArgumentException("The primitives run past the index buffer.")
