@@ -28,6 +28,16 @@ Public Class CollisionToolTests
         Assert.Equal({New Vector3(0, 0, 0), New Vector3(10, 0, 0), New Vector3(0, 0, 10), New Vector3(10, 0, 10)}.OrderBy(Function(V) V.X * 100 + V.Z), Exported.VertexPositions.Select(Function(V) V.Position).OrderBy(Function(V) V.X * 100 + V.Z))
     End Sub
 
+    <Fact>
+    Public Sub AWallStandingOnACellBoundaryIsImported()
+        Dim ObjPath As String = WriteTempFile("wall.obj", Text.Encoding.ASCII.GetBytes(String.Join(vbLf, "v 0 0 0", "v 0 5 0", "v 0 0 10", "f 1 2 3")))
+        Dim Saved As File = WithFile(Function(File) {},
+                                     Sub(Window, File) Assert.Empty(RunTool(Window, File.RootChunk, "Import All Ground Collision...", ObjPath)))
+        Dim Ground As GroundCollisionChunk = Saved.RootChunk.GetChildOfType(Of GroundCollisionChunk)(Chunk.Types.GroundCollision)
+        Assert.Equal(3, Ground.Indices.Length)
+        Assert.All(Ground.Positions, Sub(Position) Assert.Equal(0, Position.X))
+    End Sub
+
     Private Shared Function Wall(File As File, Start As Vector3, [End] As Vector3, Normal As Vector3) As WallCollisionChunk
         Return New WallCollisionChunk(File, Chunk.Types.WallCollision) With {.Start = Start, .End = [End], .Normal = Normal}
     End Function

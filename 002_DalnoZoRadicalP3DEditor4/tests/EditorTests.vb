@@ -110,6 +110,7 @@ Public Class EditorTests
         Dim FilePath As String = SaveNewFile(Sub(File)
                                                  Add(New BoundingBoxChunk(File, New Vector3(1, 2, 3), New Vector3(4, 5, 6)), File.RootChunk)
                                                  Add(New UnknownChunk(File, &H12345678UI) With {.Data = Enumerable.Range(0, 20).Select(Function(I) CByte(I)).ToArray()}, File.RootChunk)
+                                                 Add(New OldPrimGroupChunk(File, 0, "", OldPrimGroupChunk.PrimitiveTypes.TriangleList) With {.VertexType = VertexTypes.UV Or VertexTypes.Normal}, File.RootChunk)
                                              End Sub)
         Dim HexText As String = Nothing
         RunOnUIThread(Sub()
@@ -129,6 +130,14 @@ Public Class EditorTests
                           Editor.ListBox1.SelectedIndex = 0
                           Raise(Editor.ListBox1, "OnKeyDown", New KeyEventArgs(Keys.Enter))
                           HexText = Application.OpenForms.Cast(Of Form)().Single(Function(Form) Form.Text = "Data").Controls.OfType(Of TextBox)().Single().Text
+
+                          ' A combination of flags is none of the dropdown's entries: OK keeps it.
+                          Dim GroupWindow As ChunkEditorWindow = EditChunk(Window, Root.Children(2))
+                          GroupWindow.ComboBox1.SelectedItem = "Value Editor"
+                          Editor = CurrentEditor(Of ValueChunkEditor)(GroupWindow)
+                          Editor.ListBox1.SelectedIndex = Editor.ListBox1.Items.Cast(Of String)().ToList().FindIndex(Function(Item) Item.StartsWith("VertexType"))
+                          AnswerWindows(Of EditValueWindow)(Sub(Dialog) Dialog.Button1.PerformClick(), Sub() Raise(Editor.ListBox1, "OnKeyDown", New KeyEventArgs(Keys.Enter)))
+                          Assert.Equal(VertexTypes.UV Or VertexTypes.Normal, DirectCast(Root.Children(2), OldPrimGroupChunk).VertexType)
                           CloseWindows(Window)
                       End Sub)
         Assert.Equal(New Vector3(7, 8, 9), ReadBack(Of BoundingBoxChunk)(FilePath, Chunk.Types.BBox).High)

@@ -90,6 +90,21 @@ Public Class FrontendToolTests
     End Sub
 
     <Fact>
+    Public Sub ImportingAScreenOrPageFromAFileThatIsNotXMLShowsTheError()
+        Dim BadPath As String = WriteTempFile("bad.scr", Text.Encoding.ASCII.GetBytes("not xml"))
+        RunOnUIThread(Sub()
+                          Dim Window As MainWindow = StartMainWindow()
+                          Dim Project As FrontendProjectChunk = Add(Of FrontendProjectChunk)(Window.NewFile().File.RootChunk, Chunk.Types.FrontendProject, "frontend.prj")
+                          Dim Screen As FrontendScreenChunk = Add(Of FrontendScreenChunk)(Project, Chunk.Types.FrontendScreen, "main.scr")
+                          Screen.PageNames = {"main.pag"}
+                          Assert.Single(RunTool(Window, Screen, "Import Screen...", BadPath))
+                          Assert.Equal({"main.pag"}, Screen.PageNames)
+                          Assert.Single(RunTool(Window, Add(Of FrontendPageChunk)(Project, Chunk.Types.FrontendPage, "main.pag"), "Import Page...", BadPath))
+                          Window.Close()
+                      End Sub)
+    End Sub
+
+    <Fact>
     Public Sub ExportsALanguageAsINIAndImportsAnEditedINI()
         Dim IniPath As String = IO.Path.Combine(IO.Path.GetDirectoryName(WriteTempFile("x", {})), "english.ini")
         RunOnUIThread(Sub()

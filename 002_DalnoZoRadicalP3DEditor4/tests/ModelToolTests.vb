@@ -193,6 +193,41 @@ Public Class ModelToolTests
     End Sub
 
     <Fact>
+    Public Sub ImportsASkinModelXMLWhoseSkeletonAndShaderAreNotLoaded()
+        Dim Vertex As String = "<Vertex PositionX=""{0}"" PositionY=""0"" PositionZ=""0"" U=""0"" V=""0""><Matrix Name=""arm"" Weight=""1""/></Vertex>"
+        Dim XMLPath As String = WriteTempFile("skin.xml", System.Text.Encoding.ASCII.GetBytes("<Model SkeletonName=""gone""><Joint Name=""root""/><Joint Name=""arm""/>" &
+            "<Mesh Name=""body"" VertexCount=""3"" PrimitiveCount=""1""><Shader Name=""lost_m"">" & String.Format(Vertex, 0) & String.Format(Vertex, 1) & String.Format(Vertex, 2) &
+            "<Primitive Vertex1=""0"" Vertex2=""1"" Vertex3=""2""/></Shader></Mesh></Model>"))
+        Dim Saved As File = WithFile(Function(File)
+                                         Dim Skin As New SkinChunk(File, Chunk.Types.Skin) With {.Name = "body", .SkeletonName = "gone"}
+                                         PrimGroup(File, "old", QuadPositions).Add(Skin)
+                                         Return {Skin}
+                                     End Function,
+                                     Sub(Window, File) Assert.Empty(RunTool(Window, File.RootChunk.Children(0), "Import Model XML...", XMLPath)))
+        ' The joints named in the file number the matrices, and the group keeps its shader name.
+        Dim Group As OldPrimGroupChunk = DirectCast(Saved.RootChunk.Children(0).Children(0), OldPrimGroupChunk)
+        Assert.Equal({"lost_m", "3"}, {Group.ShaderName, CStr(Group.NumVertices)})
+        Assert.Equal({1UI}, Group.GetMatrixPalette().Matrices)
+    End Sub
+
+    <Fact>
+    Public Sub ImportToolsShowAFileThatIsNotXMLAsAnError()
+        Dim BadPath As String = WriteTempFile("bad.xml", System.Text.Encoding.ASCII.GetBytes("not xml"))
+        Dim Saved As File = WithFile(Function(File)
+                                         Dim Skin As New SkinChunk(File, Chunk.Types.Skin) With {.Name = "body", .SkeletonName = "sk"}
+                                         PrimGroup(File, "m", QuadPositions).Add(Skin)
+                                         Return {Skin, Mesh(File, "box", PrimGroup(File, "m", QuadPositions))}
+                                     End Function,
+                                     Sub(Window, File)
+                                         Assert.Single(RunTool(Window, File.RootChunk.Children(0), "Import Skin", BadPath))
+                                         Assert.Single(RunTool(Window, File.RootChunk.Children(1), "Import Model XML...", BadPath))
+                                         Assert.Single(RunTool(Window, File.RootChunk, "Import All Static World Mesh Models XML...", BadPath))
+                                     End Sub)
+        Assert.Equal("Skin Mesh", TypeNames(Saved.RootChunk.Children))
+        Assert.All(Saved.RootChunk.Children, Sub(Model) Assert.Equal(QuadPositions, DirectCast(Model.Children(0), OldPrimGroupChunk).GetPositionList().Positions))
+    End Sub
+
+    <Fact>
     Public Sub ExportsAndImportsAllStaticWorldMeshModelXMLs()
         Dim XMLPath As String = TempPath("world.xml")
         Dim Document As New XmlDocument()
@@ -253,6 +288,9 @@ Public Class ModelToolTests
                                          RunTool(Window, File.RootChunk.Children(0), "Export Skeleton 2 Model XML", XMLPath)
                                          Text = IO.File.ReadAllText(XMLPath)
                                          RunTool(Window, File.RootChunk.Children(1), "Import Skeleton 2 Model XML", XMLPath)
+                                         ' A file with no skeleton of the kind read leaves the selected one in place.
+                                         IO.File.WriteAllText(XMLPath, Text.Replace("Type=""0x23000""", "Type=""0x4500"""))
+                                         RunTool(Window, File.RootChunk.Children(0), "Import Skeleton 2 Model XML", XMLPath)
                                      End Sub)
         Assert.Contains("<Pure3DChunk Type=""0x23000""", Text)
         Assert.Contains("Value=""arm""", Text)

@@ -93,6 +93,9 @@ Public Class TreeEditingTests
                           Dim Root As Chunk = Window.OpenFile(FilePath).File.RootChunk
                           Clipboard.Clear()
                           Assert.False(Util.PasteInsideChunk(Root))
+                          ' Another program's data of the chunk format, a stream, holds no chunks.
+                          Clipboard.SetData("Pure3DChunk", New IO.MemoryStream({1, 2, 3, 4}))
+                          Assert.False(Util.PasteInsideChunk(Root))
                           Window.TreeView1.SelectedNode = Window.TreeView1.Nodes(0).Nodes(2)
                           Window.EditToolStripMenuItem.ShowDropDown()
                           Dim Paste As ToolStripItem = Window.EditToolStripMenuItem.DropDownItems.Cast(Of ToolStripItem)().First(Function(Item) Item.Text = "&Paste Inside")

@@ -199,6 +199,47 @@ Public Class ViewerTests
     End Sub
 
     <Fact>
+    Public Sub SavesTheViewAsAPNG()
+        Dim FilePath As String = WriteModelFile(), ImagePath As String = TempPath("view.png")
+        RunOnUIThread(Sub()
+                          Dim Window As MainWindow = StartMainWindow()
+                          Dim Viewer As ModelChunkViewer = OpenViewer(Window, Window.OpenFile(FilePath).File.RootChunk.Children(0))
+                          AnswerFileDialogs(ImagePath, Sub() Viewer.SaveImageToolStripMenuItem.PerformClick())
+                          Using Image As New Bitmap(ImagePath)
+                              Assert.Equal(Viewer.Size, Image.Size)
+                          End Using
+                          Viewer.FindForm().Close()
+                          Window.Close()
+                      End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub ADynamicWorldMeshsCollisionBoxIsListedOnceWithASphereReachingItsCorners()
+        AddTypes()
+        Dim Made As New File(Nothing)
+        Dim World As Chunk = CreateChunk(Made, Chunk.Types.DynamicWorldMesh)
+        Dim Collision As Chunk = CreateChunk(Made, Chunk.Types.CollisionObject), Volume As Chunk = CreateChunk(Made, Chunk.Types.CollisionVolume)
+        Dim Box As CollisionOBBChunk = CreateChunk(Made, Chunk.Types.CollisionOBB)
+        Box.Length1 = 1.5F : Box.Length2 = 1.5F : Box.Length3 = 1.5F
+        For Each Vector As Vector3 In {New Vector3(0, 0, 0), New Vector3(1, 0, 0), New Vector3(0, 1, 0), New Vector3(0, 0, 1)}
+            Dim VectorChunk As CollisionVectorChunk = CreateChunk(Made, Chunk.Types.CollisionVector)
+            VectorChunk.Vector = Vector : VectorChunk.Add(Box)
+        Next
+        Box.Add(Volume) : Volume.Add(Collision) : Collision.Add(World) : World.Add(Made.RootChunk)
+        Dim FilePath As String = WriteTempFile("world.p3d", {})
+        Made.Save(FilePath)
+        RunOnUIThread(Sub()
+                          Dim Window As MainWindow = StartMainWindow()
+                          Dim Viewer As ModelChunkViewer = OpenViewer(Window, Window.OpenFile(FilePath).File.RootChunk.Children(0))
+                          Dim Entities = DirectCast(GetType(ModelChunkViewer).GetField("CollisionEntities", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).GetValue(Viewer), List(Of ModelChunkViewer.Entity))
+                          Dim Prop = DirectCast(DirectCast(Assert.Single(Entities).Renderable, ModelChunkViewer.RenderableList).Renderables.Single(), ModelChunkViewer.PrimitiveGroupsProp)
+                          Assert.Equal(1.5 * Math.Sqrt(3), Prop.BoundingSphereRadius, 4)
+                          Viewer.FindForm().Close()
+                          Window.Close()
+                      End Sub)
+    End Sub
+
+    <Fact>
     Public Sub FrustumHoldsSpheresInsideOrCrossingItsPlanes()
         ' Camera at the origin looking along +Z; 90 degrees across, clip from 1 to 100.
         Dim Frustum As New Frustum()
