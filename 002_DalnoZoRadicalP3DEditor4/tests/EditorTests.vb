@@ -135,7 +135,7 @@ Public Class EditorTests
                           Dim GroupWindow As ChunkEditorWindow = EditChunk(Window, Root.Children(2))
                           GroupWindow.ComboBox1.SelectedItem = "Value Editor"
                           Editor = CurrentEditor(Of ValueChunkEditor)(GroupWindow)
-                          Editor.ListBox1.SelectedIndex = Editor.ListBox1.Items.Cast(Of String)().ToList().FindIndex(Function(Item) Item.StartsWith("VertexType"))
+                          Editor.ListBox1.SelectedItem = Editor.ListBox1.Items.Cast(Of String)().Single(Function(Item) Item.StartsWith("Vertex Type = "))
                           AnswerWindows(Of EditValueWindow)(Sub(Dialog) Dialog.Button1.PerformClick(), Sub() Raise(Editor.ListBox1, "OnKeyDown", New KeyEventArgs(Keys.Enter)))
                           Assert.Equal(VertexTypes.UV Or VertexTypes.Normal, DirectCast(Root.Children(2), OldPrimGroupChunk).VertexType)
                           CloseWindows(Window)
