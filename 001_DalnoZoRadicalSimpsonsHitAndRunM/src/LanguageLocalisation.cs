@@ -3,10 +3,8 @@ using System.Windows.Forms;
 using System.Drawing;
 using System.Text.RegularExpressions;
 using System.Text;
-using System.Resources;
 using System.Globalization;
 using System.Collections.Generic;
-using System.Linq;
 
 namespace DalnoZo.Radical.Simpsons.HitAndRun.ModLauncherSupport
 {
@@ -432,19 +430,19 @@ namespace DalnoZo.Radical.Simpsons.HitAndRun.ModLauncherSupport
                         SizeF TextSize = Graphics.MeasureString(NewText, Control.Font, new SizeF(0, 0), Format);
                         Format.Dispose();
 
-                        int OldWidth, LargeWidth, SmallWidth, MinimumWidth;
+                        int OldWidth, TightWidth, PaddedWidth, MinimumWidth;
 
                         OldWidth = Control.Width;
                         // A button stays 75 wide unless the text plus 10 would exceed that, and
                         // then it becomes the text plus 20. For example, text 60 wide gives 70, so
                         // the width stays 75; text 70 wide gives 80, so the width becomes 90.
-                        LargeWidth = (int)Math.Round(TextSize.Width) + 2 * 5;
-                        SmallWidth = (int)Math.Round(TextSize.Width) + 2 * 10;
+                        TightWidth = (int)Math.Round(TextSize.Width) + 2 * 5;
+                        PaddedWidth = (int)Math.Round(TextSize.Width) + 2 * 10;
                         MinimumWidth = 75;
 
-                        if (MinimumWidth < LargeWidth)
+                        if (MinimumWidth < TightWidth)
                         {
-                            MinimumWidth = SmallWidth;
+                            MinimumWidth = PaddedWidth;
                         }
 
                         if (MinimumWidth != OldWidth)
@@ -506,7 +504,7 @@ namespace DalnoZo.Radical.Simpsons.HitAndRun.ModLauncherSupport
                 ToolStripItem.Text = ApplyAuto(ToolStripItem.Text, true, GetAutoReplacements()/* Need to get the replacements again, because the first GetAutoReplacements() might be too early */);
                 if (ToolStripItem is ToolStripMenuItem)
                 {
-                    var Menu = ((ToolStripMenuItem)ToolStripItem);
+                    var Menu = (ToolStripMenuItem)ToolStripItem;
                     foreach (ToolStripItem Current in Menu.DropDownItems)
                     {
                         Apply(Current, Replacements);
