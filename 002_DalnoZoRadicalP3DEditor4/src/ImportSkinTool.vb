@@ -1,30 +1,130 @@
 Partial Friend Class ImportSkinTool
-    ''' <summary>
-    ''' Builds one triangle-list old prim group from PrimitiveGroup and appends it to SkinChunk,
-    ''' as ImportModelXMLTool.AddPrimitiveGroup does for a model: positions, normals, UVs, each
-    ''' vertex's matrices as positions in the group's MatrixPalette, weights only when some vertex
-    ''' has more than one matrix, the palette, and an index list unless the triangles use the
-    ''' vertices 0, 1, 2, 3... in order.
-    ''' </summary>
-    Private Shared Sub AddPrimitiveGroup(ByVal SkinChunk As Pure3D.SkinChunk, ByVal Shader As Skin2.Shader, ByVal PrimitiveGroup As Skin2.Shader.PrimitiveGroup)
-        Dim File As Pure3D.File = SkinChunk.File
-        Dim Vertices As List(Of Skin.Mesh.Shader.Vertex) = PrimitiveGroup.Vertices
-        Dim PrimGroupChunk As New Pure3D.OldPrimGroupChunk(File, 0, If(Shader.Shader Is Nothing, "", Shader.Shader.Name), Pure3D.OldPrimGroupChunk.PrimitiveTypes.TriangleList)
-        PrimGroupChunk.NumVertices = CUInt(Vertices.Count)
-        PrimGroupChunk.NumIndices = CUInt(PrimitiveGroup.Primitives.Count) * 3UI
-        PrimGroupChunk.NumMatrices = CUInt(PrimitiveGroup.MatrixPalette.Count)
-        ' Unused matrix slots take palette position 0 and weight 0; the fourth weight is not kept.
-        Dim Slot As Func(Of Skin.Mesh.Shader.Vertex, Integer, Integer) = Function(Vertex, I) If(I < Vertex.Matrices.Count, PrimitiveGroup.MatrixPalette.IndexOf(Vertex.Matrices(I).Matrix), 0)
-        Dim Weight As Func(Of Skin.Mesh.Shader.Vertex, Integer, Single) = Function(Vertex, I) If(I < Vertex.Matrices.Count, Vertex.Matrices(I).Weight, 0)
-        Dim Indices As UInteger() = PrimitiveGroup.Primitives.SelectMany(Function(Primitive) {Primitive.Vertex1, Primitive.Vertex2, Primitive.Vertex3}).Select(Function(Vertex) CUInt(Vertices.IndexOf(Vertex))).ToArray()
-
-        Call New Pure3D.PositionListChunk(File, Vertices.Select(Function(Vertex) Vertex.Position).ToArray()).Add(PrimGroupChunk)
-        Call New Pure3D.NormalListChunk(File, Vertices.Select(Function(Vertex) Vertex.Normal).ToArray()).Add(PrimGroupChunk)
-        Call New Pure3D.UVListChunk(File, 0, Vertices.Select(Function(Vertex) Vertex.UV).ToArray()).Add(PrimGroupChunk)
-        Call New Pure3D.MatrixListChunk(File, Vertices.Select(Function(Vertex) Color.FromArgb(Slot(Vertex, 0), Slot(Vertex, 1), Slot(Vertex, 2), Slot(Vertex, 3))).ToArray()).Add(PrimGroupChunk)
-        If Vertices.Any(Function(Vertex) Vertex.Matrices.Count > 1) Then Call New Pure3D.WeightListChunk(File, Vertices.Select(Function(Vertex) New SlimDX.Vector3(Weight(Vertex, 0), Weight(Vertex, 1), Weight(Vertex, 2))).ToArray()).Add(PrimGroupChunk)
-        Call New Pure3D.MatrixPaletteChunk(File, PrimitiveGroup.MatrixPalette.ToArray()).Add(PrimGroupChunk)
-        If Indices.Length <> Vertices.Count OrElse Indices.Where(Function(Index, I) Index <> I).Any() Then Call New Pure3D.IndexListChunk(File, Indices).Add(PrimGroupChunk)
-        PrimGroupChunk.Add(SkinChunk, -1, Pure3D.ChangeReasons.Create)
+    Implements MainWindow.ITool
+    Public Sub New()
     End Sub
+    Public Function GetName(ByVal Chunk As Boolean, ByVal Chunk2 As Pure3D.Chunk) As String Implements MainWindow.ITool.GetName
+        Return "Import Skin"
+    End Function
+    Public Function GetToolType() As MainWindow.ToolType Implements MainWindow.ITool.GetToolType
+        Return MainWindow.ToolType.Skin
+    End Function
+    ''' <summary>
+    ''' Only the skin itself qualifies, since import replaces every prim group of the skin.
+    ''' </summary>
+    Public Function IsAvailable(ByVal Chunk As Boolean, ByVal Chunk2 As Pure3D.Chunk) As Boolean Implements MainWindow.ITool.IsAvailable
+        If Chunk2 Is Nothing Then Return False
+        If GetType(Pure3D.SkinChunk).IsAssignableFrom(Chunk2.GetType()) Then Return True
+        Return False
+    End Function
+    Public Function IsTicked(ByVal SubItemIndex As Integer) As Boolean Implements MainWindow.ITool.IsTicked
+        Return False
+    End Function
+    ''' <summary>
+    ''' Everything is parsed and regrouped before any existing prim group is deleted. A load
+    ''' error, a rejected primitive or a cancel at the warning prompt therefore leaves the skin
+    ''' unchanged.
+    ''' </summary>
+    Public Sub OnClick(ByVal Chunk As Boolean, ByVal Chunk2 As Pure3D.Chunk, ByVal SubItemIndex As Integer) Implements MainWindow.ITool.OnClick
+        Dim Name As String
+        If GetType(Pure3D.NamedChunk).IsAssignableFrom(Chunk2.GetType()) Then
+            Name = DirectCast(Chunk2, Pure3D.NamedChunk).Name
+        Else
+            Name = Nothing
+        End If
+        Using FileDialog As New Windows.Forms.OpenFileDialog()
+            If Name IsNot Nothing Then FileDialog.FileName = Name
+            FileDialog.DefaultExt = "xml"
+            FileDialog.RestoreDirectory = True
+            FileDialog.Filter = "Meldara' Pure3D Editor Skin XML Files (*.xml)|*.xml|All Files (*.*)|*.*"
+            If FileDialog.ShowDialog() = Windows.Forms.DialogResult.OK Then
+                Dim Document As New Xml.XmlDocument
+                ' No external resources such as DTDs are fetched while loading.
+                Document.XmlResolver = Nothing
+                Dim Skin As New Skin
+                Dim SkinChunk As Pure3D.SkinChunk = DirectCast(Chunk2, Pure3D.SkinChunk)
+                ' If the skeleton is not found, the load proceeds without it.
+                Dim SkeletonChunk As Pure3D.SkeletonChunk = References.GetReferencedChunk(Of Pure3D.SkeletonChunk)(Chunk2, New Pure3D.Chunk.Types() {Pure3D.Chunk.Types.Skeleton}, SkinChunk.SkeletonName)
+                If SkeletonChunk IsNot Nothing Then Skin.AddSkeletonChunk(SkeletonChunk)
+                Dim Skin2 As New Skin2
+                Try
+                    Document.Load(FileDialog.FileName)
+                    Skin.Load(Document)
+                    Dim Warnings As New List(Of String)
+                    For Each Mesh As Skin.Mesh In Skin.Meshes
+                        If Mesh.Shader2 IsNot Nothing Then
+                            ' False means a primitive failed CheckMatrices. The import stops
+                            ' before the skin is changed, and any collected warnings are not
+                            ' shown.
+                            If Skin2.AddShader(Mesh.Shader2, Warnings) = False Then Exit Sub
+                        End If
+                        For Each Shader As KeyValuePair(Of Skin.Shader, Skin.Mesh.Shader) In Mesh.Shaders
+                            If Skin2.AddShader(Shader.Value, Warnings) = False Then Exit Sub
+                        Next
+                    Next
+                    ' One warning is shown on its own, and several are listed one per line
+                    ' under a heading. Cancel stops the import before the skin is changed.
+                    If Warnings.Count > 0 Then
+                        Dim Message As String
+                        If Warnings.Count > 1 Then
+                            Message = "The following warnings occurred when attempting to import the skin:" & ControlChars.NewLine
+                            For Each Warning As String In Warnings
+                                Message &= ControlChars.NewLine & Warning
+                            Next
+                        Else
+                            Message = Warnings(0)
+                        End If
+                        If TaskMessage.Show(My.Forms.MainWindow, TaskMessage.TaskMessageIcon.Warning, TaskMessage.TaskMessageButtons.OKCancel, Message, Nothing, False, False) = TaskMessage.TaskMessageResult.Cancel Then Exit Sub
+                    End If
+                Catch ex As Exception
+                    ' Any exception from loading or regrouping is shown, and the import stops
+                    ' before deletion.
+                    TaskMessage.Show(My.Forms.MainWindow, TaskMessage.TaskMessageIcon.Error, TaskMessage.TaskMessageButtons.OK, ex.Message, Nothing, False, False)
+                    Exit Sub
+                End Try
+                Dim I As Int32 = 0
+                While I < SkinChunk.Children.Count
+                    ' The type comparisons are exact, so both old and new prim group chunks
+                    ' are deleted but subclasses of them are kept.
+                    If SkinChunk.Children(I).GetType() Is GetType(Pure3D.OldPrimGroupChunk) Or SkinChunk.Children(I).GetType() Is GetType(Pure3D.PrimGroupChunk) Then
+                        SkinChunk.Children(I).Remove(Pure3D.ChangeReasons.Delete)
+                    Else
+                        I += 1
+                    End If
+                End While
+                ' Groups without a shader are added first, then each shader's groups. Within
+                ' each shader, unweighted groups come before weighted ones.
+                If Skin2.Shader2 IsNot Nothing Then
+                    For Each PrimitiveGroup As Skin2.Shader.PrimitiveGroup In Skin2.Shader2.PrimitiveGroups
+                        AddPrimitiveGroup(SkinChunk, Skin2.Shader2, PrimitiveGroup)
+                    Next
+                    For Each PrimitiveGroup As Skin2.Shader.PrimitiveGroup In Skin2.Shader2.PrimitiveGroups2
+                        AddPrimitiveGroup(SkinChunk, Skin2.Shader2, PrimitiveGroup)
+                    Next
+                End If
+                For Each Shader As Skin2.Shader In Skin2.Shaders.Values
+                    For Each PrimitiveGroup As Skin2.Shader.PrimitiveGroup In Shader.PrimitiveGroups
+                        AddPrimitiveGroup(SkinChunk, Shader, PrimitiveGroup)
+                    Next
+                    For Each PrimitiveGroup As Skin2.Shader.PrimitiveGroup In Shader.PrimitiveGroups2
+                        AddPrimitiveGroup(SkinChunk, Shader, PrimitiveGroup)
+                    Next
+                Next
+                ' Bounds are recomputed once all new groups are in place, and then a single
+                ' Edit change is raised for the skin.
+                SkinChunk.UpdateBounds()
+                SkinChunk.OnDataChanged(Pure3D.ChangeReasons.Edit)
+            End If
+        End Using
+    End Sub
+    Public Sub OnKeyDown(ByVal e As System.Windows.Forms.KeyEventArgs) Implements MainWindow.ITool.OnKeyDown
+    End Sub
+    Public Function ShortcutKeyDisplayString() As String Implements MainWindow.ITool.ShortcutKeyDisplayString
+        Return Nothing
+    End Function
+    Public Function GetSubItemNames(ByVal Chunk As Boolean, ByVal Chunk2 As Pure3D.Chunk) As String() Implements MainWindow.ITool.GetSubItemNames
+        Return Nothing
+    End Function
+    Public Function IsEnabled(ByVal SubItemIndex As Integer) As Boolean Implements MainWindow.ITool.IsEnabled
+        Return True
+    End Function
 End Class
