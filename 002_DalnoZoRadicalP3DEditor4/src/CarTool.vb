@@ -1,6 +1,5 @@
 Imports DalnoZo.Radical.Simpsons.HitAndRun
-Imports DalnoZo.Radical.Simpsons.HitAndRun.Gizmos
-Imports Pure3D
+Imports DalnoZo.Radical.Pure3D
 
 ''' <summary>
 ''' Base for Tools menu entries that act on one car of a file. Subclasses supply OnClick and GetName

@@ -1,4 +1,4 @@
-Imports Pure3D
+Imports DalnoZo.Radical.Pure3D
 Imports SlimDX
 Imports DalnoZo
 

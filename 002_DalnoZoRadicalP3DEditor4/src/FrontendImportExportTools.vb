@@ -5,8 +5,7 @@ Imports System.Xml
 
 Imports DalnoZo
 
-Imports Pure3D
-Imports Pure3D.Extensions
+Imports DalnoZo.Radical.Pure3D
 
 
 Friend Class ImportFrontendTool

@@ -1,5 +1,5 @@
 Imports System.Text
-Imports Pure3D
+Imports DalnoZo.Radical.Pure3D
 Imports System.IO
 Imports DalnoZo.Radical.Simpsons.HitAndRun
 Imports DalnoZo.Radical.Simpsons.HitAndRun.Util

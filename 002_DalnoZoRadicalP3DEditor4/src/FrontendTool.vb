@@ -1,4 +1,4 @@
-Imports Pure3D
+Imports DalnoZo.Radical.Pure3D
 
 ''' <summary>
 ''' Base for tools on frontend project, screen and page chunks. Subclasses supply only the name and

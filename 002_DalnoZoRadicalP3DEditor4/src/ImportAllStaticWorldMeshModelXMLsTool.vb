@@ -1,6 +1,6 @@
 Imports System.Xml
 Imports System.IO
-Imports Pure3D
+Imports DalnoZo.Radical.Pure3D
 Imports System.Runtime.InteropServices
 Imports DalnoZo.Radical.Simpsons.HitAndRun
 

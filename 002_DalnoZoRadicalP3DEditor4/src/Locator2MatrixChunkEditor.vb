@@ -1,5 +1,5 @@
 Imports DalnoZo.Radical
-Imports Pure3D
+Imports DalnoZo.Radical.Pure3D
 Imports DalnoZo.Radical.Simpsons.HitAndRun
 Imports SlimDX
 

@@ -1,12 +1,10 @@
 Imports System
 Imports SlimDX
 Imports SlimDX.Direct3D9
-Imports SlimDX.Windows
 Imports System.Drawing
 Imports System.Windows.Forms
 Imports System.Runtime.InteropServices
-Imports Pure3D
-Imports Pure3D.Extensions
+Imports DalnoZo.Radical.Pure3D
 Imports System.Collections.Generic
 Imports DalnoZo.Radical.Simpsons.HitAndRun.Util
 

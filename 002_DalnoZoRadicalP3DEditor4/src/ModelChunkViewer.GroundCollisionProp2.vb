@@ -1,5 +1,5 @@
-Imports Pure3D
-Imports Pure3D.Chunks
+Imports DalnoZo.Radical.Pure3D
+Imports DalnoZo.Radical.Pure3D.Chunks
 Imports SlimDX
 Imports SlimDX.Direct3D9
 Imports System.Math, System.Drawing, System.Drawing.Imaging, System.Runtime.InteropServices, System.Text.RegularExpressions

@@ -1,5 +1,4 @@
 Imports DalnoZo.Radical.Simpsons.HitAndRun
-Imports DalnoZo.Radical.Simpsons.HitAndRun.Pure3D
 
 Imports System.Math
 

@@ -1,8 +1,7 @@
-Imports Pure3D
+Imports DalnoZo.Radical.Pure3D
 Imports SlimDX
 Imports SlimDX.Direct3D9
 Imports DalnoZo.Radical.Simpsons.HitAndRun
-Imports DalnoZo.Radical.Simpsons.HitAndRun.Renderware
 Imports DalnoZo.Radical.Simpsons.HitAndRun.Util
 
 Partial Class ModelChunkViewer

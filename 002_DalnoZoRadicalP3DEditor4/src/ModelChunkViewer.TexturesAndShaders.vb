@@ -1,16 +1,13 @@
 Imports SlimDX
 Imports SlimDX.Direct3D9
-Imports SlimDX.D3DCompiler
 Imports System.Drawing
 Imports System.Math
 Imports System.Windows.Forms
 Imports System.Collections.Generic
 Imports DalnoZo.Radical.P3DEditor4.MainWindow
 
-Imports Pure3D
-Imports Pure3D.ModelChunk
-Imports Pure3D.ShaderChunk
-Imports Pure3D.Particles
+Imports DalnoZo.Radical.Pure3D
+Imports DalnoZo.Radical.Pure3D.ShaderChunk
 
 Partial Friend Class ModelChunkViewer
     Inherits Direct3DControl

@@ -4,7 +4,6 @@ Imports System.ComponentModel
 Imports System.Math
 Imports SlimDX
 Imports SlimDX.Direct3D9
-Imports SlimDX.Windows
 Imports DalnoZo.Radical.Simpsons.HitAndRun.ModLauncherSupport.InterprocessCommunication
 Imports DalnoZo
 

@@ -1,7 +1,7 @@
 Imports System.Xml
 Imports DalnoZo.Radical
 Imports DalnoZo.Radical.Simpsons.HitAndRun
-Imports Pure3D
+Imports DalnoZo.Radical.Pure3D
 
 ''' <summary>
 ''' Converts chunks to XML and back. Each chunk is an element with a hex Type attribute, one

@@ -1,4 +1,4 @@
-Imports Pure3D
+Imports DalnoZo.Radical.Pure3D
 Imports DalnoZo.Radical.P3DEditor4.MainWindow
 Friend MustInherit Class P3DXMLTool
 	Implements ITool

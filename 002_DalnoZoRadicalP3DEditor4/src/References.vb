@@ -1,6 +1,5 @@
 Imports DalnoZo.Radical.Simpsons.HitAndRun
-Imports DalnoZo.Radical.Simpsons.HitAndRun.Gizmos
-Imports Pure3D
+Imports DalnoZo.Radical.Pure3D
 
 ''' <summary>
 ''' Works out which chunk kinds can be referenced and whether one chunk refers to another by name.

@@ -1,4 +1,4 @@
-Imports Pure3D
+Imports DalnoZo.Radical.Pure3D
 Imports System.Windows.Forms
 Imports System.Drawing
 

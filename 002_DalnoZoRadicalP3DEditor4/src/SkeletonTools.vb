@@ -1,4 +1,4 @@
-Imports Pure3D
+Imports DalnoZo.Radical.Pure3D
 
 ''' <summary>
 ''' Base for tools on either kind of skeleton. The type code and the SkeletonChunk class must both

@@ -1,6 +1,5 @@
-Imports Pure3D
-Imports Pure3D.Chunk.Types
-Imports Pure3D.ChunkExtensions
+Imports DalnoZo.Radical.Pure3D
+Imports DalnoZo.Radical.Pure3D.Chunk.Types
 
 Imports System.Math
 Imports System.Xml

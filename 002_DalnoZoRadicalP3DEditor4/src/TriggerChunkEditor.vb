@@ -1,4 +1,4 @@
-Imports DalnoZo.Radical, Pure3D, SlimDX
+Imports DalnoZo.Radical, DalnoZo.Radical.Pure3D, SlimDX
 Class TriggerChunkEditor
     Implements MainWindow.IChunkEditor, IChunkListener
 

@@ -1,6 +1,6 @@
 Imports System.Windows.Forms
 
-Imports Pure3D
+Imports DalnoZo.Radical.Pure3D
 Imports SlimDX
 Imports System.Drawing
 

@@ -1,6 +1,6 @@
 Imports DalnoZo.Radical
 Imports SlimDX
-Imports Pure3D
+Imports DalnoZo.Radical.Pure3D
 Imports System.Reflection
 Imports System.Windows.Forms
 
