@@ -1,6 +1,6 @@
 Friend Class AddMissingRenderStatusChunks
     Implements MainWindow.ITool
-    Public Function GetName(ByVal Chunk As Boolean, ByVal Chunk2 As Pure3D.Chunk) As String Implements MainWindow.ITool.GetName
+    Public Function GetName(ByVal InContextMenu As Boolean, ByVal Chunk2 As Pure3D.Chunk) As String Implements MainWindow.ITool.GetName
         Return "Add Missing " & MainWindow.GetChunkTypeName(Pure3D.Chunk.Types.RenderStatus) & " Chunks"
     End Function
     Public Function GetToolType() As DalnoZo.Radical.P3DEditor4.MainWindow.ToolType Implements MainWindow.ITool.GetToolType
@@ -22,7 +22,7 @@ Friend Class AddMissingRenderStatusChunks
             Return False
         End If
     End Function
-    Public Function IsAvailable(ByVal Chunk As Boolean, ByVal Chunk2 As Pure3D.Chunk) As Boolean Implements MainWindow.ITool.IsAvailable
+    Public Function IsAvailable(ByVal InContextMenu As Boolean, ByVal Chunk2 As Pure3D.Chunk) As Boolean Implements MainWindow.ITool.IsAvailable
         ' With nothing selected there is no tree to search, so the tool is unavailable.
         If Chunk2 Is Nothing Then Return False
         Return HasMeshesWithoutRenderStatusChunks(Chunk2)
@@ -43,7 +43,7 @@ Friend Class AddMissingRenderStatusChunks
             Next
         End If
     End Sub
-    Public Sub OnClick(ByVal Chunk As Boolean, ByVal Chunk2 As Pure3D.Chunk, ByVal SubItemIndex As Integer) Implements MainWindow.ITool.OnClick
+    Public Sub OnClick(ByVal InContextMenu As Boolean, ByVal Chunk2 As Pure3D.Chunk, ByVal SubItemIndex As Integer) Implements MainWindow.ITool.OnClick
         AddMissingRenderStatusChunks(Chunk2)
     End Sub
     Public Sub OnKeyDown(ByVal e As System.Windows.Forms.KeyEventArgs) Implements MainWindow.ITool.OnKeyDown
@@ -51,7 +51,7 @@ Friend Class AddMissingRenderStatusChunks
     Public Function ShortcutKeyDisplayString() As String Implements MainWindow.ITool.ShortcutKeyDisplayString
         Return Nothing
     End Function
-    Public Function GetSubItemNames(ByVal Chunk As Boolean, ByVal Chunk2 As Pure3D.Chunk) As String() Implements MainWindow.ITool.GetSubItemNames
+    Public Function GetSubItemNames(ByVal InContextMenu As Boolean, ByVal Chunk2 As Pure3D.Chunk) As String() Implements MainWindow.ITool.GetSubItemNames
         Return Nothing
     End Function
     Public Function IsEnabled(ByVal SubItemIndex As Integer) As Boolean Implements MainWindow.ITool.IsEnabled

@@ -7,10 +7,10 @@ Imports DalnoZo.Radical.Pure3D
 ''' </summary>
 Friend MustInherit Class CarTool : Implements MainWindow.ITool
 #Region "Custom"
-  Public Overloads Function IsAvailable(ByVal Chunk As Boolean, ByVal Chunk2 As Chunk) As Boolean Implements MainWindow.ITool.IsAvailable
-    ' A True flag always makes the tool unavailable. Otherwise it is available when at least one
+  Public Overloads Function IsAvailable(ByVal InContextMenu As Boolean, ByVal Chunk2 As Chunk) As Boolean Implements MainWindow.ITool.IsAvailable
+    ' InContextMenu True always makes the tool unavailable. Otherwise it is available when at least one
     ' loaded car passes the per-car check, so a file with no cars gives False.
-    If Not Chunk Then
+    If Not InContextMenu Then
       Dim Cars() As Util.Car = Util.LoadCars(Chunk2)
       For Each Car As Util.Car In Cars
         If IsAvailable(Car, Cars) Then Return True
@@ -23,7 +23,7 @@ Friend MustInherit Class CarTool : Implements MainWindow.ITool
     Return True
   End Function
 
-  Public Overloads Sub OnClick(ByVal Chunk As Boolean, ByVal Chunk2 As Chunk, ByVal SubItemIndex As Integer) Implements MainWindow.ITool.OnClick
+  Public Overloads Sub OnClick(ByVal InContextMenu As Boolean, ByVal Chunk2 As Chunk, ByVal SubItemIndex As Integer) Implements MainWindow.ITool.OnClick
     Dim Cars() As Util.Car = Util.LoadCars(Chunk2)
 
     ' -1 means no sub-item was picked. That happens when GetSubItemNames returned Nothing, so the
@@ -39,7 +39,7 @@ Friend MustInherit Class CarTool : Implements MainWindow.ITool
   Public Function GetToolType() As MainWindow.ToolType Implements MainWindow.ITool.GetToolType
     Return MainWindow.ToolType.Car
   End Function
-  Public MustOverride Function GetName(ByVal Chunk As Boolean, ByVal Chunk2 As Chunk) As String Implements MainWindow.ITool.GetName
+  Public MustOverride Function GetName(ByVal InContextMenu As Boolean, ByVal Chunk2 As Chunk) As String Implements MainWindow.ITool.GetName
 
   Public Function ShortcutKeyDisplayString() As String Implements MainWindow.ITool.ShortcutKeyDisplayString
     Return Nothing
@@ -48,7 +48,7 @@ Friend MustInherit Class CarTool : Implements MainWindow.ITool
   Public Function IsTicked(ByVal SubItemIndex As Integer) As Boolean Implements MainWindow.ITool.IsTicked
     Return False
   End Function
-  Public Function GetSubItemNames(ByVal Chunk As Boolean, ByVal Chunk2 As Chunk) As String() Implements MainWindow.ITool.GetSubItemNames
+  Public Function GetSubItemNames(ByVal InContextMenu As Boolean, ByVal Chunk2 As Chunk) As String() Implements MainWindow.ITool.GetSubItemNames
     Dim Cars() As Util.Car = Util.LoadCars(Chunk2)
 
     ' Sub-items are listed only for two or more cars. Their order must match LoadCars so a

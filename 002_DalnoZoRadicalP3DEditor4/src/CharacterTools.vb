@@ -8,14 +8,14 @@ Imports DalnoZo
 Friend MustInherit Class CharacterTool
     Implements MainWindow.ITool
 
-    Public MustOverride Function GetName(ByVal Chunk As Boolean, ByVal Chunk2 As Pure3D.Chunk) As String Implements MainWindow.ITool.GetName
+    Public MustOverride Function GetName(ByVal InContextMenu As Boolean, ByVal Chunk2 As Pure3D.Chunk) As String Implements MainWindow.ITool.GetName
     Public MustOverride Sub OnClick(ByVal Chunk As Pure3D.Chunk, ByVal Character As DalnoZo.Radical.Simpsons.HitAndRun.Util.Character)
 
-    Public Function IsAvailable(ByVal Chunk As Boolean, ByVal Chunk2 As Pure3D.Chunk) As Boolean Implements MainWindow.ITool.IsAvailable
+    Public Function IsAvailable(ByVal InContextMenu As Boolean, ByVal Chunk2 As Pure3D.Chunk) As Boolean Implements MainWindow.ITool.IsAvailable
         ' The tool is never offered when the first argument is True. Otherwise it is offered only
         ' if at least one loaded character passes the per-character check, so a root with no
         ' characters hides it.
-        If Chunk Then
+        If InContextMenu Then
             Return False
         End If
 
@@ -35,7 +35,7 @@ Friend MustInherit Class CharacterTool
         Return True
     End Function
 
-    Public Sub OnClick(ByVal Chunk As Boolean, ByVal Chunk2 As Pure3D.Chunk, ByVal SubItemIndex As Integer) Implements MainWindow.ITool.OnClick
+    Public Sub OnClick(ByVal InContextMenu As Boolean, ByVal Chunk2 As Pure3D.Chunk, ByVal SubItemIndex As Integer) Implements MainWindow.ITool.OnClick
         ' SubItemIndex is -1 when no sub-menu was built, that is with one character, and the first
         ' character is used. Otherwise the index points into the list GetSubItemNames built from
         ' its own LoadCharacters call, so both calls must return characters in the same order.
@@ -58,7 +58,7 @@ Friend MustInherit Class CharacterTool
         Return False
     End Function
 
-    Public Function GetSubItemNames(ByVal Chunk As Boolean, ByVal Chunk2 As Pure3D.Chunk) As String() Implements MainWindow.ITool.GetSubItemNames
+    Public Function GetSubItemNames(ByVal InContextMenu As Boolean, ByVal Chunk2 As Pure3D.Chunk) As String() Implements MainWindow.ITool.GetSubItemNames
         Dim Characters As DalnoZo.Radical.Simpsons.HitAndRun.Util.Character() = DalnoZo.Radical.Simpsons.HitAndRun.Util.LoadCharacters(Chunk2)
 
         ' A sub-menu is built only for two or more characters. With one or none, Nothing is
@@ -147,7 +147,7 @@ Friend Class RenameCharacterTool
         Next
     End Sub
 
-    Public Overrides Function GetName(ByVal Chunk As Boolean, ByVal Chunk2 As Pure3D.Chunk) As String
+    Public Overrides Function GetName(ByVal InContextMenu As Boolean, ByVal Chunk2 As Pure3D.Chunk) As String
         ' With exactly one character there is no sub-menu, so the item itself opens the dialog and
         ' carries "...". With several, the sub-items carry it.
         If DalnoZo.Radical.Simpsons.HitAndRun.Util.LoadCharacters(Chunk2).Length = 1 Then

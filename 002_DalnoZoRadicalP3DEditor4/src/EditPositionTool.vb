@@ -9,11 +9,11 @@ Imports DalnoZo
 Friend Class EditPositionTool
     Implements MainWindow.ITool
 
-    Public Function GetName(ByVal Chunk As Boolean, ByVal Chunk2 As Pure3D.Chunk) As String Implements MainWindow.ITool.GetName
+    Public Function GetName(ByVal InContextMenu As Boolean, ByVal Chunk2 As Pure3D.Chunk) As String Implements MainWindow.ITool.GetName
         Return "Edit Position..."
     End Function
 
-    Public Overridable Function IsAvailable(ByVal Chunk As Boolean, ByVal Chunk2 As Pure3D.Chunk) As Boolean Implements MainWindow.ITool.IsAvailable
+    Public Overridable Function IsAvailable(ByVal InContextMenu As Boolean, ByVal Chunk2 As Pure3D.Chunk) As Boolean Implements MainWindow.ITool.IsAvailable
         If Chunk2 Is Nothing Then
             Return False
         End If
@@ -25,7 +25,7 @@ Friend Class EditPositionTool
         Return False
     End Function
 
-    Public Sub OnClick(ByVal Chunk As Boolean, ByVal Chunk2 As Pure3D.Chunk, ByVal SubItemIndex As Integer) Implements MainWindow.ITool.OnClick
+    Public Sub OnClick(ByVal InContextMenu As Boolean, ByVal Chunk2 As Pure3D.Chunk, ByVal SubItemIndex As Integer) Implements MainWindow.ITool.OnClick
         Using ev As New EditValueWindow
 
             Dim v3 As Vector3
@@ -91,7 +91,7 @@ Friend Class EditPositionTool
         Return False
     End Function
 
-    Public Function GetSubItemNames(ByVal Chunk As Boolean, ByVal Chunk2 As Pure3D.Chunk) As String() Implements MainWindow.ITool.GetSubItemNames
+    Public Function GetSubItemNames(ByVal InContextMenu As Boolean, ByVal Chunk2 As Pure3D.Chunk) As String() Implements MainWindow.ITool.GetSubItemNames
         Return Nothing
     End Function
 

@@ -6,7 +6,7 @@ Friend Class ExportAllGroundCollisionTool
 
 #Region " ITool Members "
 
-    Public Function GetName(ByVal Chunk As Boolean, ByVal Chunk2 As Pure3D.Chunk) As String Implements MainWindow.ITool.GetName
+    Public Function GetName(ByVal InContextMenu As Boolean, ByVal Chunk2 As Pure3D.Chunk) As String Implements MainWindow.ITool.GetName
         Return "Export All " & MainWindow.GetChunkTypeName(Pure3D.Chunk.Types.GroundCollision) & "..."
     End Function
 
@@ -14,10 +14,10 @@ Friend Class ExportAllGroundCollisionTool
         Return MainWindow.ToolType.GroundCollision
     End Function
 
-    Public Function IsAvailable(ByVal Chunk As Boolean, ByVal Chunk2 As Pure3D.Chunk) As Boolean Implements MainWindow.ITool.IsAvailable
+    Public Function IsAvailable(ByVal InContextMenu As Boolean, ByVal Chunk2 As Pure3D.Chunk) As Boolean Implements MainWindow.ITool.IsAvailable
         ' Hidden when the Boolean argument is True. Otherwise it is offered only if the same
         ' search used in OnClick finds at least one GroundCollision chunk.
-        If Chunk Then Return False
+        If InContextMenu Then Return False
 
         Return Chunk2.GetChildrenOfType(Of Pure3D.Chunk)(Pure3D.Chunk.Types.GroundCollision, True).Length > 0
     End Function
@@ -26,7 +26,7 @@ Friend Class ExportAllGroundCollisionTool
         Return False
     End Function
 
-    Public Sub OnClick(ByVal Chunk As Boolean, ByVal Chunk2 As Pure3D.Chunk, ByVal SubItemIndex As Integer) Implements MainWindow.ITool.OnClick
+    Public Sub OnClick(ByVal InContextMenu As Boolean, ByVal Chunk2 As Pure3D.Chunk, ByVal SubItemIndex As Integer) Implements MainWindow.ITool.OnClick
         Using SFD As New SaveFileDialog
             SFD.DefaultExt = "obj"
             SFD.RestoreDirectory = True
@@ -53,7 +53,7 @@ Friend Class ExportAllGroundCollisionTool
         Return Nothing
     End Function
 
-    Public Function GetSubItemNames(ByVal Chunk As Boolean, ByVal Chunk2 As Pure3D.Chunk) As String() Implements MainWindow.ITool.GetSubItemNames
+    Public Function GetSubItemNames(ByVal InContextMenu As Boolean, ByVal Chunk2 As Pure3D.Chunk) As String() Implements MainWindow.ITool.GetSubItemNames
         Return Nothing
     End Function
 

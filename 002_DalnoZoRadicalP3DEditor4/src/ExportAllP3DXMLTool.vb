@@ -7,14 +7,14 @@ Imports System.IO
 ''' </summary>
 Friend MustInherit Class ExportAllP3DXMLTool : Implements MainWindow.ITool
 
-    Public MustOverride Function GetName(Chunk As Boolean, Chunk2 As Pure3D.Chunk) As String Implements MainWindow.ITool.GetName
+    Public MustOverride Function GetName(InContextMenu As Boolean, Chunk2 As Pure3D.Chunk) As String Implements MainWindow.ITool.GetName
 
     Public MustOverride Function GetToolType() As MainWindow.ToolType Implements MainWindow.ITool.GetToolType
 
     Protected MustOverride Function ShouldIncludeRootChunk(Chunk As Chunk) As Boolean
 
-    Public Function IsAvailable(Chunk As Boolean, Chunk2 As Pure3D.Chunk) As Boolean Implements MainWindow.ITool.IsAvailable
-        If Chunk Then Return False
+    Public Function IsAvailable(InContextMenu As Boolean, Chunk2 As Pure3D.Chunk) As Boolean Implements MainWindow.ITool.IsAvailable
+        If InContextMenu Then Return False
         ' Offered only when at least one child passes the filter. A chunk with no children gives
         ' False.
         For Each ch In Chunk2.Children
@@ -29,7 +29,7 @@ Friend MustInherit Class ExportAllP3DXMLTool : Implements MainWindow.ITool
         Return False
     End Function
 
-    Public Sub OnClick(Chunk As Boolean, Chunk2 As Pure3D.Chunk, SubItemIndex As Integer) Implements MainWindow.ITool.OnClick
+    Public Sub OnClick(InContextMenu As Boolean, Chunk2 As Pure3D.Chunk, SubItemIndex As Integer) Implements MainWindow.ITool.OnClick
         Using d As New SaveFileDialog
             d.DefaultExt = "p3dxml"
             d.Filter = "Meldara' Pure3D Editor Pure3D XML File (*.p3dxml)|*.p3dxml"
@@ -50,7 +50,7 @@ Friend MustInherit Class ExportAllP3DXMLTool : Implements MainWindow.ITool
         Return Nothing
     End Function
 
-    Public Function GetSubItemNames(Chunk As Boolean, Chunk2 As Pure3D.Chunk) As String() Implements MainWindow.ITool.GetSubItemNames
+    Public Function GetSubItemNames(InContextMenu As Boolean, Chunk2 As Pure3D.Chunk) As String() Implements MainWindow.ITool.GetSubItemNames
         Return Nothing
     End Function
 

@@ -1,7 +1,7 @@
 Class ExportAllPedNodesTool
 	Inherits ExportAllP3DXMLTool
 
-	Public Overrides Function GetName(ByVal Chunk As Boolean, ByVal Chunk2 As Pure3D.Chunk) As String
+	Public Overrides Function GetName(ByVal InContextMenu As Boolean, ByVal Chunk2 As Pure3D.Chunk) As String
 		Return "Export All " & MainWindow.GetChunkTypeName(Pure3D.Chunk.Types.PedNode) & "..."
 	End Function
 

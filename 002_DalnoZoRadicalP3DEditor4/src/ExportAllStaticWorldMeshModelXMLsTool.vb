@@ -9,25 +9,25 @@ Imports DalnoZo.Radical.Simpsons.HitAndRun.ModLauncherSupport
 ''' with one mesh entry per StaticWorldMesh.
 ''' </summary>
 Friend Class ExportAllStaticWorldMeshModelXMLsTool : Implements MainWindow.ITool
-    Public Function GetName(ByVal Chunk As Boolean, ByVal Chunk2 As Pure3D.Chunk) As String Implements MainWindow.ITool.GetName
+    Public Function GetName(ByVal InContextMenu As Boolean, ByVal Chunk2 As Pure3D.Chunk) As String Implements MainWindow.ITool.GetName
         Return "Export All " & MainWindow.GetChunkTypeName(Pure3D.Chunk.Types.StaticWorldMesh) & " Models XML..."
     End Function
     Public Function GetToolType() As MainWindow.ToolType Implements MainWindow.ITool.GetToolType
         Return MainWindow.ToolType.Skin
     End Function
     ''' <summary>
-    ''' Hidden when the Boolean flag is set. Otherwise it is shown only if the recursive search
+    ''' Hidden when InContextMenu is True. Otherwise it is shown only if the recursive search
     ''' finds at least one StaticWorldMesh below Chunk2.
     ''' </summary>
-    Public Function IsAvailable(ByVal Chunk As Boolean, ByVal Chunk2 As Pure3D.Chunk) As Boolean Implements MainWindow.ITool.IsAvailable
-        If Chunk Then Return False
+    Public Function IsAvailable(ByVal InContextMenu As Boolean, ByVal Chunk2 As Pure3D.Chunk) As Boolean Implements MainWindow.ITool.IsAvailable
+        If InContextMenu Then Return False
 
         Return Chunk2.GetChildrenOfType(Of Pure3D.Chunk)(Pure3D.Chunk.Types.StaticWorldMesh, True).Length > 0
     End Function
     Public Function IsTicked(ByVal SubItemIndex As Integer) As Boolean Implements MainWindow.ITool.IsTicked
         Return False
     End Function
-    Public Sub OnClick(ByVal Chunk As Boolean, ByVal Chunk2 As Pure3D.Chunk, ByVal SubItemIndex As Integer) Implements MainWindow.ITool.OnClick
+    Public Sub OnClick(ByVal InContextMenu As Boolean, ByVal Chunk2 As Pure3D.Chunk, ByVal SubItemIndex As Integer) Implements MainWindow.ITool.OnClick
         Using d As New SaveFileDialog
 
             d.DefaultExt = "xml"
@@ -74,7 +74,7 @@ Friend Class ExportAllStaticWorldMeshModelXMLsTool : Implements MainWindow.ITool
     Public Function ShortcutKeyDisplayString() As String Implements MainWindow.ITool.ShortcutKeyDisplayString
         Return Nothing
     End Function
-    Public Function GetSubItemNames(ByVal Chunk As Boolean, ByVal Chunk2 As Pure3D.Chunk) As String() Implements MainWindow.ITool.GetSubItemNames
+    Public Function GetSubItemNames(ByVal InContextMenu As Boolean, ByVal Chunk2 As Pure3D.Chunk) As String() Implements MainWindow.ITool.GetSubItemNames
         Return Nothing
     End Function
     Public Function IsEnabled(ByVal SubItemIndex As Integer) As Boolean Implements MainWindow.ITool.IsEnabled

@@ -7,11 +7,11 @@ Imports System.Globalization
 Class ExportModelTool
     Inherits ModelTool
 
-    Public Overrides Function GetName(ByVal Chunk As Boolean, ByVal Chunk2 As Pure3D.Chunk) As String
+    Public Overrides Function GetName(ByVal InContextMenu As Boolean, ByVal Chunk2 As Pure3D.Chunk) As String
         Return "Export Model OBJ..."
     End Function
 
-    Public Overrides Sub OnClick(ByVal Chunk As Boolean, ByVal Chunk2 As Pure3D.Chunk, ByVal SubItemIndex As Integer)
+    Public Overrides Sub OnClick(ByVal InContextMenu As Boolean, ByVal Chunk2 As Pure3D.Chunk, ByVal SubItemIndex As Integer)
         Dim ChunkName As String
         ' Only named chunks supply a suggested file name; for other chunks the dialog starts with
         ' no name.
@@ -86,7 +86,7 @@ End Class
 Class AddMissingRenderStatusChunksTool
     Implements MainWindow.ITool
 
-    Public Function GetName(ByVal Chunk As Boolean, ByVal Chunk2 As Pure3D.Chunk) As String Implements MainWindow.ITool.GetName
+    Public Function GetName(ByVal InContextMenu As Boolean, ByVal Chunk2 As Pure3D.Chunk) As String Implements MainWindow.ITool.GetName
         Return "Add Missing " & MainWindow.GetChunkTypeName(Pure3D.Chunk.Types.RenderStatus) & " Chunks"
     End Function
 
@@ -109,7 +109,7 @@ Class AddMissingRenderStatusChunksTool
         End If
     End Function
 
-    Public Function IsAvailable(ByVal Chunk As Boolean, ByVal Chunk2 As Pure3D.Chunk) As Boolean Implements MainWindow.ITool.IsAvailable
+    Public Function IsAvailable(ByVal InContextMenu As Boolean, ByVal Chunk2 As Pure3D.Chunk) As Boolean Implements MainWindow.ITool.IsAvailable
         ' With nothing selected, the recursive walk below would dereference Nothing.
         If Chunk2 Is Nothing Then
             Return False
@@ -138,7 +138,7 @@ Class AddMissingRenderStatusChunksTool
         End If
     End Sub
 
-    Public Sub OnClick(ByVal Chunk As Boolean, ByVal Chunk2 As Pure3D.Chunk, ByVal SubItemIndex As Integer) Implements MainWindow.ITool.OnClick
+    Public Sub OnClick(ByVal InContextMenu As Boolean, ByVal Chunk2 As Pure3D.Chunk, ByVal SubItemIndex As Integer) Implements MainWindow.ITool.OnClick
         AddMissingRenderStatusChunks(Chunk2)
     End Sub
 
@@ -150,7 +150,7 @@ Class AddMissingRenderStatusChunksTool
         Return Nothing
     End Function
 
-    Public Function GetSubItemNames(ByVal Chunk As Boolean, ByVal Chunk2 As Pure3D.Chunk) As String() Implements MainWindow.ITool.GetSubItemNames
+    Public Function GetSubItemNames(ByVal InContextMenu As Boolean, ByVal Chunk2 As Pure3D.Chunk) As String() Implements MainWindow.ITool.GetSubItemNames
         Return Nothing
     End Function
 
@@ -167,7 +167,7 @@ End Class
 Class ExportAllStaticWorldMeshModelsTool
     Implements MainWindow.ITool
 
-    Public Function GetName(ByVal Chunk As Boolean, ByVal Chunk2 As Pure3D.Chunk) As String Implements MainWindow.ITool.GetName
+    Public Function GetName(ByVal InContextMenu As Boolean, ByVal Chunk2 As Pure3D.Chunk) As String Implements MainWindow.ITool.GetName
         Return "Export All " & MainWindow.GetChunkTypeName(Pure3D.Chunk.Types.StaticWorldMesh) & " Models OBJ..."
     End Function
 
@@ -175,9 +175,9 @@ Class ExportAllStaticWorldMeshModelsTool
         Return MainWindow.ToolType.Model
     End Function
 
-    Public Function IsAvailable(ByVal Chunk As Boolean, ByVal Chunk2 As Pure3D.Chunk) As Boolean Implements MainWindow.ITool.IsAvailable
-        ' The tool is unavailable whenever Chunk is True.
-        If Chunk = True Then Return False
+    Public Function IsAvailable(ByVal InContextMenu As Boolean, ByVal Chunk2 As Pure3D.Chunk) As Boolean Implements MainWindow.ITool.IsAvailable
+        ' The tool is unavailable whenever InContextMenu is True.
+        If InContextMenu = True Then Return False
         ' The True argument searches the whole subtree, the same search OnClick exports from.
         Return (Chunk2.GetChildrenOfType(Of Pure3D.Chunk)(Pure3D.Chunk.Types.StaticWorldMesh, True).Length > 0)
     End Function
@@ -186,7 +186,7 @@ Class ExportAllStaticWorldMeshModelsTool
         Return False
     End Function
 
-    Public Sub OnClick(ByVal Chunk As Boolean, ByVal Chunk2 As Pure3D.Chunk, ByVal SubItemIndex As Integer) Implements MainWindow.ITool.OnClick
+    Public Sub OnClick(ByVal InContextMenu As Boolean, ByVal Chunk2 As Pure3D.Chunk, ByVal SubItemIndex As Integer) Implements MainWindow.ITool.OnClick
         Using Dialogue As New SaveFileDialog()
             Dialogue.DefaultExt = "obj"
             Dialogue.RestoreDirectory = True
@@ -231,7 +231,7 @@ Class ExportAllStaticWorldMeshModelsTool
         Return Nothing
     End Function
 
-    Public Function GetSubItemNames(ByVal Chunk As Boolean, ByVal Chunk2 As Pure3D.Chunk) As String() Implements MainWindow.ITool.GetSubItemNames
+    Public Function GetSubItemNames(ByVal InContextMenu As Boolean, ByVal Chunk2 As Pure3D.Chunk) As String() Implements MainWindow.ITool.GetSubItemNames
         Return Nothing
     End Function
 
@@ -248,7 +248,7 @@ End Class
 Class ExportAllRoadRageWorldModelsTool
     Implements MainWindow.ITool
 
-    Public Function GetName(ByVal Chunk As Boolean, ByVal Chunk2 As Pure3D.Chunk) As String Implements MainWindow.ITool.GetName
+    Public Function GetName(ByVal InContextMenu As Boolean, ByVal Chunk2 As Pure3D.Chunk) As String Implements MainWindow.ITool.GetName
         Return "Export All Road Rage World Models..."
     End Function
 
@@ -256,8 +256,8 @@ Class ExportAllRoadRageWorldModelsTool
         Return MainWindow.ToolType.Model
     End Function
 
-    Public Function IsAvailable(ByVal Chunk As Boolean, ByVal Chunk2 As Pure3D.Chunk) As Boolean Implements MainWindow.ITool.IsAvailable
-        If Chunk = True Then Return False
+    Public Function IsAvailable(ByVal InContextMenu As Boolean, ByVal Chunk2 As Pure3D.Chunk) As Boolean Implements MainWindow.ITool.IsAvailable
+        If InContextMenu = True Then Return False
         ' Only direct children are scanned, not the whole subtree, which matches the loop in
         ' OnClick.
         For Each ChildChunk As Pure3D.Chunk In Chunk2.Children
@@ -272,7 +272,7 @@ Class ExportAllRoadRageWorldModelsTool
         Return False
     End Function
 
-    Public Sub OnClick(ByVal Chunk As Boolean, ByVal Chunk2 As Pure3D.Chunk, ByVal SubItemIndex As Integer) Implements MainWindow.ITool.OnClick
+    Public Sub OnClick(ByVal InContextMenu As Boolean, ByVal Chunk2 As Pure3D.Chunk, ByVal SubItemIndex As Integer) Implements MainWindow.ITool.OnClick
         Using Dialogue As New SaveFileDialog()
             Dialogue.DefaultExt = "obj"
             Dialogue.RestoreDirectory = True
@@ -318,7 +318,7 @@ Class ExportAllRoadRageWorldModelsTool
         Return Nothing
     End Function
 
-    Public Function GetSubItemNames(ByVal Chunk As Boolean, ByVal Chunk2 As Pure3D.Chunk) As String() Implements MainWindow.ITool.GetSubItemNames
+    Public Function GetSubItemNames(ByVal InContextMenu As Boolean, ByVal Chunk2 As Pure3D.Chunk) As String() Implements MainWindow.ITool.GetSubItemNames
         Return Nothing
     End Function
 

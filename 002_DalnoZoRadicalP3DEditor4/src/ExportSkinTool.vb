@@ -6,13 +6,13 @@ Friend Class ExportSkinTool
     Implements MainWindow.ITool
     Public Sub New()
     End Sub
-    Public Function GetName(ByVal Chunk As Boolean, ByVal Chunk2 As Pure3D.Chunk) As String Implements MainWindow.ITool.GetName
+    Public Function GetName(ByVal InContextMenu As Boolean, ByVal Chunk2 As Pure3D.Chunk) As String Implements MainWindow.ITool.GetName
         Return "Export Skin"
     End Function
     Public Function GetToolType() As MainWindow.ToolType Implements MainWindow.ITool.GetToolType
         Return MainWindow.ToolType.Skin
     End Function
-    Public Function IsAvailable(ByVal Chunk As Boolean, ByVal Chunk2 As Pure3D.Chunk) As Boolean Implements MainWindow.ITool.IsAvailable
+    Public Function IsAvailable(ByVal InContextMenu As Boolean, ByVal Chunk2 As Pure3D.Chunk) As Boolean Implements MainWindow.ITool.IsAvailable
         If Chunk2 Is Nothing Then Return False
         If GetType(Pure3D.SkinChunk).IsAssignableFrom(Chunk2.GetType()) Then Return True
         ' An old prim group qualifies only under a skin, because OnClick casts its parent to
@@ -26,7 +26,7 @@ Friend Class ExportSkinTool
     ''' <summary>
     ''' Chunk2 must be one that IsAvailable accepts. With Nothing, the GetType call fails.
     ''' </summary>
-    Public Sub OnClick(ByVal Chunk As Boolean, ByVal Chunk2 As Pure3D.Chunk, ByVal SubItemIndex As Integer) Implements MainWindow.ITool.OnClick
+    Public Sub OnClick(ByVal InContextMenu As Boolean, ByVal Chunk2 As Pure3D.Chunk, ByVal SubItemIndex As Integer) Implements MainWindow.ITool.OnClick
         Dim Name As String
         If GetType(Pure3D.NamedChunk).IsAssignableFrom(Chunk2.GetType()) Then
             Name = DirectCast(Chunk2, Pure3D.NamedChunk).Name
@@ -79,7 +79,7 @@ Friend Class ExportSkinTool
     Public Function ShortcutKeyDisplayString() As String Implements MainWindow.ITool.ShortcutKeyDisplayString
         Return Nothing
     End Function
-    Public Function GetSubItemNames(ByVal Chunk As Boolean, ByVal Chunk2 As Pure3D.Chunk) As String() Implements MainWindow.ITool.GetSubItemNames
+    Public Function GetSubItemNames(ByVal InContextMenu As Boolean, ByVal Chunk2 As Pure3D.Chunk) As String() Implements MainWindow.ITool.GetSubItemNames
         Return Nothing
     End Function
     Public Function IsEnabled(ByVal SubItemIndex As Integer) As Boolean Implements MainWindow.ITool.IsEnabled

@@ -11,7 +11,7 @@ Imports DalnoZo.Radical.Pure3D
 Friend Class ImportFrontendTool
 	Inherits FrontendTool
 
-Public Overrides Function GetName(ByVal Chunk As Boolean, ByVal Chunk2 As Pure3D.Chunk) As String
+Public Overrides Function GetName(ByVal InContextMenu As Boolean, ByVal Chunk2 As Pure3D.Chunk) As String
 	If Chunk2.IsType(Pure3D.Chunk.Types.FrontendProject, GetType(FrontendProjectChunk)) Then
 		Return "Import Project..."
 	ElseIf Chunk2.IsType(Pure3D.Chunk.Types.FrontendScreen, GetType(FrontendScreenChunk)) Then
@@ -24,7 +24,7 @@ End Function
 ''' <summary>
 ''' Any chunk that is not a project or screen is handled as a page.
 ''' </summary>
-Public Overrides Sub OnClick(ByVal Chunk As Boolean, ByVal Chunk2 As Pure3D.Chunk, ByVal SubItemIndex As Integer)
+Public Overrides Sub OnClick(ByVal InContextMenu As Boolean, ByVal Chunk2 As Pure3D.Chunk, ByVal SubItemIndex As Integer)
 	Using Prompt As New OpenFileDialog
 		If Chunk2.IsType(Pure3D.Chunk.Types.FrontendProject, GetType(FrontendProjectChunk)) Then
 			Dim ProjectChunk As FrontendProjectChunk = Chunk2
@@ -87,7 +87,7 @@ End Class
 Friend Class ExportFrontendTool
 	Inherits FrontendTool
 
-Public Overrides Function GetName(ByVal Chunk As Boolean, ByVal Chunk2 As Pure3D.Chunk) As String
+Public Overrides Function GetName(ByVal InContextMenu As Boolean, ByVal Chunk2 As Pure3D.Chunk) As String
 	If Chunk2.IsType(Pure3D.Chunk.Types.FrontendProject, GetType(FrontendProjectChunk)) Then
 		Return "Export Project..."
 	ElseIf Chunk2.IsType(Pure3D.Chunk.Types.FrontendScreen, GetType(FrontendScreenChunk)) Then
@@ -97,7 +97,7 @@ Public Overrides Function GetName(ByVal Chunk As Boolean, ByVal Chunk2 As Pure3D
 	End If
 End Function
 
-Public Overrides Sub OnClick(ByVal Chunk As Boolean, ByVal Chunk2 As Pure3D.Chunk, ByVal SubItemIndex As Integer)
+Public Overrides Sub OnClick(ByVal InContextMenu As Boolean, ByVal Chunk2 As Pure3D.Chunk, ByVal SubItemIndex As Integer)
 	Using Prompt As New SaveFileDialog
 		If Chunk2.IsType(Pure3D.Chunk.Types.FrontendProject, GetType(FrontendProjectChunk)) Then
 			Dim ProjectChunk As FrontendProjectChunk = Chunk2

@@ -10,11 +10,11 @@ Imports DalnoZo.Radical.Simpsons.HitAndRun.Util
 ''' </summary>
 Friend MustInherit Class FrontendLanguageTool : Implements MainWindow.ITool
 
-    Public MustOverride Function GetName(Chunk As Boolean, Chunk2 As Pure3D.Chunk) As String Implements MainWindow.ITool.GetName
+    Public MustOverride Function GetName(InContextMenu As Boolean, Chunk2 As Pure3D.Chunk) As String Implements MainWindow.ITool.GetName
 
-    Public MustOverride Sub OnClick(Chunk As Boolean, Chunk2 As Pure3D.Chunk, SubItemIndex As Integer) Implements MainWindow.ITool.OnClick
+    Public MustOverride Sub OnClick(InContextMenu As Boolean, Chunk2 As Pure3D.Chunk, SubItemIndex As Integer) Implements MainWindow.ITool.OnClick
 
-    Public Overridable Function IsAvailable(Chunk As Boolean, Chunk2 As Pure3D.Chunk) As Boolean Implements MainWindow.ITool.IsAvailable
+    Public Overridable Function IsAvailable(InContextMenu As Boolean, Chunk2 As Pure3D.Chunk) As Boolean Implements MainWindow.ITool.IsAvailable
         If Chunk2 Is Nothing Then
             Return False
         Else
@@ -42,7 +42,7 @@ Friend MustInherit Class FrontendLanguageTool : Implements MainWindow.ITool
         Return False
     End Function
 
-    Public Function GetSubItemNames(Chunk As Boolean, Chunk2 As Pure3D.Chunk) As String() Implements MainWindow.ITool.GetSubItemNames
+    Public Function GetSubItemNames(InContextMenu As Boolean, Chunk2 As Pure3D.Chunk) As String() Implements MainWindow.ITool.GetSubItemNames
         Return Nothing
     End Function
 
@@ -54,11 +54,11 @@ End Class
 
 Friend Class ExportFrontendLanguageTool : Inherits FrontendLanguageTool
 
-    Public Overrides Function GetName(Chunk As Boolean, Chunk2 As Chunk) As String
+    Public Overrides Function GetName(InContextMenu As Boolean, Chunk2 As Chunk) As String
         Return "Export Language..."
     End Function
 
-    Public Overrides Sub OnClick(Chunk As Boolean, Chunk2 As Chunk, SubItemIndex As Integer)
+    Public Overrides Sub OnClick(InContextMenu As Boolean, Chunk2 As Chunk, SubItemIndex As Integer)
         Using d As New SaveFileDialog
             Dim Chunk3 = DirectCast(Chunk2, FrontendLanguageChunk)
             d.FileName = Path.GetFileName(Chunk3.Name)
@@ -99,11 +99,11 @@ End Class
 
 Friend Class ImportFrontendLanguageTool : Inherits FrontendLanguageTool
 
-    Public Overrides Function GetName(Chunk As Boolean, Chunk2 As Chunk) As String
+    Public Overrides Function GetName(InContextMenu As Boolean, Chunk2 As Chunk) As String
         Return "Import Language..."
     End Function
 
-    Public Overrides Sub OnClick(Chunk As Boolean, Chunk2 As Chunk, SubItemIndex As Integer)
+    Public Overrides Sub OnClick(InContextMenu As Boolean, Chunk2 As Chunk, SubItemIndex As Integer)
         Using d As New OpenFileDialog
             Dim Chunk3 = DirectCast(Chunk2, FrontendLanguageChunk)
             d.FileName = Path.GetFileName(Chunk3.Name)

@@ -6,15 +6,15 @@ Imports DalnoZo.Radical.Pure3D
 ''' </summary>
 Friend MustInherit Class FrontendTool : Implements MainWindow.ITool
 
-    Public MustOverride Function GetName(Chunk As Boolean, Chunk2 As Pure3D.Chunk) As String Implements MainWindow.ITool.GetName
+    Public MustOverride Function GetName(InContextMenu As Boolean, Chunk2 As Pure3D.Chunk) As String Implements MainWindow.ITool.GetName
 
-    Public MustOverride Sub OnClick(Chunk As Boolean, Chunk2 As Pure3D.Chunk, SubItemIndex As Integer) Implements MainWindow.ITool.OnClick
+    Public MustOverride Sub OnClick(InContextMenu As Boolean, Chunk2 As Pure3D.Chunk, SubItemIndex As Integer) Implements MainWindow.ITool.OnClick
 
     ''' <summary>
     ''' A null chunk means nothing is selected and gives False. Otherwise each check passes both the
     ''' type code and the expected chunk class.
     ''' </summary>
-    Public Overridable Function IsAvailable(Chunk As Boolean, Chunk2 As Pure3D.Chunk) As Boolean Implements MainWindow.ITool.IsAvailable
+    Public Overridable Function IsAvailable(InContextMenu As Boolean, Chunk2 As Pure3D.Chunk) As Boolean Implements MainWindow.ITool.IsAvailable
         If Chunk2 Is Nothing Then
             Return False
         End If
@@ -50,7 +50,7 @@ Friend MustInherit Class FrontendTool : Implements MainWindow.ITool
         Return False
     End Function
 
-    Public Function GetSubItemNames(Chunk As Boolean, Chunk2 As Pure3D.Chunk) As String() Implements MainWindow.ITool.GetSubItemNames
+    Public Function GetSubItemNames(InContextMenu As Boolean, Chunk2 As Pure3D.Chunk) As String() Implements MainWindow.ITool.GetSubItemNames
         Return Nothing
     End Function
 

@@ -7,15 +7,15 @@ Imports System.IO
 ''' </summary>
 Friend MustInherit Class ImportAllP3DXMLTool : Implements MainWindow.ITool
 
-    Public MustOverride Function GetName(Chunk As Boolean, Chunk2 As Pure3D.Chunk) As String Implements MainWindow.ITool.GetName
+    Public MustOverride Function GetName(InContextMenu As Boolean, Chunk2 As Pure3D.Chunk) As String Implements MainWindow.ITool.GetName
 
     Public MustOverride Function GetToolType() As MainWindow.ToolType Implements MainWindow.ITool.GetToolType
 
     Protected MustOverride Function ShouldIncludeRootChunk(Type As Chunk.Types) As Boolean
 
-    Public Function IsAvailable(Chunk As Boolean, Chunk2 As Pure3D.Chunk) As Boolean Implements MainWindow.ITool.IsAvailable
-        ' Offered only when Chunk is False.
-        If Chunk Then Return False
+    Public Function IsAvailable(InContextMenu As Boolean, Chunk2 As Pure3D.Chunk) As Boolean Implements MainWindow.ITool.IsAvailable
+        ' Offered only when InContextMenu is False.
+        If InContextMenu Then Return False
         Return True
     End Function
 
@@ -30,7 +30,7 @@ Friend MustInherit Class ImportAllP3DXMLTool : Implements MainWindow.ITool
         Return -1
     End Function
 
-    Public Sub OnClick(Chunk As Boolean, Chunk2 As Pure3D.Chunk, SubItemIndex As Integer) Implements MainWindow.ITool.OnClick
+    Public Sub OnClick(InContextMenu As Boolean, Chunk2 As Pure3D.Chunk, SubItemIndex As Integer) Implements MainWindow.ITool.OnClick
         Using d As New OpenFileDialog
             d.DefaultExt = "p3dxml"
             d.RestoreDirectory = True
@@ -68,7 +68,7 @@ Friend MustInherit Class ImportAllP3DXMLTool : Implements MainWindow.ITool
         Return Nothing
     End Function
 
-    Public Function GetSubItemNames(Chunk As Boolean, Chunk2 As Pure3D.Chunk) As String() Implements MainWindow.ITool.GetSubItemNames
+    Public Function GetSubItemNames(InContextMenu As Boolean, Chunk2 As Pure3D.Chunk) As String() Implements MainWindow.ITool.GetSubItemNames
         Return Nothing
     End Function
 

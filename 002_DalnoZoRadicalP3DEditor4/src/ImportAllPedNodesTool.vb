@@ -1,7 +1,7 @@
 Class ImportAllPedNodesTool
 	Inherits ImportAllP3DXMLTool
 
-	Public Overrides Function GetName(ByVal Chunk As Boolean, ByVal Chunk2 As Pure3D.Chunk) As String
+	Public Overrides Function GetName(ByVal InContextMenu As Boolean, ByVal Chunk2 As Pure3D.Chunk) As String
 		Return "Import All " & MainWindow.GetChunkTypeName(Pure3D.Chunk.Types.PedNode) & "..."
 	End Function
 

@@ -9,18 +9,18 @@ Imports DalnoZo.Radical.Simpsons.HitAndRun
 ''' model XML file. Each primitive group becomes its own StaticWorldMesh.
 ''' </summary>
 Friend Class ImportAllStaticWorldMeshModelXMLsTool : Implements MainWindow.ITool
-    Public Function GetName(ByVal Chunk As Boolean, ByVal Chunk2 As Pure3D.Chunk) As String Implements MainWindow.ITool.GetName
+    Public Function GetName(ByVal InContextMenu As Boolean, ByVal Chunk2 As Pure3D.Chunk) As String Implements MainWindow.ITool.GetName
         Return "Import All " & MainWindow.GetChunkTypeName(Pure3D.Chunk.Types.StaticWorldMesh) & " Models XML..."
     End Function
     Public Function GetToolType() As MainWindow.ToolType Implements MainWindow.ITool.GetToolType
         Return MainWindow.ToolType.Skin
     End Function
     ''' <summary>
-    ''' Hidden when the Boolean flag is set, otherwise always offered, even when there is nothing to
+    ''' Hidden when InContextMenu is True, otherwise always offered, even when there is nothing to
     ''' replace.
     ''' </summary>
-    Public Function IsAvailable(ByVal Chunk As Boolean, ByVal Chunk2 As Pure3D.Chunk) As Boolean Implements MainWindow.ITool.IsAvailable
-        If Chunk Then Return False
+    Public Function IsAvailable(ByVal InContextMenu As Boolean, ByVal Chunk2 As Pure3D.Chunk) As Boolean Implements MainWindow.ITool.IsAvailable
+        If InContextMenu Then Return False
 
         Return True
     End Function
@@ -55,7 +55,7 @@ Friend Class ImportAllStaticWorldMeshModelXMLsTool : Implements MainWindow.ITool
         MeshChunk.Add(StaticWorldMeshChunk, -1, ChangeReasons.Create)
         StaticWorldMeshChunk.Add(Chunk, -1, ChangeReasons.Create)
     End Sub
-    Public Sub OnClick(ByVal Chunk As Boolean, ByVal Chunk2 As Pure3D.Chunk, ByVal SubItemIndex As Integer) Implements MainWindow.ITool.OnClick
+    Public Sub OnClick(ByVal InContextMenu As Boolean, ByVal Chunk2 As Pure3D.Chunk, ByVal SubItemIndex As Integer) Implements MainWindow.ITool.OnClick
        Using d As New OpenFileDialog
             d.DefaultExt = "xml"
             d.RestoreDirectory = True
@@ -128,7 +128,7 @@ Friend Class ImportAllStaticWorldMeshModelXMLsTool : Implements MainWindow.ITool
     Public Function ShortcutKeyDisplayString() As String Implements MainWindow.ITool.ShortcutKeyDisplayString
         Return Nothing
     End Function
-    Public Function GetSubItemNames(ByVal Chunk As Boolean, ByVal Chunk2 As Pure3D.Chunk) As String() Implements MainWindow.ITool.GetSubItemNames
+    Public Function GetSubItemNames(ByVal InContextMenu As Boolean, ByVal Chunk2 As Pure3D.Chunk) As String() Implements MainWindow.ITool.GetSubItemNames
         Return Nothing
     End Function
     Public Function IsEnabled(ByVal SubItemIndex As Integer) As Boolean Implements MainWindow.ITool.IsEnabled

@@ -1,7 +1,7 @@
 Friend Class ImportModelXMLTool
     Implements MainWindow.ITool
 #Region "ITool"
-    Public Function GetName(ByVal Chunk As Boolean, ByVal Chunk2 As Pure3D.Chunk) As String Implements MainWindow.ITool.GetName
+    Public Function GetName(ByVal InContextMenu As Boolean, ByVal Chunk2 As Pure3D.Chunk) As String Implements MainWindow.ITool.GetName
         Return "Import Model XML..."
     End Function
 
@@ -15,7 +15,7 @@ Friend Class ImportModelXMLTool
         Return GetType(Pure3D.MeshChunk).IsAssignableFrom(Chunk2.GetType) OrElse GetType(Pure3D.ShadowMeshChunk).IsAssignableFrom(Chunk2.GetType) OrElse Chunk2.Type = Pure3D.Chunk.Types.StaticWorldMesh AndAlso Chunk2.GetChildOfType(Of Pure3D.MeshChunk)(Pure3D.Chunk.Types.Mesh) IsNot Nothing
     End Function
 
-    Public Function IsAvailable(ByVal Chunk As Boolean, ByVal Chunk2 As Pure3D.Chunk) As Boolean Implements MainWindow.ITool.IsAvailable
+    Public Function IsAvailable(ByVal InContextMenu As Boolean, ByVal Chunk2 As Pure3D.Chunk) As Boolean Implements MainWindow.ITool.IsAvailable
         If Chunk2 Is Nothing Then Return False
         Return CanRead(Chunk2)
     End Function
@@ -360,7 +360,7 @@ Friend Class ImportModelXMLTool
         Chunk.OnDataChanged()
     End Sub
 
-    Public Sub OnClick(ByVal Chunk As Boolean, ByVal Chunk2 As Pure3D.Chunk, ByVal SubItemIndex As Integer) Implements MainWindow.ITool.OnClick
+    Public Sub OnClick(ByVal InContextMenu As Boolean, ByVal Chunk2 As Pure3D.Chunk, ByVal SubItemIndex As Integer) Implements MainWindow.ITool.OnClick
         Dim NamedChunk As String
         ' A named chunk's name is offered as the default file name.
         If GetType(Pure3D.NamedChunk).IsAssignableFrom(Chunk2.GetType) Then
@@ -394,7 +394,7 @@ Friend Class ImportModelXMLTool
         Return Nothing
     End Function
 
-    Public Function GetSubItemNames(ByVal Chunk As Boolean, ByVal Chunk2 As Pure3D.Chunk) As String() Implements MainWindow.ITool.GetSubItemNames
+    Public Function GetSubItemNames(ByVal InContextMenu As Boolean, ByVal Chunk2 As Pure3D.Chunk) As String() Implements MainWindow.ITool.GetSubItemNames
         Return Nothing
     End Function
 

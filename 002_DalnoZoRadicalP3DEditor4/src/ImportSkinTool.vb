@@ -2,7 +2,7 @@ Partial Friend Class ImportSkinTool
     Implements MainWindow.ITool
     Public Sub New()
     End Sub
-    Public Function GetName(ByVal Chunk As Boolean, ByVal Chunk2 As Pure3D.Chunk) As String Implements MainWindow.ITool.GetName
+    Public Function GetName(ByVal InContextMenu As Boolean, ByVal Chunk2 As Pure3D.Chunk) As String Implements MainWindow.ITool.GetName
         Return "Import Skin"
     End Function
     Public Function GetToolType() As MainWindow.ToolType Implements MainWindow.ITool.GetToolType
@@ -11,7 +11,7 @@ Partial Friend Class ImportSkinTool
     ''' <summary>
     ''' Only the skin itself qualifies, since import replaces every prim group of the skin.
     ''' </summary>
-    Public Function IsAvailable(ByVal Chunk As Boolean, ByVal Chunk2 As Pure3D.Chunk) As Boolean Implements MainWindow.ITool.IsAvailable
+    Public Function IsAvailable(ByVal InContextMenu As Boolean, ByVal Chunk2 As Pure3D.Chunk) As Boolean Implements MainWindow.ITool.IsAvailable
         If Chunk2 Is Nothing Then Return False
         If GetType(Pure3D.SkinChunk).IsAssignableFrom(Chunk2.GetType()) Then Return True
         Return False
@@ -24,7 +24,7 @@ Partial Friend Class ImportSkinTool
     ''' error, a rejected primitive or a cancel at the warning prompt therefore leaves the skin
     ''' unchanged.
     ''' </summary>
-    Public Sub OnClick(ByVal Chunk As Boolean, ByVal Chunk2 As Pure3D.Chunk, ByVal SubItemIndex As Integer) Implements MainWindow.ITool.OnClick
+    Public Sub OnClick(ByVal InContextMenu As Boolean, ByVal Chunk2 As Pure3D.Chunk, ByVal SubItemIndex As Integer) Implements MainWindow.ITool.OnClick
         Dim Name As String
         If GetType(Pure3D.NamedChunk).IsAssignableFrom(Chunk2.GetType()) Then
             Name = DirectCast(Chunk2, Pure3D.NamedChunk).Name
@@ -121,7 +121,7 @@ Partial Friend Class ImportSkinTool
     Public Function ShortcutKeyDisplayString() As String Implements MainWindow.ITool.ShortcutKeyDisplayString
         Return Nothing
     End Function
-    Public Function GetSubItemNames(ByVal Chunk As Boolean, ByVal Chunk2 As Pure3D.Chunk) As String() Implements MainWindow.ITool.GetSubItemNames
+    Public Function GetSubItemNames(ByVal InContextMenu As Boolean, ByVal Chunk2 As Pure3D.Chunk) As String() Implements MainWindow.ITool.GetSubItemNames
         Return Nothing
     End Function
     Public Function IsEnabled(ByVal SubItemIndex As Integer) As Boolean Implements MainWindow.ITool.IsEnabled

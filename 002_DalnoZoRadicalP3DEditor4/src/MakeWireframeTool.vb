@@ -5,7 +5,7 @@
 Class MakeWireframeTool
     Implements MainWindow.ITool
 
-    Public Function GetName(ByVal Chunk As Boolean, ByVal Chunk2 As Pure3D.Chunk) As String Implements MainWindow.ITool.GetName
+    Public Function GetName(ByVal InContextMenu As Boolean, ByVal Chunk2 As Pure3D.Chunk) As String Implements MainWindow.ITool.GetName
         Return "Convert To Wireframe"
     End Function
 
@@ -33,7 +33,7 @@ Class MakeWireframeTool
         Return False
     End Function
 
-    Public Function IsAvailable(ByVal Chunk As Boolean, ByVal Chunk2 As Pure3D.Chunk) As Boolean Implements MainWindow.ITool.IsAvailable
+    Public Function IsAvailable(ByVal InContextMenu As Boolean, ByVal Chunk2 As Pure3D.Chunk) As Boolean Implements MainWindow.ITool.IsAvailable
         If Chunk2 Is Nothing Then
             Return False
         Else
@@ -159,7 +159,7 @@ Class MakeWireframeTool
         End If
     End Sub
 
-    Public Sub OnClick(ByVal Chunk As Boolean, ByVal Chunk2 As Pure3D.Chunk, ByVal SubItemIndex As Integer) Implements MainWindow.ITool.OnClick
+    Public Sub OnClick(ByVal InContextMenu As Boolean, ByVal Chunk2 As Pure3D.Chunk, ByVal SubItemIndex As Integer) Implements MainWindow.ITool.OnClick
         ' The conversion runs only if the user confirms. A chunk with no parent is the root, so
         ' the prompt describes it as the entire file.
         If TaskMessage.Show(MainWindow, TaskMessage.TaskMessageIcon.Warning, TaskMessage.TaskMessageButtons.YesNo, "This will convert mesh data for " & If(Chunk2.ParentChunk Is Nothing, "the entire file", "this chunk") & " to wireframe." & vbCrLf & vbCrLf & "This action is irreversible and you should not run it on your only copy of " & If(Chunk2.ParentChunk Is Nothing, "a file", "this chunk") & "." & vbCrLf & vbCrLf & "Are you sure you'd like to proceed?", Nothing, False, False) = TaskMessage.TaskMessageResult.No Then Exit Sub
@@ -175,7 +175,7 @@ Class MakeWireframeTool
         Return Nothing
     End Function
 
-    Public Function GetSubItemNames(ByVal Chunk As Boolean, ByVal Chunk2 As Pure3D.Chunk) As String() Implements MainWindow.ITool.GetSubItemNames
+    Public Function GetSubItemNames(ByVal InContextMenu As Boolean, ByVal Chunk2 As Pure3D.Chunk) As String() Implements MainWindow.ITool.GetSubItemNames
         Return Nothing
     End Function
 

@@ -5,15 +5,15 @@
 MustInherit Class ModelTool
     Implements MainWindow.ITool
 
-    Public MustOverride Function GetName(ByVal Chunk As Boolean, ByVal Chunk2 As Pure3D.Chunk) As String Implements MainWindow.ITool.GetName
+    Public MustOverride Function GetName(ByVal InContextMenu As Boolean, ByVal Chunk2 As Pure3D.Chunk) As String Implements MainWindow.ITool.GetName
 
-    Public MustOverride Sub OnClick(ByVal Chunk As Boolean, ByVal Chunk2 As Pure3D.Chunk, ByVal SubItemIndex As Integer) Implements MainWindow.ITool.OnClick
+    Public MustOverride Sub OnClick(ByVal InContextMenu As Boolean, ByVal Chunk2 As Pure3D.Chunk, ByVal SubItemIndex As Integer) Implements MainWindow.ITool.OnClick
 
     Public Function GetToolType() As MainWindow.ToolType Implements MainWindow.ITool.GetToolType
         Return MainWindow.ToolType.Model
     End Function
 
-    Public Overridable Function IsAvailable(ByVal Chunk As Boolean, ByVal Chunk2 As Pure3D.Chunk) As Boolean Implements MainWindow.ITool.IsAvailable
+    Public Overridable Function IsAvailable(ByVal InContextMenu As Boolean, ByVal Chunk2 As Pure3D.Chunk) As Boolean Implements MainWindow.ITool.IsAvailable
         If Chunk2 Is Nothing Then Return False
         Return TypeOf Chunk2 Is Pure3D.OldPrimGroupChunk OrElse TypeOf Chunk2 Is Pure3D.MeshChunk OrElse Chunk2.GetChildOfType(Of Pure3D.MeshChunk)(Pure3D.Chunk.Types.Mesh, False) IsNot Nothing
     End Function
@@ -29,7 +29,7 @@ MustInherit Class ModelTool
         Return Nothing
     End Function
 
-    Public Function GetSubItemNames(ByVal Chunk As Boolean, ByVal Chunk2 As Pure3D.Chunk) As String() Implements MainWindow.ITool.GetSubItemNames
+    Public Function GetSubItemNames(ByVal InContextMenu As Boolean, ByVal Chunk2 As Pure3D.Chunk) As String() Implements MainWindow.ITool.GetSubItemNames
         Return Nothing
     End Function
 

@@ -7,10 +7,10 @@ Imports DalnoZo.Radical.Simpsons.HitAndRun
 ''' prim groups, bounds and meshes.
 ''' </summary>
 Friend Class OffsetPositionsTool : Implements MainWindow.ITool
-    Public Function GetName(ByVal Chunk As Boolean, ByVal Chunk2 As Pure3D.Chunk) As String Implements MainWindow.ITool.GetName
+    Public Function GetName(ByVal InContextMenu As Boolean, ByVal Chunk2 As Pure3D.Chunk) As String Implements MainWindow.ITool.GetName
         Return "Offset Positions..."
     End Function
-    Public Function IsAvailable(ByVal Chunk As Boolean, ByVal Chunk2 As Pure3D.Chunk) As Boolean Implements MainWindow.ITool.IsAvailable
+    Public Function IsAvailable(ByVal InContextMenu As Boolean, ByVal Chunk2 As Pure3D.Chunk) As Boolean Implements MainWindow.ITool.IsAvailable
         If Chunk2 Is Nothing Then Return False
 
         If GetType(Vector3DOFChannelChunk).IsAssignableFrom(Chunk2.GetType) Then
@@ -75,7 +75,7 @@ Friend Class OffsetPositionsTool : Implements MainWindow.ITool
             End If
         Next
     End Sub
-    Public Sub OnClick(ByVal Chunk As Boolean, ByVal Chunk2 As Pure3D.Chunk, ByVal SubItemIndex As Integer) Implements MainWindow.ITool.OnClick
+    Public Sub OnClick(ByVal InContextMenu As Boolean, ByVal Chunk2 As Pure3D.Chunk, ByVal SubItemIndex As Integer) Implements MainWindow.ITool.OnClick
         Using Window As New OffsetWindow
             If Window.ShowDialog(MainWindow) <> DialogResult.OK Then Return
             Dim Offset As Vector3 = Window.VectorEditor2.Value.ToVector3() - Window.VectorEditor1.Value.ToVector3()
@@ -103,7 +103,7 @@ Friend Class OffsetPositionsTool : Implements MainWindow.ITool
     Public Function IsTicked(ByVal SubItemIndex As Integer) As Boolean Implements MainWindow.ITool.IsTicked
         Return False
     End Function
-    Public Function GetSubItemNames(ByVal Chunk As Boolean, ByVal Chunk2 As Pure3D.Chunk) As String() Implements MainWindow.ITool.GetSubItemNames
+    Public Function GetSubItemNames(ByVal InContextMenu As Boolean, ByVal Chunk2 As Pure3D.Chunk) As String() Implements MainWindow.ITool.GetSubItemNames
         Return Nothing
     End Function
     Public Function IsEnabled(ByVal SubItemIndex As Integer) As Boolean Implements MainWindow.ITool.IsEnabled

@@ -2,7 +2,7 @@ Imports DalnoZo.Radical.Pure3D
 Imports DalnoZo.Radical.P3DEditor4.MainWindow
 Friend MustInherit Class P3DXMLTool
 	Implements ITool
-	Public Overridable Function IsAvailable(ByVal Chunk As Boolean, ByVal Chunk2 As Pure3D.Chunk) As Boolean Implements MainWindow.ITool.IsAvailable
+	Public Overridable Function IsAvailable(ByVal InContextMenu As Boolean, ByVal Chunk2 As Pure3D.Chunk) As Boolean Implements MainWindow.ITool.IsAvailable
 		Return True
 	End Function
 	Public Function GetToolType() As MainWindow.ToolType Implements MainWindow.ITool.GetToolType
@@ -16,9 +16,9 @@ Friend MustInherit Class P3DXMLTool
 	Public Function IsTicked(ByVal SubItemIndex As Integer) As Boolean Implements MainWindow.ITool.IsTicked
 		Return False
 	End Function
-	Public MustOverride Function GetName(ByVal Chunk As Boolean, ByVal Chunk2 As Pure3D.Chunk) As String Implements ITool.GetName
-	Public MustOverride Sub OnClick(ByVal Chunk As Boolean, ByVal Chunk2 As Pure3D.Chunk, ByVal SubItemIndex As Integer) Implements ITool.OnClick
-	Public Overridable Function GetSubItemNames(ByVal Chunk As Boolean, ByVal Chunk2 As Pure3D.Chunk) As String() Implements ITool.GetSubItemNames
+	Public MustOverride Function GetName(ByVal InContextMenu As Boolean, ByVal Chunk2 As Pure3D.Chunk) As String Implements ITool.GetName
+	Public MustOverride Sub OnClick(ByVal InContextMenu As Boolean, ByVal Chunk2 As Pure3D.Chunk, ByVal SubItemIndex As Integer) Implements ITool.OnClick
+	Public Overridable Function GetSubItemNames(ByVal InContextMenu As Boolean, ByVal Chunk2 As Pure3D.Chunk) As String() Implements ITool.GetSubItemNames
 		Return Nothing
 	End Function
 	Public Function IsEnabled(ByVal SubItemIndex As Integer) As Boolean Implements MainWindow.ITool.IsEnabled
@@ -26,15 +26,15 @@ Friend MustInherit Class P3DXMLTool
 	End Function
 End Class
 Friend Class ExportP3DXMLTool : Inherits P3DXMLTool
-	Public Overrides Function GetName(ByVal Chunk As Boolean, ByVal Chunk2 As Pure3D.Chunk) As String
+	Public Overrides Function GetName(ByVal InContextMenu As Boolean, ByVal Chunk2 As Pure3D.Chunk) As String
 		Return "Export Pure3D XML..."
 	End Function
-	Public Overrides Function IsAvailable(ByVal Chunk As Boolean, ByVal Chunk2 As Pure3D.Chunk) As Boolean
-		If Not MyBase.IsAvailable(Chunk, Chunk2) Then Return False
+	Public Overrides Function IsAvailable(ByVal InContextMenu As Boolean, ByVal Chunk2 As Pure3D.Chunk) As Boolean
+		If Not MyBase.IsAvailable(InContextMenu, Chunk2) Then Return False
 
 		Return True
 	End Function
-	Public Overrides Sub OnClick(ByVal Chunk As Boolean, ByVal Chunk2 As Pure3D.Chunk, ByVal SubItemIndex As Integer)
+	Public Overrides Sub OnClick(ByVal InContextMenu As Boolean, ByVal Chunk2 As Pure3D.Chunk, ByVal SubItemIndex As Integer)
 		Using d As New SaveFileDialog
 			' For the root, the file name is offered only when the loaded file has a path.
 			If Chunk2.Type = Pure3D.Chunk.Types.Root Then
@@ -54,15 +54,15 @@ Friend Class ExportP3DXMLTool : Inherits P3DXMLTool
 	End Sub
 End Class
 Friend Class ImportP3DXMLTool : Inherits P3DXMLTool
-	Public Overrides Function GetName(ByVal Chunk As Boolean, ByVal Chunk2 As Pure3D.Chunk) As String
+	Public Overrides Function GetName(ByVal InContextMenu As Boolean, ByVal Chunk2 As Pure3D.Chunk) As String
 		Return "Import Pure3D XML"
 	End Function
-	Public Overrides Function IsAvailable(ByVal Chunk As Boolean, ByVal Chunk2 As Pure3D.Chunk) As Boolean
-		If Not MyBase.IsAvailable(Chunk, Chunk2) Then Return False
+	Public Overrides Function IsAvailable(ByVal InContextMenu As Boolean, ByVal Chunk2 As Pure3D.Chunk) As Boolean
+		If Not MyBase.IsAvailable(InContextMenu, Chunk2) Then Return False
 
 		Return True
 	End Function
-	Public Overrides Sub OnClick(ByVal Chunk As Boolean, ByVal Chunk2 As Pure3D.Chunk, ByVal SubItemIndex As Integer)
+	Public Overrides Sub OnClick(ByVal InContextMenu As Boolean, ByVal Chunk2 As Pure3D.Chunk, ByVal SubItemIndex As Integer)
 		Using d As New OpenFileDialog
 			If Chunk2.Type = Pure3D.Chunk.Types.Root Then
 				If DirectCast(Chunk2.File.Tag, LoadedFile).Path IsNot Nothing Then
@@ -142,12 +142,12 @@ Friend Class ImportP3DXMLTool : Inherits P3DXMLTool
 			End If
 		End Using
 	End Sub
-	Public Overrides Function GetSubItemNames(ByVal Chunk As Boolean, ByVal Chunk2 As Pure3D.Chunk) As String()
+	Public Overrides Function GetSubItemNames(ByVal InContextMenu As Boolean, ByVal Chunk2 As Pure3D.Chunk) As String()
 		' The order of these names must match the SubItemIndex cases in OnClick.
 		If Chunk2.ParentChunk IsNot Nothing Then
 			Return New String() {"Before...", "Inside...", "Replace..."}
 		Else
-			Return New String() {If(Chunk, "Inside...", "Append..."), If(Chunk, "Replace Children...", "Replace Chunks...")}
+			Return New String() {If(InContextMenu, "Inside...", "Append..."), If(InContextMenu, "Replace Children...", "Replace Chunks...")}
 		End If
 	End Function
 End Class

@@ -8,14 +8,14 @@ Imports DalnoZo.Radical.Simpsons.HitAndRun
 Friend MustInherit Class PickupTool : Implements MainWindow.ITool
     ' The pickups the submenu was last built from, which IsEnabled checks one by one.
     Private SubItemPickups As Simpsons.HitAndRun.Util.Pickup()
-    Public MustOverride Function GetName(ByVal Chunk As Boolean, ByVal Chunk2 As Pure3D.Chunk) As String Implements MainWindow.ITool.GetName
+    Public MustOverride Function GetName(ByVal InContextMenu As Boolean, ByVal Chunk2 As Pure3D.Chunk) As String Implements MainWindow.ITool.GetName
     Public MustOverride Sub OnClick(ByVal Chunk As Chunk, ByVal Pickup As Simpsons.HitAndRun.Util.Pickup)
     ''' <summary>
-    ''' Shown only if the Boolean flag is clear and at least one pickup passes the per-pickup check.
+    ''' Shown only if InContextMenu is False and at least one pickup passes the per-pickup check.
     ''' With no pickups the tool is hidden.
     ''' </summary>
-    Public Function IsAvailable(ByVal Chunk As Boolean, ByVal Chunk2 As Pure3D.Chunk) As Boolean Implements MainWindow.ITool.IsAvailable
-        If Chunk Then Return False
+    Public Function IsAvailable(ByVal InContextMenu As Boolean, ByVal Chunk2 As Pure3D.Chunk) As Boolean Implements MainWindow.ITool.IsAvailable
+        If InContextMenu Then Return False
 
         For Each Pickup As Simpsons.HitAndRun.Util.Pickup In Simpsons.HitAndRun.Util.LoadPickups(Chunk2)
             If IsAvailable(Pickup) Then
@@ -28,7 +28,7 @@ Friend MustInherit Class PickupTool : Implements MainWindow.ITool
     Public Overridable Function IsAvailable(ByVal Pickup As Simpsons.HitAndRun.Util.Pickup) As Boolean
         Return True
     End Function
-    Public Sub OnClick(ByVal Chunk As Boolean, ByVal Chunk2 As Pure3D.Chunk, ByVal SubItemIndex As Integer) Implements MainWindow.ITool.OnClick
+    Public Sub OnClick(ByVal InContextMenu As Boolean, ByVal Chunk2 As Pure3D.Chunk, ByVal SubItemIndex As Integer) Implements MainWindow.ITool.OnClick
         ' SubItemIndex -1 means no submenu was used, so the first pickup is taken. Sub-item
         ' indexes rely on LoadPickups returning the same order here as in GetSubItemNames.
         Dim Pickup As Simpsons.HitAndRun.Util.Pickup = Simpsons.HitAndRun.Util.LoadPickups(Chunk2)(If(SubItemIndex = -1, 0, SubItemIndex))
@@ -45,7 +45,7 @@ Friend MustInherit Class PickupTool : Implements MainWindow.ITool
     Public Function IsTicked(ByVal SubItemIndex As Integer) As Boolean Implements MainWindow.ITool.IsTicked
         Return False
     End Function
-    Public Function GetSubItemNames(ByVal Chunk As Boolean, ByVal Chunk2 As Pure3D.Chunk) As String() Implements MainWindow.ITool.GetSubItemNames
+    Public Function GetSubItemNames(ByVal InContextMenu As Boolean, ByVal Chunk2 As Pure3D.Chunk) As String() Implements MainWindow.ITool.GetSubItemNames
         Dim Pickups As Simpsons.HitAndRun.Util.Pickup() = Simpsons.HitAndRun.Util.LoadPickups(Chunk2)
         SubItemPickups = Pickups
         ' A submenu appears only with two or more pickups. It lists every pickup; those the

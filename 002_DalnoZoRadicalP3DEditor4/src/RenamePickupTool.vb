@@ -43,7 +43,7 @@ Friend Class RenamePickupTool : Inherits PickupTool
             End If
         Next
     End Sub
-    Public Overrides Function GetName(ByVal Chunk As Boolean, ByVal Chunk2 As Pure3D.Chunk) As String
+    Public Overrides Function GetName(ByVal InContextMenu As Boolean, ByVal Chunk2 As Pure3D.Chunk) As String
         If Simpsons.HitAndRun.Util.LoadPickups(Chunk2).Length <> 1 Then Return "Rename"
         Return "Rename..."
     End Function

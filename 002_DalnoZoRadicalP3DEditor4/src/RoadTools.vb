@@ -8,7 +8,7 @@ Imports DalnoZo
 Friend Class ExportAllRoadsTool
     Inherits ExportAllP3DXMLTool
 
-    Public Overrides Function GetName(ByVal Chunk As Boolean, ByVal Chunk2 As Pure3D.Chunk) As String
+    Public Overrides Function GetName(ByVal InContextMenu As Boolean, ByVal Chunk2 As Pure3D.Chunk) As String
         Return "Export All Roads..."
     End Function
 
@@ -32,7 +32,7 @@ End Class
 Friend Class ImportAllRoadsTool
     Inherits ImportAllP3DXMLTool
 
-    Public Overrides Function GetName(ByVal Chunk As Boolean, ByVal Chunk2 As Pure3D.Chunk) As String
+    Public Overrides Function GetName(ByVal InContextMenu As Boolean, ByVal Chunk2 As Pure3D.Chunk) As String
         Return "Import All Roads..."
     End Function
 

@@ -1,12 +1,12 @@
 Friend Class ShowInExplorerTool : Implements MainWindow.ITool
 
-    Public Function GetName(Chunk As Boolean, Chunk2 As Pure3D.Chunk) As String Implements MainWindow.ITool.GetName
+    Public Function GetName(InContextMenu As Boolean, Chunk2 As Pure3D.Chunk) As String Implements MainWindow.ITool.GetName
         ' Version 6.2 is the first Windows version whose file browser is called File Explorer.
         ' Earlier versions get the older name.
         Return "Show In " & If(Environment.OSVersion.Version >= New Version(6, 2), "File Explorer", "Windows Explorer")
     End Function
 
-    Public Overridable Function IsAvailable(Chunk As Boolean, Chunk2 As Pure3D.Chunk) As Boolean Implements MainWindow.ITool.IsAvailable
+    Public Overridable Function IsAvailable(InContextMenu As Boolean, Chunk2 As Pure3D.Chunk) As Boolean Implements MainWindow.ITool.IsAvailable
         ' Offered only on the root chunk, and only when the loaded file has a path. A null Path
         ' leaves nothing on disk to show.
         If Not Chunk2.IsRoot Then
@@ -20,7 +20,7 @@ Friend Class ShowInExplorerTool : Implements MainWindow.ITool
         Return True
     End Function
 
-    Public Sub OnClick(Chunk As Boolean, Chunk2 As Pure3D.Chunk, SubItemIndex As Integer) Implements MainWindow.ITool.OnClick
+    Public Sub OnClick(InContextMenu As Boolean, Chunk2 As Pure3D.Chunk, SubItemIndex As Integer) Implements MainWindow.ITool.OnClick
         Util.OpenFolderAndSelectItems(DirectCast(Chunk2.File.Tag, MainWindow.LoadedFile).Path)
     End Sub
 
@@ -40,7 +40,7 @@ Friend Class ShowInExplorerTool : Implements MainWindow.ITool
         Return False
     End Function
 
-    Public Function GetSubItemNames(Chunk As Boolean, Chunk2 As Pure3D.Chunk) As String() Implements MainWindow.ITool.GetSubItemNames
+    Public Function GetSubItemNames(InContextMenu As Boolean, Chunk2 As Pure3D.Chunk) As String() Implements MainWindow.ITool.GetSubItemNames
         Return Nothing
     End Function
 

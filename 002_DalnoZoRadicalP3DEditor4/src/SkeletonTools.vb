@@ -6,15 +6,15 @@ Imports DalnoZo.Radical.Pure3D
 ''' </summary>
 Friend MustInherit Class SkeletonTool : Implements MainWindow.ITool
 
-    Public MustOverride Function GetName(Chunk As Boolean, Chunk2 As Pure3D.Chunk) As String Implements MainWindow.ITool.GetName
+    Public MustOverride Function GetName(InContextMenu As Boolean, Chunk2 As Pure3D.Chunk) As String Implements MainWindow.ITool.GetName
 
-    Public MustOverride Sub OnClick(Chunk As Boolean, Chunk2 As Pure3D.Chunk, SubItemIndex As Integer) Implements MainWindow.ITool.OnClick
+    Public MustOverride Sub OnClick(InContextMenu As Boolean, Chunk2 As Pure3D.Chunk, SubItemIndex As Integer) Implements MainWindow.ITool.OnClick
 
     Public Function GetToolType() As MainWindow.ToolType Implements MainWindow.ITool.GetToolType
         Return MainWindow.ToolType.Skeleton
     End Function
 
-    Public Overridable Function IsAvailable(Chunk As Boolean, Chunk2 As Pure3D.Chunk) As Boolean Implements MainWindow.ITool.IsAvailable
+    Public Overridable Function IsAvailable(InContextMenu As Boolean, Chunk2 As Pure3D.Chunk) As Boolean Implements MainWindow.ITool.IsAvailable
         If Chunk2 Is Nothing Then
             Return False
         Else
@@ -40,7 +40,7 @@ Friend MustInherit Class SkeletonTool : Implements MainWindow.ITool
         Return Nothing
     End Function
 
-    Public Function GetSubItemNames(Chunk As Boolean, Chunk2 As Pure3D.Chunk) As String() Implements MainWindow.ITool.GetSubItemNames
+    Public Function GetSubItemNames(InContextMenu As Boolean, Chunk2 As Pure3D.Chunk) As String() Implements MainWindow.ITool.GetSubItemNames
         Return Nothing
     End Function
 
@@ -52,7 +52,7 @@ End Class
 
 Friend Class ConvertToSkeletonTool : Inherits SkeletonTool
 
-    Public Overrides Function GetName(Chunk As Boolean, Chunk2 As Chunk) As String
+    Public Overrides Function GetName(InContextMenu As Boolean, Chunk2 As Chunk) As String
         ' The label picks one of two raw type codes depending on whether the chunk is a Skeleton2.
         Return "Convert To " & MainWindow.GetChunkTypeName(CType(If(Chunk2.Type = Pure3D.Chunk.Types.Skeleton2, 17664, 143360), Pure3D.Chunk.Types))
     End Function
@@ -94,7 +94,7 @@ Friend Class ConvertToSkeletonTool : Inherits SkeletonTool
         Return n
     End Function
 
-    Public Overrides Sub OnClick(Chunk As Boolean, Chunk2 As Chunk, SubItemIndex As Integer)
+    Public Overrides Sub OnClick(InContextMenu As Boolean, Chunk2 As Chunk, SubItemIndex As Integer)
         ' The Skeleton2 flag is true for any source that is not a Skeleton2, so each conversion
         ' yields the other kind.
         Dim c = DirectCast(Chunk2, SkeletonChunk)
@@ -111,11 +111,11 @@ End Class
 
 Friend Class ImportSkeletonModelXML : Inherits SkeletonTool
 
-    Public Overrides Function GetName(Chunk As Boolean, Chunk2 As Chunk) As String
+    Public Overrides Function GetName(InContextMenu As Boolean, Chunk2 As Chunk) As String
         Return "Import " & MainWindow.GetChunkTypeName(CType(If(Chunk2.Type = Pure3D.Chunk.Types.Skeleton2, 17664, 143360), Pure3D.Chunk.Types)) & " Model XML"
     End Function
 
-    Public Overrides Sub OnClick(Chunk As Boolean, Chunk2 As Chunk, SubItemIndex As Integer)
+    Public Overrides Sub OnClick(InContextMenu As Boolean, Chunk2 As Chunk, SubItemIndex As Integer)
         Using d As New OpenFileDialog
             Dim Chunk3 = DirectCast(Chunk2, SkeletonChunk)
             d.FileName = Chunk3.Name & ".p3dxml"
@@ -154,11 +154,11 @@ End Class
 
 Friend Class ExportSkeletonModelXML : Inherits SkeletonTool
 
-    Public Overrides Function GetName(Chunk As Boolean, Chunk2 As Chunk) As String
+    Public Overrides Function GetName(InContextMenu As Boolean, Chunk2 As Chunk) As String
         Return "Export " & MainWindow.GetChunkTypeName(CType(If(Chunk2.Type = Pure3D.Chunk.Types.Skeleton2, 17664, 143360), Pure3D.Chunk.Types)) & " Model XML"
     End Function
 
-    Public Overrides Sub OnClick(Chunk As Boolean, Chunk2 As Chunk, SubItemIndex As Integer)
+    Public Overrides Sub OnClick(InContextMenu As Boolean, Chunk2 As Chunk, SubItemIndex As Integer)
         Using d As New SaveFileDialog
             Dim c = DirectCast(Chunk2, SkeletonChunk)
             d.FileName = c.Name & ".p3dxml"

@@ -9,7 +9,7 @@ Imports DalnoZo.Radical.Simpsons.HitAndRun.ModLauncherSupport
 ''' is moved instead.
 ''' </summary>
 Friend Class TeleportToTool : Implements MainWindow.ITool
-    Public Function GetName(ByVal Chunk As Boolean, ByVal Chunk2 As Pure3D.Chunk) As String Implements MainWindow.ITool.GetName
+    Public Function GetName(ByVal InContextMenu As Boolean, ByVal Chunk2 As Pure3D.Chunk) As String Implements MainWindow.ITool.GetName
         Return "Teleport To In Game"
     End Function
     ''' <summary>
@@ -101,13 +101,13 @@ Friend Class TeleportToTool : Implements MainWindow.ITool
     ''' <summary>
     ''' The locator check runs first, so the game connection is attempted only for locators.
     ''' </summary>
-    Public Overridable Function IsAvailable(ByVal Chunk As Boolean, ByVal Chunk2 As Pure3D.Chunk) As Boolean Implements MainWindow.ITool.IsAvailable
+    Public Overridable Function IsAvailable(ByVal InContextMenu As Boolean, ByVal Chunk2 As Pure3D.Chunk) As Boolean Implements MainWindow.ITool.IsAvailable
         If Chunk2 Is Nothing Then Return False
         If Not IsAvailable(Chunk2) Then Return False
         If Not IsAvailable() Then Return False
         Return True
     End Function
-    Public Sub OnClick(ByVal Chunk As Boolean, ByVal Chunk2 As Pure3D.Chunk, ByVal SubItemIndex As Integer) Implements MainWindow.ITool.OnClick
+    Public Sub OnClick(ByVal InContextMenu As Boolean, ByVal Chunk2 As Pure3D.Chunk, ByVal SubItemIndex As Integer) Implements MainWindow.ITool.OnClick
         Dim Locator2Chunk As Locator2Chunk = Chunk2
         Dim RotationY As Single = 0.0!
         ' Only Type3 locator data carries a rotation. Other locators teleport with rotation 0.
@@ -127,7 +127,7 @@ Friend Class TeleportToTool : Implements MainWindow.ITool
     Public Function IsTicked(ByVal SubItemIndex As Integer) As Boolean Implements MainWindow.ITool.IsTicked
         Return False
     End Function
-    Public Function GetSubItemNames(ByVal Chunk As Boolean, ByVal Chunk2 As Pure3D.Chunk) As String() Implements MainWindow.ITool.GetSubItemNames
+    Public Function GetSubItemNames(ByVal InContextMenu As Boolean, ByVal Chunk2 As Pure3D.Chunk) As String() Implements MainWindow.ITool.GetSubItemNames
         Return Nothing
     End Function
     Public Function IsEnabled(ByVal SubItemIndex As Integer) As Boolean Implements MainWindow.ITool.IsEnabled

@@ -7,11 +7,11 @@ Imports SlimDX
 ''' </summary>
 Friend MustInherit Class WallCollisionTool : Implements MainWindow.ITool
 
-    Public MustOverride Function GetName(Chunk As Boolean, Chunk2 As Pure3D.Chunk) As String Implements MainWindow.ITool.GetName
+    Public MustOverride Function GetName(InContextMenu As Boolean, Chunk2 As Pure3D.Chunk) As String Implements MainWindow.ITool.GetName
 
     Protected MustOverride Sub OnClick(Chunk2 As WallCollisionChunk)
 
-    Public Overridable Function IsAvailable(Chunk As Boolean, Chunk2 As Pure3D.Chunk) As Boolean Implements MainWindow.ITool.IsAvailable
+    Public Overridable Function IsAvailable(InContextMenu As Boolean, Chunk2 As Pure3D.Chunk) As Boolean Implements MainWindow.ITool.IsAvailable
         If Chunk2 Is Nothing Then
             Return False
         Else
@@ -29,7 +29,7 @@ Friend MustInherit Class WallCollisionTool : Implements MainWindow.ITool
     ''' A container selection is redirected to its wall-collision child. Any other chunk must itself
     ''' be a WallCollisionChunk, or the cast throws.
     ''' </summary>
-    Public Sub OnClick(Chunk As Boolean, Chunk2 As Chunk, SubItemIndex As Integer) Implements MainWindow.ITool.OnClick
+    Public Sub OnClick(InContextMenu As Boolean, Chunk2 As Chunk, SubItemIndex As Integer) Implements MainWindow.ITool.OnClick
         If Chunk2.Type = Pure3D.Chunk.Types.WallCollisionContainer Then
             Me.OnClick(Chunk2.GetChildOfType(Of WallCollisionChunk)(Pure3D.Chunk.Types.WallCollision, False))
             Return
@@ -54,7 +54,7 @@ Friend MustInherit Class WallCollisionTool : Implements MainWindow.ITool
         Return False
     End Function
 
-    Public Function GetSubItemNames(Chunk As Boolean, Chunk2 As Pure3D.Chunk) As String() Implements MainWindow.ITool.GetSubItemNames
+    Public Function GetSubItemNames(InContextMenu As Boolean, Chunk2 As Pure3D.Chunk) As String() Implements MainWindow.ITool.GetSubItemNames
         Return Nothing
     End Function
 
@@ -66,7 +66,7 @@ End Class
 
 Friend Class FlipWallCollisionTool : Inherits WallCollisionTool
 
-    Public Overrides Function GetName(Chunk As Boolean, Chunk2 As Chunk) As String
+    Public Overrides Function GetName(InContextMenu As Boolean, Chunk2 As Chunk) As String
         Return "Flip " & MainWindow.GetChunkTypeName(Pure3D.Chunk.Types.WallCollision) & " Normal"
     End Function
 
@@ -80,7 +80,7 @@ End Class
 
 Friend Class UpdateWallCollisionNormalTool : Inherits WallCollisionTool
 
-    Public Overrides Function GetName(Chunk As Boolean, Chunk2 As Chunk) As String
+    Public Overrides Function GetName(InContextMenu As Boolean, Chunk2 As Chunk) As String
         Return "Update " & MainWindow.GetChunkTypeName(Pure3D.Chunk.Types.WallCollision) & " Normal"
     End Function
 

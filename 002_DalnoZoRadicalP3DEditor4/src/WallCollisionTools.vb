@@ -9,7 +9,7 @@ Imports DalnoZo
 Friend Class FlipAllWallCollisionTool
     Implements MainWindow.ITool
 
-    Public Function GetName(ByVal Chunk As Boolean, ByVal Chunk2 As Pure3D.Chunk) As String Implements MainWindow.ITool.GetName
+    Public Function GetName(ByVal InContextMenu As Boolean, ByVal Chunk2 As Pure3D.Chunk) As String Implements MainWindow.ITool.GetName
         Return "Flip All " & My.Forms.MainWindow.GetChunkTypeName(Pure3D.Chunk.Types.WallCollisionContainer) & " Normals"
     End Function
 
@@ -17,11 +17,11 @@ Friend Class FlipAllWallCollisionTool
         Return MainWindow.ToolType.WallCollision
     End Function
 
-    Public Function IsAvailable(ByVal Chunk As Boolean, ByVal Chunk2 As Pure3D.Chunk) As Boolean Implements MainWindow.ITool.IsAvailable
+    Public Function IsAvailable(ByVal InContextMenu As Boolean, ByVal Chunk2 As Pure3D.Chunk) As Boolean Implements MainWindow.ITool.IsAvailable
         ' Never offered when the first argument is True. Otherwise the container search uses the
         ' same arguments as OnClick, so the item appears exactly when OnClick has containers to
         ' process.
-        If Chunk Then
+        If InContextMenu Then
             Return False
         Else
             Return Chunk2.GetChildrenOfType(Of Pure3D.Chunk)(Pure3D.Chunk.Types.WallCollisionContainer, True).Length > 0
@@ -32,7 +32,7 @@ Friend Class FlipAllWallCollisionTool
         Return False
     End Function
 
-    Public Sub OnClick(ByVal Chunk As Boolean, ByVal Chunk2 As Pure3D.Chunk, ByVal SubItemIndex As Integer) Implements MainWindow.ITool.OnClick
+    Public Sub OnClick(ByVal InContextMenu As Boolean, ByVal Chunk2 As Pure3D.Chunk, ByVal SubItemIndex As Integer) Implements MainWindow.ITool.OnClick
         For Each Container As Pure3D.Chunk In Chunk2.GetChildrenOfType(Of Pure3D.Chunk)(Pure3D.Chunk.Types.WallCollisionContainer, True)
             ' Only one WallCollision child per container is read and changed.
             Dim wc As WallCollisionChunk = Container.GetChildOfType(Of WallCollisionChunk)(Pure3D.Chunk.Types.WallCollision, False)
@@ -50,7 +50,7 @@ Friend Class FlipAllWallCollisionTool
         Return Nothing
     End Function
 
-    Public Function GetSubItemNames(ByVal Chunk As Boolean, ByVal Chunk2 As Pure3D.Chunk) As String() Implements MainWindow.ITool.GetSubItemNames
+    Public Function GetSubItemNames(ByVal InContextMenu As Boolean, ByVal Chunk2 As Pure3D.Chunk) As String() Implements MainWindow.ITool.GetSubItemNames
         Return Nothing
     End Function
 
@@ -66,7 +66,7 @@ End Class
 Friend Class UpdateAllWallCollisionNormalsTool
     Implements MainWindow.ITool
 
-    Public Function GetName(ByVal Chunk As Boolean, ByVal Chunk2 As Pure3D.Chunk) As String Implements MainWindow.ITool.GetName
+    Public Function GetName(ByVal InContextMenu As Boolean, ByVal Chunk2 As Pure3D.Chunk) As String Implements MainWindow.ITool.GetName
         Return "Update All " & My.Forms.MainWindow.GetChunkTypeName(Pure3D.Chunk.Types.WallCollisionContainer) & " Normals"
     End Function
 
@@ -74,9 +74,9 @@ Friend Class UpdateAllWallCollisionNormalsTool
         Return MainWindow.ToolType.WallCollision
     End Function
 
-    Public Function IsAvailable(ByVal Chunk As Boolean, ByVal Chunk2 As Pure3D.Chunk) As Boolean Implements MainWindow.ITool.IsAvailable
+    Public Function IsAvailable(ByVal InContextMenu As Boolean, ByVal Chunk2 As Pure3D.Chunk) As Boolean Implements MainWindow.ITool.IsAvailable
         ' Availability matches the container search in OnClick, as in the flip tool.
-        If Chunk Then
+        If InContextMenu Then
             Return False
         Else
             Return Chunk2.GetChildrenOfType(Of Pure3D.Chunk)(Pure3D.Chunk.Types.WallCollisionContainer, True).Length > 0
@@ -87,7 +87,7 @@ Friend Class UpdateAllWallCollisionNormalsTool
         Return False
     End Function
 
-    Public Sub OnClick(ByVal Chunk As Boolean, ByVal Chunk2 As Pure3D.Chunk, ByVal SubItemIndex As Integer) Implements MainWindow.ITool.OnClick
+    Public Sub OnClick(ByVal InContextMenu As Boolean, ByVal Chunk2 As Pure3D.Chunk, ByVal SubItemIndex As Integer) Implements MainWindow.ITool.OnClick
         For Each Container As Pure3D.Chunk In Chunk2.GetChildrenOfType(Of Pure3D.Chunk)(Pure3D.Chunk.Types.WallCollisionContainer, True)
             Dim wc As WallCollisionChunk = Container.GetChildOfType(Of WallCollisionChunk)(Pure3D.Chunk.Types.WallCollision, False)
             ' Height is ignored: X and Z of each endpoint become the 2D X and Y.
@@ -116,7 +116,7 @@ Friend Class UpdateAllWallCollisionNormalsTool
         Return Nothing
     End Function
 
-    Public Function GetSubItemNames(ByVal Chunk As Boolean, ByVal Chunk2 As Pure3D.Chunk) As String() Implements MainWindow.ITool.GetSubItemNames
+    Public Function GetSubItemNames(ByVal InContextMenu As Boolean, ByVal Chunk2 As Pure3D.Chunk) As String() Implements MainWindow.ITool.GetSubItemNames
         Return Nothing
     End Function
 
@@ -132,7 +132,7 @@ End Class
 Friend Class ExportAllWallCollisionTool
     Inherits ExportAllP3DXMLTool
 
-    Public Overrides Function GetName(ByVal Chunk As Boolean, ByVal Chunk2 As Pure3D.Chunk) As String
+    Public Overrides Function GetName(ByVal InContextMenu As Boolean, ByVal Chunk2 As Pure3D.Chunk) As String
         Return "Export All " & My.Forms.MainWindow.GetChunkTypeName(Pure3D.Chunk.Types.WallCollisionContainer) & "..."
     End Function
 
@@ -159,7 +159,7 @@ End Class
 Friend Class ImportAllWallCollisionTool
     Inherits ImportAllP3DXMLTool
 
-    Public Overrides Function GetName(ByVal Chunk As Boolean, ByVal Chunk2 As Pure3D.Chunk) As String
+    Public Overrides Function GetName(ByVal InContextMenu As Boolean, ByVal Chunk2 As Pure3D.Chunk) As String
         Return "Import All " & My.Forms.MainWindow.GetChunkTypeName(Pure3D.Chunk.Types.WallCollisionContainer) & "..."
     End Function
 
@@ -183,11 +183,11 @@ End Class
 Friend Class EditRotationTool
     Implements MainWindow.ITool
 
-    Public Function GetName(ByVal Chunk As Boolean, ByVal Chunk2 As Pure3D.Chunk) As String Implements MainWindow.ITool.GetName
+    Public Function GetName(ByVal InContextMenu As Boolean, ByVal Chunk2 As Pure3D.Chunk) As String Implements MainWindow.ITool.GetName
         Return "Edit Rotation..."
     End Function
 
-    Public Overridable Function IsAvailable(ByVal Chunk As Boolean, ByVal Chunk2 As Pure3D.Chunk) As Boolean Implements MainWindow.ITool.IsAvailable
+    Public Overridable Function IsAvailable(ByVal InContextMenu As Boolean, ByVal Chunk2 As Pure3D.Chunk) As Boolean Implements MainWindow.ITool.IsAvailable
         If Chunk2 Is Nothing Then
             Return False
         End If
@@ -225,7 +225,7 @@ Friend Class EditRotationTool
         Return False
     End Function
 
-    Public Sub OnClick(ByVal Chunk As Boolean, ByVal Chunk2 As Pure3D.Chunk, ByVal SubItemIndex As Integer) Implements MainWindow.ITool.OnClick
+    Public Sub OnClick(ByVal InContextMenu As Boolean, ByVal Chunk2 As Pure3D.Chunk, ByVal SubItemIndex As Integer) Implements MainWindow.ITool.OnClick
         Using ev As New EditValueWindow
             Dim Matrix2 As Matrix
             Dim v3 As Vector3
@@ -461,7 +461,7 @@ Friend Class EditRotationTool
         Return False
     End Function
 
-    Public Function GetSubItemNames(ByVal Chunk As Boolean, ByVal Chunk2 As Pure3D.Chunk) As String() Implements MainWindow.ITool.GetSubItemNames
+    Public Function GetSubItemNames(ByVal InContextMenu As Boolean, ByVal Chunk2 As Pure3D.Chunk) As String() Implements MainWindow.ITool.GetSubItemNames
         Return Nothing
     End Function
 
