@@ -295,7 +295,7 @@ Friend Class ChunkEditorWindow
     ''' The designer sets KeyPreview, so Ctrl+S reaches the form even while a child editor control
     ''' has focus. Handled stops it going on to that control.
     ''' </summary>
-    Private Sub MainWindow_KeyDown(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs) Handles MyBase.KeyDown
+    Private Sub ChunkEditorWindow_KeyDown(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs) Handles MyBase.KeyDown
         If e.KeyCode = Keys.S AndAlso e.Control Then
             If CurrentEditor IsNot Nothing Then CurrentEditor.Save()
             MainWindow.Save2()
@@ -311,7 +311,7 @@ Friend Class ChunkEditorWindow
     End Sub
 
     Private Sub Button1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button1.Click
-        Dim oI As Integer = ComboBox1.SelectedIndex
+        Dim OldIndex As Integer = ComboBox1.SelectedIndex
         Dim I As Integer = 0
         Do While I < AvailableEditors.Count
             Dim Editor As MainWindow.IChunkEditor = AvailableEditors(I)
@@ -332,10 +332,10 @@ Friend Class ChunkEditorWindow
 
         ' If the list changed, the old selection index is reused when it is still in range.
         ' Otherwise the first editor is chosen, and the window closes when none is left. For
-        ' example, with oI = 2 and two editors left, index 0 is chosen.
+        ' example, with OldIndex = 2 and two editors left, index 0 is chosen.
         If ComboBox1.SelectedIndex = -1 Then
-            If oI < ComboBox1.Items.Count Then
-                ComboBox1.SelectedIndex = oI
+            If OldIndex < ComboBox1.Items.Count Then
+                ComboBox1.SelectedIndex = OldIndex
             ElseIf ComboBox1.Items.Count > 0 Then
                 ComboBox1.SelectedIndex = 0
             Else
@@ -555,8 +555,7 @@ Friend Class CreatableHistoryChunk
     End Sub
 
     Public Overrides Function Create(ByVal ParentChunk As Chunk) As Chunk()
-        Dim NewChunk As New HistoryChunk(ParentChunk.File)
-        Return New Chunk() {NewChunk}
+        Return New Chunk() {New HistoryChunk(ParentChunk.File)}
     End Function
 End Class
 
@@ -569,7 +568,6 @@ Friend Class CreatableTriggerChunk
 
     Public Overrides Function Create(ByVal ParentChunk As Chunk) As Chunk()
         ' New triggers get an empty name, 0, a zero vector and an identity matrix.
-        Dim NewChunk As New TriggerChunk(ParentChunk.File, "", 0, SlimDX.Vector3.Zero, SlimDX.Matrix.Identity)
-        Return New Chunk() {NewChunk}
+        Return New Chunk() {New TriggerChunk(ParentChunk.File, "", 0, SlimDX.Vector3.Zero, SlimDX.Matrix.Identity)}
     End Function
 End Class

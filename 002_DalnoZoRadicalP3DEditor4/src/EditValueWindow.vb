@@ -62,12 +62,12 @@ Friend Class EditValueWindow
         ' a row is toggled.
         Dim Original As Integer = Me.VectorEditor1.Height
         Me.VectorEditor1.Z = False
-        Dim New1 As Integer = Me.VectorEditor1.Height
+        Dim NewHeight As Integer = Me.VectorEditor1.Height
 
         Me.VectorEditor1.Value = Value.ToVector4(0.0F, 0.0F)
         Me.VectorEditor1.Visible = True
 
-        Me.Height -= Original - New1
+        Me.Height -= Original - NewHeight
     End Sub
 
     Public Sub Initialise(ByVal Value As Quaternion, ByVal Title As String)
@@ -75,13 +75,13 @@ Friend Class EditValueWindow
 
         Dim Original As Integer = Me.VectorEditor1.Height
         Me.VectorEditor1.W = True
-        Dim New1 As Integer = Me.VectorEditor1.Height
+        Dim NewHeight As Integer = Me.VectorEditor1.Height
 
         Me.VectorEditor1.Value = New Vector4(Value.X, Value.Y, Value.Z, Value.W)
         Me.VectorEditor1.Visible = True
 
         ' Showing W makes the editor taller, so this difference is negative and the form grows.
-        Me.Height -= Original - New1
+        Me.Height -= Original - NewHeight
     End Sub
 
     Public Sub Initialise(ByVal Value As Matrix, ByVal Title As String)
@@ -217,11 +217,11 @@ Friend Class EditValueWindow
 
     Private Sub Button3_Click(ByVal sender As Object, ByVal e As EventArgs) Handles Button3.Click
         Try
-            Dim Player As Process, VID As New IntPtr
-            Player = Util.GetGameProcess(VID)
+            Dim GameProcess As Process, WindowHandle As New IntPtr
+            GameProcess = Util.GetGameProcess(WindowHandle)
 
-            If Player Is Nothing = False Then
-                Dim Memory As New Memory(Player)
+            If GameProcess IsNot Nothing Then
+                Dim Memory As New Memory(GameProcess)
 
                 Dim [Char] As UInt32 = Memory.Player(Memory.CharacterManager)
 

@@ -6,7 +6,7 @@ Friend Class Locator2ChunkEditor
     Implements IChunkListener
 
 
-    Public Overloads Overrides Function ToString() As String
+    Public Overrides Function ToString() As String
         ' The label shown for this editor follows the legacy naming setting.
         If MainWindow.ShouldUseLegacyNames Then
             Return "Locator 2 Editor"

@@ -108,9 +108,9 @@ Friend Class Locator2MatrixChunkEditor
 
     Private Sub Button1_Click(ByVal sender As Object, ByVal e As EventArgs) Handles Button1.Click
         Dim Proc As Process
-        Dim Pointer As IntPtr = Nothing
+        Dim WindowHandle As IntPtr = Nothing
         Try
-            Proc = Util.GetGameProcess(Pointer)
+            Proc = Util.GetGameProcess(WindowHandle)
             If Proc Is Nothing Then
                 Throw New Exception("Could not find a running instance of The Simpsons: Hit & Run.")
             End If
@@ -124,8 +124,7 @@ Friend Class Locator2MatrixChunkEditor
                 ' only the translation row M41..M43 is replaced and the current rotation is kept.
                 If Memory.CharacterInCar(Player) Then
                     Dim Car As UInteger = Memory.CharacterCar(Player)
-                    Dim Mat As Matrix = Memory.CarMatrix(Car)
-                    MatrixEditor1.Value = Mat
+                    MatrixEditor1.Value = Memory.CarMatrix(Car)
                 Else
                     Dim Mat As Matrix = MatrixEditor1.Value
                     Dim pos As Vector3 = Memory.CharacterPosition(Player)

@@ -94,7 +94,7 @@ Friend Class OldPrimGroupChunkEditor
     Public Sub OnChunkAdded(ByVal Chunk As Chunk, ByVal Index As Integer, ByVal Reason As ChangeReasons) Implements IChunkListener.OnChunkAdded
         ResourcePicker1.OnChunkAdded(Chunk, Index, Reason)
 
-        If (UpdateLock.IsLocked = False) AndAlso Chunk.ParentChunk Is LoadedChunk Then
+        If Not UpdateLock.IsLocked AndAlso Chunk.ParentChunk Is LoadedChunk Then
             UpdateData()
             Return
         End If
@@ -103,7 +103,7 @@ Friend Class OldPrimGroupChunkEditor
     Public Sub OnChunkChanged(ByVal Chunk As Chunk, ByVal Reason As ChangeReasons) Implements IChunkListener.OnChunkChanged
         ResourcePicker1.OnChunkChanged(Chunk, Reason)
 
-        If (UpdateLock.IsLocked = False) Then
+        If Not UpdateLock.IsLocked Then
             If Chunk Is LoadedChunk Then
                 UpdateData()
                 Return
@@ -123,7 +123,7 @@ Friend Class OldPrimGroupChunkEditor
     Public Sub OnChunkRemoved(ByVal Chunk As Chunk, ByVal ParentChunk As Chunk, ByVal Index As Integer, ByVal Reason As ChangeReasons) Implements IChunkListener.OnChunkRemoved
         ResourcePicker1.OnChunkRemoved(Chunk, ParentChunk, Index, Reason)
 
-        If (UpdateLock.IsLocked = False) AndAlso (ParentChunk Is LoadedChunk) Then
+        If Not UpdateLock.IsLocked AndAlso (ParentChunk Is LoadedChunk) Then
             UpdateData()
             Return
         End If
@@ -138,8 +138,8 @@ Friend Class OldPrimGroupChunkEditor
     ''' ShaderName is set before locking. OnDataChanged runs under the lock so that the resulting
     ''' OnChunkChanged does not call UpdateData and rewrite the picker text the edit came from.
     ''' </summary>
-    Private Sub ComboBox1_TextChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles ResourcePicker1.TextChanged
-        If (UpdateLock.IsLocked = False) Then
+    Private Sub ResourcePicker1_TextChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles ResourcePicker1.TextChanged
+        If Not UpdateLock.IsLocked Then
             LoadedChunk.ShaderName = ResourcePicker1.Text
             UpdateLock.Lock()
             Try

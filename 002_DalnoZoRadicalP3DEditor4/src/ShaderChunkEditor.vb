@@ -263,7 +263,7 @@ Friend Class ShaderChunkEditor
     ''' <summary>
     ''' Handles ResourcePicker1 and writes the main texture as TEX.
     ''' </summary>
-    Private Sub ComboBox3_TextChanged( _
+    Private Sub ResourcePicker1_TextChanged( _
         ByVal sender As Object, _
         ByVal e As System.EventArgs _
     ) Handles ResourcePicker1.TextChanged
@@ -279,7 +279,7 @@ Friend Class ShaderChunkEditor
     ''' <summary>
     ''' Handles ResourcePicker2 and writes the environment texture as REFL.
     ''' </summary>
-    Private Sub ComboBox4_TextChanged( _
+    Private Sub ResourcePicker2_TextChanged( _
         ByVal sender As Object, _
         ByVal e As System.EventArgs _
     ) Handles ResourcePicker2.TextChanged

@@ -57,8 +57,8 @@ Friend Class SkeletonChunkEditor
                         ' The parent sits at an earlier position, so its node already exists.
                         ' For example, parents 0,0,1 give joint 1 under joint 0 and joint 2
                         ' under joint 1.
-                        Dim P_ChunkTag As MainWindow.ChunkTag = SkeletonJointChunks(SkelChunk.Parent).Tag
-                        ChunkTag.JointNode = P_ChunkTag.JointNode.Nodes.Add(SkelChunk.Name)
+                        Dim ParentTag As MainWindow.ChunkTag = SkeletonJointChunks(SkelChunk.Parent).Tag
+                        ChunkTag.JointNode = ParentTag.JointNode.Nodes.Add(SkelChunk.Name)
                     End If
                     ' The node keeps its chunk so that label edits and double-clicks can reach
                     ' it.

@@ -31,9 +31,9 @@ Friend Class TextureFontChunkEditor
 
         ListBox2.Items.Clear()
         For Each Key As KeyValuePair(Of Integer, TextureGlyphListChunk.Glyph) In TextureGlyphListChunk.Glyphs
-            Dim Char1 As Char = ChrW( Key.Value.Code )
+            Dim Character As Char = ChrW( Key.Value.Code )
             ' Control characters are shown blank, with only their hex code.
-            ListBox2.Items.Add(If( Char.IsControl( Char1 ), "", Char1 ) & " (0x" & Hex(Key.Value.Code) & ")")
+            ListBox2.Items.Add(If( Char.IsControl( Character ), "", Character ) & " (0x" & Hex(Key.Value.Code) & ")")
         Next
         UpdateSelectedCharacter()
     End Sub
@@ -50,19 +50,19 @@ Friend Class TextureFontChunkEditor
         If ListBox2.SelectedIndex <> -1 Then
             ' The list index is used as a position in Glyphs, so the list must be filled in the
             ' same enumeration order, as UpdateSelectedFont does.
-            Dim Char1 As TextureGlyphListChunk.Glyph = TextureGlyphListChunk.Glyphs.Values(ListBox2.SelectedIndex)
+            Dim Glyph As TextureGlyphListChunk.Glyph = TextureGlyphListChunk.Glyphs.Values(ListBox2.SelectedIndex)
 
             ' The high bit is cleared before CInt so the index always fits a non-negative Integer;
             ' the result must still be below Textures.Count or indexing throws.
-            Dim T As Bitmap = Textures( CInt( Char1.TextureNum And &H7FFFFFFFUL ) )
+            Dim T As Bitmap = Textures( CInt( Glyph.TextureNum And &H7FFFFFFFUL ) )
 
             Dim B As Bitmap 
             ' A glyph with zero or negative advance has no width to draw, so no preview is shown.
-            If Char1.Advance > 0 Then
+            If Glyph.Advance > 0 Then
                 Try
                     ' The Bitmap constructor throws on a non-positive or oversized height; the
                     ' preview is then hidden rather than failing.
-                    B = New Bitmap(CInt(Char1.Advance), CInt(LoadedChunk.FontHeight))
+                    B = New Bitmap(CInt(Glyph.Advance), CInt(LoadedChunk.FontHeight))
                 Catch Ex As Exception
                     B = Nothing
                 End Try
@@ -75,12 +75,12 @@ Friend Class TextureFontChunkEditor
                 Using G As Graphics = Graphics.FromImage(B)
                     ' Bearings are filled red first; the black glyph cell and then the texture are
                     ' drawn over the middle.
-                    G.FillRectangle( Brushes.Red, New RectangleF(0, 0, Char1.LeftBearing, LoadedChunk.FontHeight) )
-                    G.FillRectangle( Brushes.Red, New RectangleF(Char1.LeftBearing + Char1.Width, 0, Char1.RightBearing, LoadedChunk.FontHeight) )
-                    G.FillRectangle( Brushes.Black, New RectangleF(Char1.LeftBearing, 0, Char1.Width, LoadedChunk.FontHeight) )
+                    G.FillRectangle( Brushes.Red, New RectangleF(0, 0, Glyph.LeftBearing, LoadedChunk.FontHeight) )
+                    G.FillRectangle( Brushes.Red, New RectangleF(Glyph.LeftBearing + Glyph.Width, 0, Glyph.RightBearing, LoadedChunk.FontHeight) )
+                    G.FillRectangle( Brushes.Black, New RectangleF(Glyph.LeftBearing, 0, Glyph.Width, LoadedChunk.FontHeight) )
 
                     Try
-                        G.DrawLine( Pens.Aqua, New PointF(0, LoadedChunk.FontBaseLine), New PointF(Char1.Advance, LoadedChunk.FontBaseLine) )
+                        G.DrawLine( Pens.Aqua, New PointF(0, LoadedChunk.FontBaseLine), New PointF(Glyph.Advance, LoadedChunk.FontBaseLine) )
                     Catch Ex As Exception
 
                     End Try
@@ -88,13 +88,13 @@ Friend Class TextureFontChunkEditor
                     ' Glyph coordinates are fractions of the texture with Y counted from the
                     ' bottom, so Y is flipped into bitmap pixels. With T.Height 256, BottomLeft.Y
                     ' 0.25 gives pixel row 192 and TopRight.Y 0.5 gives row 128.
-                    Dim P1 As New PointF(Char1.BottomLeft.X * T.Width, (1 - Char1.BottomLeft.Y) * T.Height)
-                    Dim P2 As New PointF(Char1.TopRight.X * T.Width, (1 - Char1.TopRight.Y) * T.Height)
+                    Dim P1 As New PointF(Glyph.BottomLeft.X * T.Width, (1 - Glyph.BottomLeft.Y) * T.Height)
+                    Dim P2 As New PointF(Glyph.TopRight.X * T.Width, (1 - Glyph.TopRight.Y) * T.Height)
                     ' P2 is the upper corner in pixel space, so it supplies the top edge. In the
                     ' example above the source height is 192 - 128 = 64.
                     Dim Src As New RectangleF(P1.X, P2.Y, P2.X - P1.X, P1.Y - P2.Y)
 
-                    G.DrawImage(T, New RectangleF(Char1.LeftBearing, 0, Char1.Width, LoadedChunk.FontHeight), Src, GraphicsUnit.Pixel)
+                    G.DrawImage(T, New RectangleF(Glyph.LeftBearing, 0, Glyph.Width, LoadedChunk.FontHeight), Src, GraphicsUnit.Pixel)
                 End Using
 
             End If

@@ -111,8 +111,7 @@ Class TriggerChunkEditor
             ' position is taken and the current rotation is kept.
             If Game.CharacterInCar(PlayerCharacter) Then
                 Dim MyCar As UInteger = Game.CharacterCar(PlayerCharacter)
-                Dim MyCarMatrix As SlimDX.Matrix = Game.CarMatrix(MyCar)
-                MatrixEditor1.Value = MyCarMatrix
+                MatrixEditor1.Value = Game.CarMatrix(MyCar)
             Else
                 Dim NewMatrix As SlimDX.Matrix = MatrixEditor1.Value
                 Dim PlayerPosition As SlimDX.Vector3 = Game.CharacterPosition(PlayerCharacter)

@@ -15,7 +15,7 @@ Friend Class ValueChunkEditor : Implements MainWindow.IChunkEditor, IChunkListen
     Public MustInherit Class Value
         Public MustOverride Function GetDisplayName() As String
         Public MustOverride Function GetValue() As Object
-        Public MustOverride Function GetType2() As Type
+        Public MustOverride Function GetValueType() As Type
         Public MustOverride Function IsWritable() As Boolean
         Public MustOverride Sub SetValue(ByVal Value As Object)
         Public MustOverride Function GetMember() As MemberInfo
@@ -46,7 +46,7 @@ Friend Class ValueChunkEditor : Implements MainWindow.IChunkEditor, IChunkListen
                 Return DirectCast(Member, FieldInfo).GetValue(Me.Object)
             End If
         End Function
-        Public Overrides Function GetType2() As Type
+        Public Overrides Function GetValueType() As Type
             If GetType(PropertyInfo).IsAssignableFrom(Member.GetType) Then
                 Return DirectCast(Member, PropertyInfo).PropertyType
             Else
@@ -99,7 +99,7 @@ Friend Class ValueChunkEditor : Implements MainWindow.IChunkEditor, IChunkListen
                 Return DirectCast(Member, FieldInfo).GetValue(ValueValue)
             End If
         End Function
-        Public Overrides Function GetType2() As Type
+        Public Overrides Function GetValueType() As Type
             If GetType(PropertyInfo).IsAssignableFrom(Member.GetType) Then
                 Return DirectCast(Member, PropertyInfo).PropertyType
             Else
@@ -149,8 +149,8 @@ Friend Class ValueChunkEditor : Implements MainWindow.IChunkEditor, IChunkListen
         Public Overrides Function GetValue() As Object
             Return DirectCast(Me.Value.GetValue(), IList).Item(Index)
         End Function
-        Public Overrides Function GetType2() As Type
-            Return Value.GetType2().GetListItemType
+        Public Overrides Function GetValueType() As Type
+            Return Value.GetValueType().GetListItemType
         End Function
         Public Overrides Function IsWritable() As Boolean
             ' GetMember returns the list's own member, so every item of Chunk.Warnings or
@@ -187,8 +187,8 @@ Friend Class ValueChunkEditor : Implements MainWindow.IChunkEditor, IChunkListen
         Public Overrides Function GetValue() As Object
             Return DirectCast(Me.Value.GetValue(), IDictionary).Item(Key)
         End Function
-        Public Overrides Function GetType2() As Type
-            Return Value.GetType2().GetDictionaryItemType(Nothing)
+        Public Overrides Function GetValueType() As Type
+            Return Value.GetValueType().GetDictionaryItemType(Nothing)
         End Function
         Public Overrides Function IsWritable() As Boolean
             Return True
@@ -206,7 +206,7 @@ Friend Class ValueChunkEditor : Implements MainWindow.IChunkEditor, IChunkListen
     End Function
     Public Function IsAvailable(ByVal Chunk As Chunk) As Boolean Implements MainWindow.IChunkEditor.IsAvailable
         ' Any non-null chunk can be shown, since every chunk has public members to list.
-        Return If(Chunk Is Nothing, False, True)
+        Return Chunk IsNot Nothing
     End Function
 
     ''' <summary>Append an item to the list.</summary>
@@ -354,11 +354,11 @@ Friend Class ValueChunkEditor : Implements MainWindow.IChunkEditor, IChunkListen
     Public Function ListValueMembers(ByVal Value As Value) As Boolean
         Dim AddedAnything As Boolean = False
         ' GetMembers also returns methods and events, which are filtered out below.
-        For Each Field As MemberInfo In Value.GetValue.GetType.GetMembers(BindingFlags.Instance Or BindingFlags.Public)
-            If CBool(Field.MemberType And MemberTypes.Field) OrElse CBool(Field.MemberType And MemberTypes.Property) Then
-                If IsMemberHidden(Field) Then Continue For
-                Dim FieldValue As New ValueValue(Value, Field)
-                If ListItem(FieldValue) Then AddedAnything = True
+        For Each Member As MemberInfo In Value.GetValue.GetType.GetMembers(BindingFlags.Instance Or BindingFlags.Public)
+            If CBool(Member.MemberType And MemberTypes.Field) OrElse CBool(Member.MemberType And MemberTypes.Property) Then
+                If IsMemberHidden(Member) Then Continue For
+                Dim MemberValue As New ValueValue(Value, Member)
+                If ListItem(MemberValue) Then AddedAnything = True
             End If
         Next
         Return AddedAnything
@@ -447,7 +447,7 @@ Friend Class ValueChunkEditor : Implements MainWindow.IChunkEditor, IChunkListen
             Else
                 If Value.IsWritable Then
                     Dim ValueValue As Object = Value.GetValue
-                    Dim ValueType As Type = Value.GetType2
+                    Dim ValueType As Type = Value.GetValueType
                     ' SetValue receives ValueValue as it stands after the call returns True.
                     ' OnDataChanged is raised only after the write, so listeners see the new
                     ' value.

@@ -121,7 +121,7 @@ Friend Class WorldInfoEditor
         Dim Node As TreeNode = TreeView1.GetNodeAt(e.Location)
         ' Bounds limits the hand cursor to the node's label rather than any point GetNodeAt maps
         ' to the node.
-        If Node Is Nothing = False Then
+        If Node IsNot Nothing Then
             If Node.Bounds.Contains(e.Location) Then
                 TreeView1.Cursor = Cursors.Hand
                 Return
@@ -130,15 +130,15 @@ Friend Class WorldInfoEditor
         TreeView1.Cursor = Cursors.Default
     End Sub
 
-    Private Sub SkeletonChunkEditor_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
+    Private Sub WorldInfoEditor_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
         TreeView1.SetExplorerTheme()
     End Sub
 
     Public Sub OnChunkAdded(ByVal Chunk As Chunk, ByVal Index As Integer, ByVal Reason As ChangeReasons) Implements IChunkListener.OnChunkAdded
-        If UpdateLock.IsLocked = False Then
+        If Not UpdateLock.IsLocked Then
             If Chunk.ParentChunk Is LoadedChunk Then
                 ' Only sector containers change the tree, so other children skip the rebuild.
-                If Chunk.IsType(Chunk.Types.SectorContainer, GetType(SectorContainerChunk)) = False Then Return
+                If Not Chunk.IsType(Chunk.Types.SectorContainer, GetType(SectorContainerChunk)) Then Return
 
                 UpdateData()
                 Return
@@ -151,9 +151,9 @@ Friend Class WorldInfoEditor
     End Sub
 
     Public Sub OnChunkCreated(ByVal Chunk As Chunk) Implements IChunkListener.OnChunkCreated
-        If UpdateLock.IsLocked = False Then
+        If Not UpdateLock.IsLocked Then
             If Chunk.ParentChunk Is LoadedChunk Then
-                If Chunk.IsType(Chunk.Types.SectorContainer, GetType(SectorContainerChunk)) = False Then Return
+                If Not Chunk.IsType(Chunk.Types.SectorContainer, GetType(SectorContainerChunk)) Then Return
 
                 UpdateData()
                 Return
@@ -162,9 +162,9 @@ Friend Class WorldInfoEditor
     End Sub
 
     Public Sub OnChunkRemoved(ByVal Chunk As Chunk, ByVal ParentChunk As Chunk, ByVal Index As Integer, ByVal Reason As ChangeReasons) Implements IChunkListener.OnChunkRemoved
-        If UpdateLock.IsLocked = False Then
+        If Not UpdateLock.IsLocked Then
             If ParentChunk Is LoadedChunk Then
-                If Chunk.IsType(Chunk.Types.SectorContainer, GetType(SectorContainerChunk)) = False Then Return
+                If Not Chunk.IsType(Chunk.Types.SectorContainer, GetType(SectorContainerChunk)) Then Return
 
                 UpdateData()
                 Return
