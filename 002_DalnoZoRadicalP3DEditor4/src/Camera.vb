@@ -3,7 +3,7 @@ Imports SlimDX
 ''' <summary>
 ''' The model viewer's camera as numbers: the point it turns round, its rotation in degrees, its
 ''' distance from that point, its field of view in degrees and its clip range. A changed box
-''' moves the viewer's camera at once; Update2 shows the viewer's current camera.
+''' moves the viewer's camera at once; UpdateFromViewer shows the viewer's current camera.
 ''' </summary>
 Friend Class Camera
     Inherits Form
@@ -48,7 +48,7 @@ Friend Class Camera
         Box.Value = Math.Min(Box.Maximum, Math.Max(Box.Minimum, CDec(Math.Round(Value, 3))))
     End Sub
 
-    Public Sub Update2()
+    Public Sub UpdateFromViewer()
         UpdateLock.Lock()
         Try
             With ModelChunkViewer

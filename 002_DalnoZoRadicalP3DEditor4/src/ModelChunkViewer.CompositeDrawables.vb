@@ -14,12 +14,10 @@ Partial Class ModelChunkViewer
         ' Texture parameters only refresh the shader's textures. Any other shader parameter, and
         ' any change to the shader itself, goes through DeleteShader before Process.
         If Chunk.IsType(Pure3D.Chunk.Types.ShaderTextureParam, GetType(Pure3D.ShaderTextureParamChunk)) AndAlso Chunk.ParentChunk.IsType(Pure3D.Chunk.Types.Shader, GetType(Pure3D.ShaderChunk)) Then
-            Dim ParamChunk As Pure3D.ShaderTextureParamChunk = Chunk
             Dim ShaderChunk As Pure3D.ShaderChunk = Chunk.ParentChunk
             UpdateShaderTextures(ShaderChunk)
             Process()
         ElseIf GetType(Pure3D.ShaderParamChunk).IsAssignableFrom(Chunk.GetType()) AndAlso Chunk.ParentChunk.IsType(Pure3D.Chunk.Types.Shader, GetType(Pure3D.ShaderChunk)) Then
-            Dim ParamChunk As Pure3D.ShaderParamChunk = Chunk
             Dim ShaderChunk As Pure3D.ShaderChunk = Chunk.ParentChunk
             DeleteShader(ShaderChunk)
             Process()
@@ -87,12 +85,10 @@ Partial Class ModelChunkViewer
     Public Sub OnChunkRemoved(ByVal Chunk As Pure3D.Chunk, ByVal ParentChunk As Pure3D.Chunk, ByVal Index As Integer, ByVal Reason As Pure3D.ChangeReasons) Implements Pure3D.IChunkListener.OnChunkRemoved
         ' The parent comes as an argument, and these checks use it rather than Chunk.ParentChunk.
         If Chunk.IsType(Pure3D.Chunk.Types.ShaderTextureParam, GetType(Pure3D.ShaderTextureParamChunk)) AndAlso ParentChunk.IsType(Pure3D.Chunk.Types.Shader, GetType(Pure3D.ShaderChunk)) Then
-            Dim ParamChunk As Pure3D.ShaderTextureParamChunk = Chunk
             Dim ShaderChunk As Pure3D.ShaderChunk = ParentChunk
             UpdateShaderTextures(ShaderChunk)
             Process()
         ElseIf GetType(Pure3D.ShaderParamChunk).IsAssignableFrom(Chunk.GetType()) AndAlso ParentChunk.IsType(Pure3D.Chunk.Types.Shader, GetType(Pure3D.ShaderChunk)) Then
-            Dim ParamChunk As Pure3D.ShaderParamChunk = Chunk
             Dim ShaderChunk As Pure3D.ShaderChunk = ParentChunk
             DeleteShader(ShaderChunk)
             Process()
@@ -133,13 +129,11 @@ Partial Class ModelChunkViewer
             ' and the entities must be rebuilt.
             If Chunk.IsType(Pure3D.Chunk.Types.CompositeDrawableProp, GetType(Pure3D.CompositeDrawablePropChunk)) AndAlso Chunk.ParentChunk.Type = Pure3D.Chunk.Types.CompositeDrawablePropList AndAlso Chunk.ParentChunk.ParentChunk.IsType(Pure3D.Chunk.Types.CompositeDrawable, GetType(Pure3D.CompositeDrawableChunk)) Then
                 Dim CompositeDrawablePropChunk As Pure3D.CompositeDrawablePropChunk = Chunk
-                Dim CompositeDrawableChunk As Pure3D.CompositeDrawableChunk = Chunk.ParentChunk.ParentChunk
                 Output("Composite drawable prop '" & OldName & "' renamed to '" & CompositeDrawablePropChunk.Name & "'.")
                 UpdateEntities()
                 Process()
             ElseIf Chunk.IsType(Pure3D.Chunk.Types.CompositeDrawablePrimitive, GetType(Pure3D.CompositeDrawablePrimitiveChunk)) AndAlso Chunk.ParentChunk.IsType(Pure3D.Chunk.Types.CompositeDrawable2, GetType(Pure3D.CompositeDrawable2Chunk)) Then
                 Dim CompositeDrawablePrimitiveChunk As Pure3D.CompositeDrawablePrimitiveChunk = Chunk
-                Dim CompositeDrawable2Chunk As Pure3D.CompositeDrawable2Chunk = Chunk.ParentChunk
                 Output("Composite drawable primitive '" & OldName & "' renamed to '" & CompositeDrawablePrimitiveChunk.Name & "'.")
                 UpdateEntities()
                 Process()
@@ -378,7 +372,7 @@ Partial Class ModelChunkViewer
             ' scale to 2.5% in model space, orient, move to the joint, then apply the drawable's
             ' world matrix.
             Dim XArrowMatrix As Matrix = ArrowScalingMatrix * Matrix.RotationZ(-Math.PI / 2) * JointAbsoluteMatrix * Matrix
-            ' Test is True so the arrow drawable does not build arrows for its own skeleton. It
+            ' OmitSkeleton keeps the arrow drawable from building arrows for its own skeleton. It
             ' also leaves JointNames untouched.
             Dim XArrowPropList As RenderableList = CreateCompositeDrawable(Nothing, False, ArrowDrawableChunk, XArrowMatrix, Nothing, True)
             Dim XArrowRenderableProp As New RenderableProp(Me, XArrowPropList)
@@ -407,7 +401,7 @@ Partial Class ModelChunkViewer
         Next
     End Sub
 
-    Public Function CreateCompositeDrawable(ByVal SortOrder As System.Nullable(Of Single), ByVal IsTranslucent As Boolean, ByVal CompositeDrawableChunk As CompositeDrawableChunk, ByVal Matrix As Matrix, ByVal StatePropStateDataV1Chunk As Pure3D.Chunk, Optional ByVal Test As Boolean = False) As ModelChunkViewer.RenderableList
+    Public Function CreateCompositeDrawable(ByVal SortOrder As System.Nullable(Of Single), ByVal IsTranslucent As Boolean, ByVal CompositeDrawableChunk As CompositeDrawableChunk, ByVal Matrix As Matrix, ByVal StatePropStateDataV1Chunk As Pure3D.Chunk, Optional ByVal OmitSkeleton As Boolean = False) As ModelChunkViewer.RenderableList
         Dim RenderableList As New ModelChunkViewer.RenderableList(Me, SortOrder, IsTranslucent, Nothing)
         Dim SkeletonChunk As SkeletonChunk = References.GetReferencedChunk(Of SkeletonChunk)(CompositeDrawableChunk, New Pure3D.Chunk.Types() {Pure3D.Chunk.Types.Skeleton, Pure3D.Chunk.Types.Skeleton2}, CompositeDrawableChunk.SkeletonName)
 
@@ -415,7 +409,7 @@ Partial Class ModelChunkViewer
         If SkeletonChunk IsNot Nothing Then
             Dim PropListChunk As Pure3D.Chunk = CompositeDrawableChunk.GetPropList()
             If PropListChunk IsNot Nothing Then AddCompositeDrawablePropList(RenderableList, PropListChunk, SkeletonChunk, Matrix, StatePropStateDataV1Chunk)
-            If Not Test Then CreateSkeleton(SkeletonChunk, RenderableList, Matrix)
+            If Not OmitSkeleton Then CreateSkeleton(SkeletonChunk, RenderableList, Matrix)
         End If
 
         Dim SkinListChunk As Pure3D.Chunk = CompositeDrawableChunk.GetSkinList()

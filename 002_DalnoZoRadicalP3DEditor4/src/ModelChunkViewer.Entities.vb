@@ -265,9 +265,9 @@ Partial Friend Class ModelChunkViewer : Inherits Direct3DControl : Implements Ma
         ElseIf Chunk.IsType(Chunk.Types.GroundCollision2, GetType(GroundCollision2Chunk)) Then
             ' Only GroundCollision3 children contribute shapes; any other child is skipped.
             Dim gc2 As GroundCollision2Chunk = Chunk
-            For Each ch As Chunk In gc2.Children
-                If ch.IsType(Chunk.Types.GroundCollision3, GetType(GroundCollision3Chunk)) Then
-                    Dim re As Entity = CreateGroundCollisionEntity(DirectCast(ch, GroundCollision3Chunk))
+            For Each Child As Chunk In gc2.Children
+                If Child.IsType(Chunk.Types.GroundCollision3, GetType(GroundCollision3Chunk)) Then
+                    Dim re As Entity = CreateGroundCollisionEntity(DirectCast(Child, GroundCollision3Chunk))
                     If Not re Is Nothing Then
                         CollisionEntities.Add(re)
                     End If

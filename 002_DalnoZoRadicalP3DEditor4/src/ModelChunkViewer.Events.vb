@@ -11,7 +11,7 @@ Partial Class ModelChunkViewer
 
 
 
-    Private Sub _3DView_MouseUp(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles Me.MouseUp
+    Private Sub ModelChunkViewer_MouseUp(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles Me.MouseUp
         Dim Pos As Point
         Pos = System.Windows.Forms.Cursor.Position
         If e.Button = System.Windows.Forms.MouseButtons.Left AndAlso Dragging(0) Then
@@ -31,7 +31,7 @@ Partial Class ModelChunkViewer
         If e.Button = System.Windows.Forms.MouseButtons.XButton2 Then Dragging(4) = False
     End Sub
 
-    Private Sub _3DView_MouseMove(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles Me.MouseMove
+    Private Sub ModelChunkViewer_MouseMove(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles Me.MouseMove
         Dim Pos As Point
         Pos = System.Windows.Forms.Cursor.Position
         ' Each button passes only the movement since the previous event, so OldCursorPos is
@@ -58,8 +58,8 @@ Partial Class ModelChunkViewer
         End If
     End Sub
 
-    Private Sub _3DView_MouseWheel(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles Me.MouseWheel
-        OnMouseWheel2(e.Delta)
+    Private Sub ModelChunkViewer_MouseWheel(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles Me.MouseWheel
+        OnMouseWheelTurn(e.Delta)
     End Sub
 
     Public Overloads Sub Process()
@@ -84,7 +84,7 @@ Partial Class ModelChunkViewer
             OldPrimGroupVertexDeclaration = New VertexDeclaration(D3DDevice, New VertexElement() {New VertexElement(0, 0, DeclarationType.Float3, DeclarationMethod.Default, DeclarationUsage.Position, 0), New VertexElement(0, 12, DeclarationType.Float3, DeclarationMethod.Default, DeclarationUsage.Normal, 0), New VertexElement(0, 24, DeclarationType.Color, DeclarationMethod.Default, DeclarationUsage.Color, 0), New VertexElement(0, 32, DeclarationType.Float2, DeclarationMethod.Default, DeclarationUsage.TextureCoordinate, 1), VertexElement.VertexDeclarationEnd})
             ' Same layout as above except the colour starts at byte 28, leaving bytes 24 to 27
             ' unused.
-            OldPrimGroupVertexDeclaration2 = New VertexDeclaration(D3DDevice, New VertexElement() {New VertexElement(0, 0, DeclarationType.Float3, DeclarationMethod.Default, DeclarationUsage.Position, 0), New VertexElement(0, 12, DeclarationType.Float3, DeclarationMethod.Default, DeclarationUsage.Normal, 0), New VertexElement(0, 28, DeclarationType.Color, DeclarationMethod.Default, DeclarationUsage.Color, 0), New VertexElement(0, 32, DeclarationType.Float2, DeclarationMethod.Default, DeclarationUsage.TextureCoordinate, 1), VertexElement.VertexDeclarationEnd})
+            OldPrimGroupVertexDeclarationNoVertexColours = New VertexDeclaration(D3DDevice, New VertexElement() {New VertexElement(0, 0, DeclarationType.Float3, DeclarationMethod.Default, DeclarationUsage.Position, 0), New VertexElement(0, 12, DeclarationType.Float3, DeclarationMethod.Default, DeclarationUsage.Normal, 0), New VertexElement(0, 28, DeclarationType.Color, DeclarationMethod.Default, DeclarationUsage.Color, 0), New VertexElement(0, 32, DeclarationType.Float2, DeclarationMethod.Default, DeclarationUsage.TextureCoordinate, 1), VertexElement.VertexDeclarationEnd})
             Sprite = New Sprite(D3DDevice)
             DebugFont = New Font(D3DDevice, Font)
         Else
@@ -100,19 +100,19 @@ Partial Class ModelChunkViewer
         D3DDevice.SetSamplerState(0, SamplerState.MinFilter, TextureFilter.Linear)
         D3DDevice.SetSamplerState(0, SamplerState.MagFilter, TextureFilter.Linear)
 
-        Multisample2 = MultisampleType.SixteenSamples
+        BestMultisample = MultisampleType.SixteenSamples
         ' Starts at sixteen samples and steps down until the adapter supports the count. The walk
         ' stops at two samples, below which the only choice is None, and then the MSAA item is
         ' disabled.
-        Do While Not Manager.CheckDeviceMultisampleType(Adapter, DeviceType, PresentParameters.BackBufferFormat, PresentParameters.Windowed, Multisample2)
-            If Multisample2 = MultisampleType.TwoSamples Then
-                Multisample2 = MultisampleType.None
+        Do While Not Manager.CheckDeviceMultisampleType(Adapter, DeviceType, PresentParameters.BackBufferFormat, PresentParameters.Windowed, BestMultisample)
+            If BestMultisample = MultisampleType.TwoSamples Then
+                BestMultisample = MultisampleType.None
                 Exit Do
             End If
-            Multisample2 -= 1
+            BestMultisample -= 1
         Loop
-        MSAAToolStripMenuItem.Enabled = (Multisample2 <> MultisampleType.None)
-        Multisample = If(MSAAToolStripMenuItem.Checked, Multisample2, MultisampleType.None)
+        MSAAToolStripMenuItem.Enabled = (BestMultisample <> MultisampleType.None)
+        Multisample = If(MSAAToolStripMenuItem.Checked, BestMultisample, MultisampleType.None)
 
         MyBase.OnDeviceReset(Initialise)
     End Sub
@@ -122,7 +122,7 @@ Partial Class ModelChunkViewer
             ' Only a full uninitialise disposes the resources and clears the caches. A plain
             ' device loss just notifies the Sprite and Font so they can be reset later.
             If Uninitialise Then
-                OldPrimGroupVertexDeclaration.Dispose() : OldPrimGroupVertexDeclaration2.Dispose() : Sprite.Dispose() : DebugFont.Dispose()
+                OldPrimGroupVertexDeclaration.Dispose() : OldPrimGroupVertexDeclarationNoVertexColours.Dispose() : Sprite.Dispose() : DebugFont.Dispose()
                 DeleteAllPrimitiveGroups(Nothing)
                 DeleteAllShaders(Nothing)
                 DeleteAllD3DTextures(Nothing)
@@ -238,7 +238,7 @@ Partial Class ModelChunkViewer
     End Sub
     Public Sub OnBecomeNotCurrent() Implements MainWindow.IChunkEditor.OnBecomeNotCurrent
         Current = False
-        Camera2.Close()
+        CameraWindow.Close()
     End Sub
 
     Public Sub UnloadChunk() Implements MainWindow.IChunkEditor.UnloadChunk
@@ -248,7 +248,7 @@ Partial Class ModelChunkViewer
 
     Private Sub MSAAToolStripMenuItem_CheckedChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles MSAAToolStripMenuItem.CheckedChanged
         If Not UpdateLock.IsLocked Then
-            Multisample = If(MSAAToolStripMenuItem.Checked, Multisample2, MultisampleType.None)
+            Multisample = If(MSAAToolStripMenuItem.Checked, BestMultisample, MultisampleType.None)
             Process()
             My.Application.P3DEditorSettings.Set(Nothing, "Multisample Anti-aliasing", MSAAToolStripMenuItem.Checked)
         End If
@@ -425,8 +425,8 @@ Partial Class ModelChunkViewer
 
     Private Function IsPreviewInGameAvailable() As Boolean
         Try
-            Dim Game As Memory, Process As System.IntPtr : Process = Nothing
-            Game = Simpsons.HitAndRun.Util.GetGameMemory(Process)
+            Dim Game As Memory, HWnd As System.IntPtr : HWnd = Nothing
+            Game = Simpsons.HitAndRun.Util.GetGameMemory(HWnd)
             Using ipc As New ModLauncherSupport.InterprocessCommunication(Game.Process.Id) : ipc.CheckVersionAndHack("1.17.1", "DebugTest") : End Using
         Catch ex As Exception
             Return False
@@ -464,7 +464,7 @@ Partial Class ModelChunkViewer
     End Sub
 
     Public Sub PrepareSpin()
-        Frame = 0 : Camera2.Update2()
+        Frame = 0 : CameraWindow.UpdateFromViewer()
         For Each kv As KeyValuePair(Of ShaderChunk, Shader) In Shaders
             ' Resets the first random-texture shader to its first child, so a spin always starts
             ' from the same texture.
@@ -476,7 +476,7 @@ Partial Class ModelChunkViewer
         ' -PI/2.
         Dim Scale As Single = (Frame / 120.0F) Mod 1.0F
         Rotation.Y = CSng(-Scale * Math.PI * 2)
-        Camera2.Update2()
+        CameraWindow.UpdateFromViewer()
         For Each kv As KeyValuePair(Of ShaderChunk, Shader) In Shaders
             If kv.Value.Texture IsNot Nothing AndAlso kv.Value.Texture.ParentChunk.Type = Chunk.Types.RandomTexture Then
                 ' The texture index follows the turn, e.g. with 3 children frame 60 gives Scale
@@ -516,10 +516,10 @@ Partial Class ModelChunkViewer
     End Sub
 
     Private Sub CameraToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles CameraToolStripMenuItem.Click
-        If Camera2.Visible Then
-            Camera2.Focus()
+        If CameraWindow.Visible Then
+            CameraWindow.Focus()
         Else
-            Camera2.Initialise() : Camera2.Update2() : Camera2.Show(Me)
+            CameraWindow.Initialise() : CameraWindow.UpdateFromViewer() : CameraWindow.Show(Me)
         End If
     End Sub
 

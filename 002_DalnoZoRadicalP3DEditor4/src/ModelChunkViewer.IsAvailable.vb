@@ -18,7 +18,7 @@ Partial Class ModelChunkViewer
 #End Region
 
 #Region " Public Properties "
-    Public ReadOnly Property Camera2() As Camera
+    Public ReadOnly Property CameraWindow() As Camera
         Get
             ' A disposed window can't be shown again, so a new one is built whenever the old one
             ' is missing or disposed. Callers should read this property each time rather than keep
@@ -34,7 +34,7 @@ Partial Class ModelChunkViewer
     End Property
     Public ReadOnly Property RandomTextures() As RandomTextures
         Get
-            ' Same rule as Camera2: a missing or disposed picker is replaced, and the replacement
+            ' Same rule as CameraWindow: a missing or disposed picker is replaced, and the replacement
             ' is linked back to this viewer.
             If (_RandomTextures Is Nothing) OrElse (_RandomTextures.IsDisposed) Then
                 _RandomTextures = New RandomTextures

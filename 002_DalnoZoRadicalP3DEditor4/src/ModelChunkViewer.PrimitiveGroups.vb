@@ -197,7 +197,7 @@ Partial Friend Class ModelChunkViewer
         Dim Replicate As TextureArgument = If(RenderMode = RenderMode.Alpha, TextureArgument.AlphaReplicate, 0)
 
         D3DDevice.SetRenderState(RenderState.Lighting, RenderMode <> RenderMode.Alpha AndAlso (ShaderPreview OrElse LightingToolStripMenuItem.Checked) AndAlso (Shader Is Nothing OrElse Shader.Lit))
-        D3DDevice.SetRenderState(RenderState.CullMode, If(BackfacesToolStripMenuItem.Checked OrElse (Shader IsNot Nothing AndAlso Shader._2Sided), Cull.None, Cull.Counterclockwise))
+        D3DDevice.SetRenderState(RenderState.CullMode, If(BackfacesToolStripMenuItem.Checked OrElse (Shader IsNot Nothing AndAlso Shader.TwoSided), Cull.None, Cull.Counterclockwise))
         D3DDevice.SetRenderState(RenderState.AlphaTestEnable, Shader IsNot Nothing AndAlso Shader.AlphaTest)
         D3DDevice.SetRenderState(RenderState.AlphaFunc, Compare.GreaterEqual)
         D3DDevice.SetRenderState(RenderState.AlphaRef, 128)

@@ -69,10 +69,10 @@ Partial Friend Class ModelChunkViewer
         ' Row-vector order: scale the Cube mesh, rotate it onto the box axes, move it to the box
         ' centre, then apply the joint matrix. The lengths are doubled, so Length1 = 1.5 scales
         ' the mesh by 3 along its X.
-        Dim Matrix2 As Matrix = Matrix.Scaling(ScaleX, ScaleY, ScaleZ) * RotationMatrix * Matrix.Translation(CollisionVectorChunks(0).Vector) * Matrix
+        Dim BoxMatrix As Matrix = Matrix.Scaling(ScaleX, ScaleY, ScaleZ) * RotationMatrix * Matrix.Translation(CollisionVectorChunks(0).Vector) * Matrix
 
         Dim Mesh As Pure3D.MeshChunk = MainWindow.EditorFile.RootChunk.GetChildOfType(Of Pure3D.MeshChunk)(Pure3D.Chunk.Types.Mesh, "Cube", True)
-        Dim PrimitiveGroups As PrimitiveGroupsProp = CreatePrimitiveGroups(Nothing, False, Mesh, Matrix2, Wheel)
+        Dim PrimitiveGroups As PrimitiveGroupsProp = CreatePrimitiveGroups(Nothing, False, Mesh, BoxMatrix, Wheel)
 
         PrimitiveGroups.BoundingSphereCentre = New Vector3(0.0F, 0.0F, 0.0F)
         Dim LargestLength As Single = Max(CollisionOBBChunk.Length1, Max(CollisionOBBChunk.Length2, CollisionOBBChunk.Length3))
@@ -86,9 +86,9 @@ Partial Friend Class ModelChunkViewer
         ' The shaft mesh is scaled to twice Length because the hemisphere caps are placed Length
         ' away on each side of the centre.
         Dim ScaleD As Single = Length * 2.0F
-        Dim Matrix2 As Matrix = Matrix.Scaling(Diameter, ScaleD, Diameter) * Rotation * Matrix.Translation(Position) * Matrix
+        Dim ShaftMatrix As Matrix = Matrix.Scaling(Diameter, ScaleD, Diameter) * Rotation * Matrix.Translation(Position) * Matrix
         Dim Mesh As Pure3D.MeshChunk = MainWindow.EditorFile.RootChunk.GetChildOfType(Of Pure3D.MeshChunk)(Pure3D.Chunk.Types.Mesh, MeshName, True)
-        Dim PrimitiveGroups As PrimitiveGroupsProp = CreatePrimitiveGroups(Nothing, False, Mesh, Matrix2, Wheels.Unknown)
+        Dim PrimitiveGroups As PrimitiveGroupsProp = CreatePrimitiveGroups(Nothing, False, Mesh, ShaftMatrix, Wheels.Unknown)
 
         PrimitiveGroups.BoundingSphereCentre = New Vector3(0.0F, 0.0F, 0.0F)
         ' With non-negative inputs this is Length + Radius, which reaches the tip of a cap. Radius
@@ -320,9 +320,9 @@ Partial Friend Class ModelChunkViewer
     End Sub
 
     Private Sub PreviewCam(ByVal Matrix As Matrix)
-        Dim Pos As Vector3 = New Vector3(Camera.M41, Camera.M42, Camera.M43)
-        Dim Look As Vector3 = New Vector3(Camera.M31, Camera.M32, Camera.M33)
-        Dim Up As Vector3 = New Vector3(Camera.M21, Camera.M22, Camera.M23)
+        Dim Pos As Vector3 = New Vector3(Matrix.M41, Matrix.M42, Matrix.M43)
+        Dim Look As Vector3 = New Vector3(Matrix.M31, Matrix.M32, Matrix.M33)
+        Dim Up As Vector3 = New Vector3(Matrix.M21, Matrix.M22, Matrix.M23)
 
         ' Up is snapped to world plus or minus Y by sign, so only upright or upside-down
         ' orientations are sent to the game.
@@ -368,7 +368,7 @@ Partial Friend Class ModelChunkViewer
         Dim Aspect As Single = CSng(Width) / CSng(Height)
         Dim Projection As Matrix = Matrix.PerspectiveFovLH(FOV, Aspect, Near, Far)
         ' The sky gets its own projection with SkyNear and SkyFar, separate from the world range.
-        Dim Projection2 As Matrix = Matrix.PerspectiveFovLH(FOV, Aspect, SkyNear, SkyFar)
+        Dim SkyProjection As Matrix = Matrix.PerspectiveFovLH(FOV, Aspect, SkyNear, SkyFar)
 
         Dim DrawNonCollision As Boolean
         Dim DrawCollision As Boolean
@@ -406,11 +406,11 @@ Partial Friend Class ModelChunkViewer
         If RenderMode <> ModelChunkViewer.RenderMode.Alpha AndAlso VertexColoursToolStripMenuItem.Checked Then
             D3DDevice.VertexDeclaration = OldPrimGroupVertexDeclaration
         Else
-            D3DDevice.VertexDeclaration = OldPrimGroupVertexDeclaration2
+            D3DDevice.VertexDeclaration = OldPrimGroupVertexDeclarationNoVertexColours
         End If
-        D3DDevice.SetTransform(TransformState.Projection, Projection2)
+        D3DDevice.SetTransform(TransformState.Projection, SkyProjection)
 
-        RenderSkyEntities(SkyEntities, Projection2, RenderMode, False)
+        RenderSkyEntities(SkyEntities, SkyProjection, RenderMode, False)
 
         D3DDevice.SetTransform(TransformState.Projection, Projection)
 
@@ -433,9 +433,9 @@ Partial Friend Class ModelChunkViewer
             ' just rendered.
             D3DDevice.Clear(ClearFlags.ZBuffer, 0, 1.0F, 0)
 
-            D3DDevice.SetTransform(TransformState.Projection, Projection2)
+            D3DDevice.SetTransform(TransformState.Projection, SkyProjection)
 
-            RenderSkyEntities(SkyEntities, Projection2, RenderMode, True)
+            RenderSkyEntities(SkyEntities, SkyProjection, RenderMode, True)
 
             D3DDevice.SetTransform(TransformState.Projection, Projection)
 
@@ -492,7 +492,7 @@ Partial Friend Class ModelChunkViewer
     End Sub
 
 #Region "Input Events"
-    Public Sub OnMouseWheel2(ByVal Delta As Integer)
+    Public Sub OnMouseWheelTurn(ByVal Delta As Integer)
         Dim OldZoom As Single = Zoom
 
         ' One wheel notch reports 120. Delta 240 with ZoomSpeed 5 reduces Zoom by 10. Zoom is
@@ -501,7 +501,7 @@ Partial Friend Class ModelChunkViewer
         If Zoom < Near Then
             Zoom = Near
         End If
-        Camera2.Update2()
+        CameraWindow.UpdateFromViewer()
         Process()
 
         ' ZoomChanged is raised only when the value actually moved, so scrolling while already
@@ -520,7 +520,7 @@ Partial Friend Class ModelChunkViewer
             Rotation.Y = Modulo(Rotation.Y, 2.0F * PI)
             Rotation.X = Modulo(Rotation.X, 2.0F * PI)
 
-            Camera2.Update2()
+            CameraWindow.UpdateFromViewer()
             Process()
         ElseIf Movable AndAlso Button = Windows.Forms.MouseButtons.Right Then
             Dim za, xa As Single
@@ -535,7 +535,7 @@ Partial Friend Class ModelChunkViewer
             Centre.X -= xa * Delta.Width * MoveSpeed
             Centre.Z -= za * Delta.Width * MoveSpeed
 
-            Camera2.Update2()
+            CameraWindow.UpdateFromViewer()
             Process()
         ElseIf Movable AndAlso Button = Windows.Forms.MouseButtons.Middle Then
             Dim za, xa As Single
@@ -550,12 +550,12 @@ Partial Friend Class ModelChunkViewer
 
             Centre.Y += Delta.Height * MoveSpeed
 
-            Camera2.Update2()
+            CameraWindow.UpdateFromViewer()
             Process()
         End If
     End Sub
 
-    Private Sub _3DView_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles Me.MouseDown
+    Private Sub ModelChunkViewer_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles Me.MouseDown
         ' Screen coordinates from Cursor.Position are used, not e.Location. Slots 0 to 4 are Left,
         ' Right, Middle, XButton1 and XButton2.
         Dim Pos As Point = Windows.Forms.Cursor.Position

@@ -93,7 +93,7 @@ Partial Class ModelChunkViewer
         Public FilterMode As FilterModes
         Public Lit As Boolean
         Public EnvironmentColour As Color
-        Public _2Sided As Boolean
+        Public TwoSided As Boolean
         Public Diffuse As Color
         Public Sub New(ByVal ShaderChunk As ShaderChunk)
             Me.ShaderChunk = ShaderChunk
@@ -401,9 +401,8 @@ Partial Class ModelChunkViewer
             ' One vertex per index, drawn as an unindexed triangle list. Triangle n takes
             ' Normals(n), so each triangle is flat-shaded.
             Dim Verts(GroundCollision.Indices.Count - 1) As OldPrimGroupVertex
-            Dim LoopTo0 As Integer = GroundCollision.Indices.Count \ 3 * 3 - 1
             Dim i As Integer
-            For i = 0 To LoopTo0
+            For i = 0 To GroundCollision.Indices.Count \ 3 * 3 - 1
                 ' Any out-of-range index, or a whole triangle without a normal, returns before
                 ' drawing, so the whole mesh is skipped rather than just the bad triangle.
                 If i >= GroundCollision.Indices.Length OrElse i \ 3 >= GroundCollision.Normals.Length OrElse CLng(GroundCollision.Indices(i)) >= GroundCollision.Positions.Length Then Return

@@ -62,7 +62,7 @@ Partial Friend Class ModelChunkViewer
 
             ' Only the centre goes through the matrix; the radius stays as measured from the
             ' untransformed positions.
-            BoundingSphere = New BoundingSphere(Vector3.TransformCoordinate(Centre, CType(Prop, PrimitiveGroupProp).Matrix), Radius)
+            BoundingSphere = New BoundingSphere(Vector3.TransformCoordinate(Centre, PrimitiveGroupProp.Matrix), Radius)
         ElseIf GetType(GroundCollisionProp).IsAssignableFrom(Prop.GetType) Then
             Dim GroundCollisionProp As GroundCollisionProp = Prop
 
@@ -216,9 +216,9 @@ Partial Friend Class ModelChunkViewer
             Return False
         End If
 
-        ' The camera values are set before Camera2.Update2 and Process run.
+        ' The camera values are set before CameraWindow.UpdateFromViewer and Process run.
         CentreEntities()
-        Camera2.Update2()
+        CameraWindow.UpdateFromViewer()
         Process()
 
         Return True
@@ -323,14 +323,14 @@ Partial Friend Class ModelChunkViewer
         End If
     End Function
 
-    Public Sub DeleteD3DTexture(ByVal Texture As TextureChunk)
+    Public Sub DeleteD3DTexture(ByVal TextureChunk As TextureChunk)
         Dim CurrentD3DTexture As Texture = Nothing
-        If Not GetD3DTexture(Texture, False, CurrentD3DTexture) Then Return
+        If Not GetD3DTexture(TextureChunk, False, CurrentD3DTexture) Then Return
 
-        Output("Deleting D3D texture '" & Texture.Name & "'...")
+        Output("Deleting D3D texture '" & TextureChunk.Name & "'...")
 
         If CurrentD3DTexture IsNot Nothing Then CurrentD3DTexture.Dispose()
-        D3DTextures.Remove(Texture)
+        D3DTextures.Remove(TextureChunk)
     End Sub
 
     ''' <summary>
@@ -586,7 +586,7 @@ Partial Friend Class ModelChunkViewer
             Shader.EnvironmentColour = ShaderChunk.GetColourParam("ENVB", Color.FromArgb(128, 128, 128))
         End If
 
-        Shader._2Sided = ShaderChunk.GetIntParam("2SID", 0) = 1
+        Shader.TwoSided = ShaderChunk.GetIntParam("2SID", 0) = 1
 
         Shader.Diffuse = ShaderChunk.GetColourParam("DIFF", Color.White)
 
@@ -609,13 +609,13 @@ Partial Friend Class ModelChunkViewer
     ''' <summary>
     ''' The entry is removed without any Dispose call, unlike D3D textures.
     ''' </summary>
-    Public Sub DeleteShader(ByVal Shader As ShaderChunk)
-        Dim CurrentShader As Shader = GetShader(Shader, False)
+    Public Sub DeleteShader(ByVal ShaderChunk As ShaderChunk)
+        Dim CurrentShader As Shader = GetShader(ShaderChunk, False)
         If CurrentShader Is Nothing Then Return
 
-        Output("Deleting shader '" & Shader.Name & "'...")
+        Output("Deleting shader '" & ShaderChunk.Name & "'...")
 
-        Shaders.Remove(Shader)
+        Shaders.Remove(ShaderChunk)
     End Sub
 
     Public Function DeleteShaders(ByVal Chunk As Chunk) As Boolean

@@ -396,10 +396,10 @@ Partial Friend Class ModelChunkViewer
     Public UseLookAt As Boolean
     Public ShaderPreview As Boolean
 
-    Private Multisample2 As SlimDX.Direct3D9.MultisampleType
+    Private BestMultisample As SlimDX.Direct3D9.MultisampleType
 
     Public OldPrimGroupVertexDeclaration As SlimDX.Direct3D9.VertexDeclaration
-    Public OldPrimGroupVertexDeclaration2 As SlimDX.Direct3D9.VertexDeclaration
+    Public OldPrimGroupVertexDeclarationNoVertexColours As SlimDX.Direct3D9.VertexDeclaration
 
     Private Sprite As SlimDX.Direct3D9.Sprite
     Private DebugFont As SlimDX.Direct3D9.Font

@@ -135,8 +135,8 @@ Public Class ViewerTests
                           Dim Window As MainWindow = StartMainWindow()
                           Dim Viewer As ModelChunkViewer = OpenViewer(Window, Window.OpenFile(FilePath).File.RootChunk.Children(0))
                           Viewer.CameraToolStripMenuItem.PerformClick()
-                          Assert.True(Viewer.Camera2.Visible)
-                          Dim Zoom As NumericUpDown = Viewer.Camera2.Controls(0).Controls.OfType(Of NumericUpDown)()(5)
+                          Assert.True(Viewer.CameraWindow.Visible)
+                          Dim Zoom As NumericUpDown = Viewer.CameraWindow.Controls(0).Controls.OfType(Of NumericUpDown)()(5)
                           Zoom.Value = 10
                           Assert.Equal(10, Viewer.Zoom)
                           Assert.Equal(10, (GetPosition(Matrix.Invert(Viewer.D3DDevice.GetTransform(TransformState.View))) - Viewer.Centre).Length(), 3)
