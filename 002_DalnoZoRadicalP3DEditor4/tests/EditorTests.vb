@@ -304,10 +304,10 @@ Public Class EditorTests
     <Fact>
     Public Sub TheFrontendLanguageEditorChangesAStringTheLanguageAndTheModulo()
         Dim FilePath As String = SaveNewFile(Sub(File)
-                                                 Dim Chunk As FrontendLanguageChunk = Add(New FrontendLanguageChunk(File, Chunk.Types.FrontendLanguage) With {.Name = "E", .Modulo = &H3F1UI}, File.RootChunk)
+                                                 Dim LanguageChunk As FrontendLanguageChunk = Add(New FrontendLanguageChunk(File, Chunk.Types.FrontendLanguage) With {.Name = "E", .Modulo = &H3F1UI}, File.RootChunk)
                                                  Dim Language As New Simpsons.HitAndRun.FrontendLanguage()
                                                  Language.Entries.AddRange({New Simpsons.HitAndRun.FrontendLanguage.Entry(1, "Hello"), New Simpsons.HitAndRun.FrontendLanguage.Entry(2, "Goodbye")})
-                                                 Language.Save(Chunk)
+                                                 Language.Save(LanguageChunk)
                                              End Sub)
         RunOnUIThread(Sub()
                           Dim Window As MainWindow = StartMainWindow()

@@ -30,8 +30,8 @@ Public Class FileTests
     Public Sub AChunkItsClassCannotReadBecomesAnErrorChunk()
         Dim Bytes As Byte() = FileBytes(ChunkBytes(Chunk.Types.BBox, New Byte(7) {}))
         Dim File As File = LoadBytes(Bytes)
-        Dim Errors As ErrorChunk = Assert.IsType(Of ErrorChunk)(File.RootChunk.Children(0))
-        Assert.IsType(Of IO.EndOfStreamException)(Errors.Exception)
+        Dim Unread As ErrorChunk = Assert.IsType(Of ErrorChunk)(File.RootChunk.Children(0))
+        Assert.IsType(Of IO.EndOfStreamException)(Unread.Exception)
         Assert.Equal(Bytes, SaveBytes(File))
     End Sub
 
@@ -41,8 +41,8 @@ Public Class FileTests
         Child(8) += CByte(1)
         Dim Bytes As Byte() = FileBytes(ChunkBytes(&H12345678UI, {1}, Child))
         Dim File As File = LoadBytes(Bytes)
-        Dim Errors As ErrorChunk = Assert.IsType(Of ErrorChunk)(File.RootChunk.Children(0))
-        Assert.Empty(Errors.Children)
+        Dim Unread As ErrorChunk = Assert.IsType(Of ErrorChunk)(File.RootChunk.Children(0))
+        Assert.Empty(Unread.Children)
         Assert.Equal(Bytes, SaveBytes(File))
     End Sub
 

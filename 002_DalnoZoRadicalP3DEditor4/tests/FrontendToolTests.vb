@@ -7,10 +7,10 @@ Imports HitAndRun = DalnoZo.Radical.Simpsons.HitAndRun
 ''' </summary>
 Public Class FrontendToolTests
     Private Shared Function Add(Of T As Chunk)(Parent As Chunk, Type As Chunk.Types, Optional Name As String = Nothing) As T
-        Dim Chunk As T = DirectCast(CreateChunk(Parent.File, Type), T)
-        If Name IsNot Nothing Then DirectCast(DirectCast(Chunk, Chunk), NamedChunk).Name = Name
-        Chunk.Add(Parent)
-        Return Chunk
+        Dim Child As T = DirectCast(CreateChunk(Parent.File, Type), T)
+        If Name IsNot Nothing Then DirectCast(DirectCast(Child, Chunk), NamedChunk).Name = Name
+        Child.Add(Parent)
+        Return Child
     End Function
 
     Private Shared Function Reload(Window As MainWindow, LoadedFile As MainWindow.LoadedFile, Name As String) As Chunk
@@ -195,10 +195,10 @@ Public Class FrontendToolTests
         RunOnUIThread(Sub()
                           Dim Window As MainWindow = StartMainWindow()
                           Dim LoadedFile As MainWindow.LoadedFile = Window.NewFile()
-                          Dim R As Chunk = LoadedFile.File.RootChunk
-                          Add(Of CompositeDrawableChunk)(R, Chunk.Types.CompositeDrawable, "coin").SkeletonName = "coin"
-                          Add(Of MultiControllerChunk)(R, Chunk.Types.MultiController, "coin_controller")
-                          Dim Spin As OldFrameControllerChunk = Add(Of OldFrameControllerChunk)(R, Chunk.Types.OldFrameController, "spin")
+                          Dim FileRoot As Chunk = LoadedFile.File.RootChunk
+                          Add(Of CompositeDrawableChunk)(FileRoot, Chunk.Types.CompositeDrawable, "coin").SkeletonName = "coin"
+                          Add(Of MultiControllerChunk)(FileRoot, Chunk.Types.MultiController, "coin_controller")
+                          Dim Spin As OldFrameControllerChunk = Add(Of OldFrameControllerChunk)(FileRoot, Chunk.Types.OldFrameController, "spin")
                           Spin.Type2 = "PTRN" : Spin.HierarchyName = "coin"
                           Rename(Window, LoadedFile.File.RootChunk, "Rename...", "gem")
                           Root = Reload(Window, LoadedFile, "pickup.p3d")

@@ -30,7 +30,7 @@ Public Class MainWindowTests
         Dim FilePath As String = WriteTempFile("sample.p3d", Bytes)
         RunOnUIThread(Sub()
                           Dim Window As MainWindow = StartMainWindow()
-                          Dim LoadedFile As MainWindow.LoadedFile = Window.OpenFile(FilePath)
+                          Window.OpenFile(FilePath)
                           IO.File.Delete(FilePath)
                           Window.Save2()
                           Window.Close()
