@@ -348,9 +348,4 @@ Public Class MaterialChunkTests
         Assert.Equal(Bytes, SaveBytes(File))
     End Sub
 
-    Private Class Sample
-        Public Written As Integer
-        <P3DXMLIgnore> Public NotWritten As Integer
-    End Class
-
 End Class
