@@ -17,8 +17,8 @@ Friend MustInherit Class ExportAllP3DXMLTool : Implements MainWindow.ITool
         If InContextMenu Then Return False
         ' Offered only when at least one child passes the filter. A chunk with no children gives
         ' False.
-        For Each ch In Chunk2.Children
-            If ShouldIncludeRootChunk(ch) Then
+        For Each Child In Chunk2.Children
+            If ShouldIncludeRootChunk(Child) Then
                 Return True
             End If
         Next
@@ -37,7 +37,7 @@ Friend MustInherit Class ExportAllP3DXMLTool : Implements MainWindow.ITool
             If Util.ShowFileDialogue(d, Nothing) = DialogResult.OK Then
                 ' Only chunks whose parent has no parent are tested by ShouldIncludeRootChunk.
                 ' Deeper chunks always pass, so an included chunk keeps its whole subtree.
-                P3DXML.Export.Write(Chunk2, d.FileName, MainWindow.XMLDefaultEditorVersion, True, Function(Chunk3) If(Chunk3.ParentChunk.ParentChunk IsNot Nothing, True, ShouldIncludeRootChunk(Chunk3)))
+                P3DXML.Export.Write(Chunk2, d.FileName, MainWindow.XMLDefaultEditorVersion, True, Function(Child) If(Child.ParentChunk.ParentChunk IsNot Nothing, True, ShouldIncludeRootChunk(Child)))
             End If
         End Using
     End Sub

@@ -177,7 +177,7 @@ Class ExportAllStaticWorldMeshModelsTool
 
     Public Function IsAvailable(ByVal InContextMenu As Boolean, ByVal Chunk2 As Pure3D.Chunk) As Boolean Implements MainWindow.ITool.IsAvailable
         ' The tool is unavailable whenever InContextMenu is True.
-        If InContextMenu = True Then Return False
+        If InContextMenu Then Return False
         ' The True argument searches the whole subtree, the same search OnClick exports from.
         Return (Chunk2.GetChildrenOfType(Of Pure3D.Chunk)(Pure3D.Chunk.Types.StaticWorldMesh, True).Length > 0)
     End Function
@@ -257,7 +257,7 @@ Class ExportAllRoadRageWorldModelsTool
     End Function
 
     Public Function IsAvailable(ByVal InContextMenu As Boolean, ByVal Chunk2 As Pure3D.Chunk) As Boolean Implements MainWindow.ITool.IsAvailable
-        If InContextMenu = True Then Return False
+        If InContextMenu Then Return False
         ' Only direct children are scanned, not the whole subtree, which matches the loop in
         ' OnClick.
         For Each ChildChunk As Pure3D.Chunk In Chunk2.Children

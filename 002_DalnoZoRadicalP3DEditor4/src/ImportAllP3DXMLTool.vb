@@ -36,9 +36,9 @@ Friend MustInherit Class ImportAllP3DXMLTool : Implements MainWindow.ITool
             d.RestoreDirectory = True
             d.Filter = "Meldara' Pure3D Editor Pure3D XML Files (*.p3dxml)|*.p3dxml|All Files (*.*)|*.*"
             If Util.ShowFileDialogue(d, Nothing) = DialogResult.OK Then
-                Dim a() As Pure3D.Chunk
+                Dim Imported() As Pure3D.Chunk
                 Try
-                    a = P3DXML.Import.Read(d.FileName, Chunk2.File, Nothing, False, AddressOf Me.ShouldIncludeRootChunk)
+                    Imported = P3DXML.Import.Read(d.FileName, Chunk2.File, Nothing, False, AddressOf Me.ShouldIncludeRootChunk)
                 Catch ex As Exception
                     TaskMessage.Show(MainWindow, TaskMessage.TaskMessageIcon.Error, TaskMessage.TaskMessageButtons.OK, ex.Message, Nothing, False, False)
                     Exit Sub
@@ -55,7 +55,7 @@ Friend MustInherit Class ImportAllP3DXMLTool : Implements MainWindow.ITool
                     End If
                 Loop
                 ' GetIndex runs after the deletions, so it sees the pruned child list.
-                P3DXML.Import.Add(a, Chunk2, GetIndex(Chunk2), False)
+                P3DXML.Import.Add(Imported, Chunk2, GetIndex(Chunk2), False)
             End If
         End Using
     End Sub

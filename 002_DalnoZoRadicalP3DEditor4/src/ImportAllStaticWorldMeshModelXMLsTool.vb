@@ -64,23 +64,23 @@ Friend Class ImportAllStaticWorldMeshModelXMLsTool : Implements MainWindow.ITool
                 Dim XDocument As New XmlDocument
 
                 Dim Model2 As New Model2
-                Dim OverwriteExisting As Boolean = False
+                Dim IsSkin As Boolean = False
                 Dim Model3 As New Model3
                 Dim NonOld As Boolean = False
                 ' The file is loaded and converted before anything is deleted. A bad file, or an
                 ' AddShader returning False, ends the tool with the chunk tree unchanged.
                 Try
                     XDocument.Load(d.FileName)
-                    Model2.Load(XDocument, OverwriteExisting, False, False)
+                    Model2.Load(XDocument, IsSkin, False, False)
 
-                    ' Textures stays Nothing for every AddShader call.
-                    Dim Textures As List(Of String) = Nothing
+                    ' These meshes are not skins, so AddShader checks no matrices and needs no warning list.
+                    Dim Warnings As List(Of String) = Nothing
                     For Each Mesh As Model2.Mesh In Model2.Meshes
                         If Mesh.Shader2 IsNot Nothing Then
-                            If Not Model3.AddShader(Mesh.Shader2, Textures, OverwriteExisting, NonOld) Then Exit Sub
+                            If Not Model3.AddShader(Mesh.Shader2, Warnings, IsSkin, NonOld) Then Exit Sub
                         End If
                         For Each Shader As KeyValuePair(Of String, Model2.Mesh.Shader) In Mesh.Shaders
-                            If Not Model3.AddShader(Shader.Value, Textures, OverwriteExisting, NonOld) Then Exit Sub
+                            If Not Model3.AddShader(Shader.Value, Warnings, IsSkin, NonOld) Then Exit Sub
                         Next
                     Next
                 Catch ex As Exception
@@ -88,15 +88,15 @@ Friend Class ImportAllStaticWorldMeshModelXMLsTool : Implements MainWindow.ITool
                     Exit Sub
                 End Try
 
-                ' Only direct children are removed. INDEX advances only when nothing was deleted,
+                ' Only direct children are removed. ChildIndex advances only when nothing was deleted,
                 ' because a deletion shifts the later children down. This relies on DeleteChunk
                 ' taking the child out of Children.
-                Dim INDEX As Integer = 0
-                While INDEX < Chunk2.Children.Count
-                    If Chunk2.Children(INDEX).Type = Pure3D.Chunk.Types.StaticWorldMesh Then
-                        DeleteChunk(Chunk2.Children(INDEX))
+                Dim ChildIndex As Integer = 0
+                While ChildIndex < Chunk2.Children.Count
+                    If Chunk2.Children(ChildIndex).Type = Pure3D.Chunk.Types.StaticWorldMesh Then
+                        DeleteChunk(Chunk2.Children(ChildIndex))
                     Else
-                        INDEX += 1
+                        ChildIndex += 1
                     End If
                 End While
 

@@ -104,10 +104,10 @@ Friend Class ImportModelXMLTool
                 ' Skin matrices are stored as positions within this group's MatrixPalette, not as
                 ' the bone value itself. Matrices(0) must exist, so a vertex with no matrices
                 ' throws. Unused slots fall back to palette position 0.
-                Dim M1 As Integer = PrimitiveGroup.MatrixPalette.IndexOf(PrimitiveGroup.Vertices(i).Matrices(0).At)
-                Dim M2 As Integer = If(PrimitiveGroup.Vertices(i).Matrices.Count >= 2, PrimitiveGroup.MatrixPalette.IndexOf(PrimitiveGroup.Vertices(i).Matrices(1).At), 0)
-                Dim M3 As Integer = If(PrimitiveGroup.Vertices(i).Matrices.Count >= 3, PrimitiveGroup.MatrixPalette.IndexOf(PrimitiveGroup.Vertices(i).Matrices(2).At), 0)
-                Dim M4 As Integer = If(PrimitiveGroup.Vertices(i).Matrices.Count >= 4, PrimitiveGroup.MatrixPalette.IndexOf(PrimitiveGroup.Vertices(i).Matrices(3).At), 0)
+                Dim M1 As Integer = PrimitiveGroup.MatrixPalette.IndexOf(PrimitiveGroup.Vertices(i).Matrices(0).JointIndex)
+                Dim M2 As Integer = If(PrimitiveGroup.Vertices(i).Matrices.Count >= 2, PrimitiveGroup.MatrixPalette.IndexOf(PrimitiveGroup.Vertices(i).Matrices(1).JointIndex), 0)
+                Dim M3 As Integer = If(PrimitiveGroup.Vertices(i).Matrices.Count >= 3, PrimitiveGroup.MatrixPalette.IndexOf(PrimitiveGroup.Vertices(i).Matrices(2).JointIndex), 0)
+                Dim M4 As Integer = If(PrimitiveGroup.Vertices(i).Matrices.Count >= 4, PrimitiveGroup.MatrixPalette.IndexOf(PrimitiveGroup.Vertices(i).Matrices(3).JointIndex), 0)
                 ' The four palette positions are packed as the A, R, G and B bytes of a Color.
                 ' Color.FromArgb throws ArgumentException for any value outside 0..255, which
                 ' includes -1 from IndexOf when a bone is missing from the palette.
@@ -219,13 +219,13 @@ Friend Class ImportModelXMLTool
             Position(VertexIndex) = PrimitiveGroup.Vertices(VertexIndex).Position
             If IsSkin Then
                 Dim M1 As Integer, M2 As Integer, M3 As Integer, M4 As Integer
-                M1 = PrimitiveGroup.Vertices(VertexIndex).Matrices(0).At
+                M1 = PrimitiveGroup.Vertices(VertexIndex).Matrices(0).JointIndex
                 ' Unlike AddPrimitiveGroup, shadow matrices hold the bone value directly. Unused
                 ' slots take the first palette entry rather than palette position 0. The same
                 ' 0..255 limit of FromArgb applies.
-                M2 = If(PrimitiveGroup.Vertices(VertexIndex).Matrices.Count >= 2, PrimitiveGroup.Vertices(VertexIndex).Matrices(1).At, PrimitiveGroup.MatrixPalette(0))
-                M3 = If(PrimitiveGroup.Vertices(VertexIndex).Matrices.Count >= 3, PrimitiveGroup.Vertices(VertexIndex).Matrices(2).At, PrimitiveGroup.MatrixPalette(0))
-                M4 = If(PrimitiveGroup.Vertices(VertexIndex).Matrices.Count >= 4, PrimitiveGroup.Vertices(VertexIndex).Matrices(3).At, PrimitiveGroup.MatrixPalette(0))
+                M2 = If(PrimitiveGroup.Vertices(VertexIndex).Matrices.Count >= 2, PrimitiveGroup.Vertices(VertexIndex).Matrices(1).JointIndex, PrimitiveGroup.MatrixPalette(0))
+                M3 = If(PrimitiveGroup.Vertices(VertexIndex).Matrices.Count >= 3, PrimitiveGroup.Vertices(VertexIndex).Matrices(2).JointIndex, PrimitiveGroup.MatrixPalette(0))
+                M4 = If(PrimitiveGroup.Vertices(VertexIndex).Matrices.Count >= 4, PrimitiveGroup.Vertices(VertexIndex).Matrices(3).JointIndex, PrimitiveGroup.MatrixPalette(0))
                 Matrix(VertexIndex) = System.Drawing.Color.FromArgb(M1, M2, M3, M4)
                 Weight(VertexIndex) = New SlimDX.Vector3(PrimitiveGroup.Vertices(VertexIndex).Matrices(0).Weight, If(PrimitiveGroup.Vertices(VertexIndex).Matrices.Count >= 2, PrimitiveGroup.Vertices(VertexIndex).Matrices(1).Weight, 0), If(PrimitiveGroup.Vertices(VertexIndex).Matrices.Count >= 3, PrimitiveGroup.Vertices(VertexIndex).Matrices(2).Weight, 0))
                 If Not MultiMatrix AndAlso PrimitiveGroup.Vertices(VertexIndex).Matrices.Count > 1 Then MultiMatrix = True

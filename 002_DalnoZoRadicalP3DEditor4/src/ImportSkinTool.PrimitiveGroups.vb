@@ -14,7 +14,7 @@ Partial Friend Class ImportSkinTool
         PrimGroupChunk.NumIndices = CUInt(PrimitiveGroup.Primitives.Count) * 3UI
         PrimGroupChunk.NumMatrices = CUInt(PrimitiveGroup.MatrixPalette.Count)
         ' Unused matrix slots take palette position 0 and weight 0; the fourth weight is not kept.
-        Dim Slot As Func(Of Skin.Mesh.Shader.Vertex, Integer, Integer) = Function(Vertex, I) If(I < Vertex.Matrices.Count, PrimitiveGroup.MatrixPalette.IndexOf(Vertex.Matrices(I).Matrix), 0)
+        Dim Slot As Func(Of Skin.Mesh.Shader.Vertex, Integer, Integer) = Function(Vertex, I) If(I < Vertex.Matrices.Count, PrimitiveGroup.MatrixPalette.IndexOf(Vertex.Matrices(I).JointIndex), 0)
         Dim Weight As Func(Of Skin.Mesh.Shader.Vertex, Integer, Single) = Function(Vertex, I) If(I < Vertex.Matrices.Count, Vertex.Matrices(I).Weight, 0)
         Dim Indices As UInteger() = PrimitiveGroup.Primitives.SelectMany(Function(Primitive) {Primitive.Vertex1, Primitive.Vertex2, Primitive.Vertex3}).Select(Function(Vertex) CUInt(Vertices.IndexOf(Vertex))).ToArray()
 

@@ -55,10 +55,10 @@ Partial Friend Class ImportSkinTool
                             ' False means a primitive failed CheckMatrices. The import stops
                             ' before the skin is changed, and any collected warnings are not
                             ' shown.
-                            If Skin2.AddShader(Mesh.Shader2, Warnings) = False Then Exit Sub
+                            If Not Skin2.AddShader(Mesh.Shader2, Warnings) Then Exit Sub
                         End If
                         For Each Shader As KeyValuePair(Of Skin.Shader, Skin.Mesh.Shader) In Mesh.Shaders
-                            If Skin2.AddShader(Shader.Value, Warnings) = False Then Exit Sub
+                            If Not Skin2.AddShader(Shader.Value, Warnings) Then Exit Sub
                         Next
                     Next
                     ' One warning is shown on its own, and several are listed one per line

@@ -8,7 +8,7 @@ Friend Class Model2
 
 	Public SkeletonName As String
 	Public Joints As New List(Of Joint)
-	Public Joints2 As New Dictionary(Of String, Joint)
+	Public JointsByName As New Dictionary(Of String, Joint)
 	Public Shaders As New Dictionary(Of String, Shader)
 	Public Meshes As New List(Of Mesh)
 
@@ -69,16 +69,16 @@ Friend Class Model2
 		End Sub
 
 		Public Sub Load(ByVal SkeletonJointChunk As Pure3D.Chunk, ByVal First As Boolean)
-			Dim C2 As ISkeletonJointChunk = DirectCast(SkeletonJointChunk, ISkeletonJointChunk)
+			Dim JointChunk As ISkeletonJointChunk = DirectCast(SkeletonJointChunk, ISkeletonJointChunk)
 
-			Name = C2.Name
+			Name = JointChunk.Name
 			' The first joint is the root. Any parent stored in its chunk is ignored.
 			If First = False Then
-				Parent = C2.Parent
+				Parent = JointChunk.Parent
 			Else
 				Parent = Nothing
 			End If
-			RestPose = C2.RestPose
+			RestPose = JointChunk.RestPose
 			' Only joints that are not SkeletonJoint2Chunk read a bone-preserve child. For the
 			' rest PreserveBoneLengths stays Nothing and Write leaves the attribute out.
 			If GetType(SkeletonJoint2Chunk).IsAssignableFrom(SkeletonJointChunk.GetType) = False Then
@@ -140,7 +140,7 @@ Friend Class Model2
 			If RedV Is Nothing Then
 				Colour = Nothing
 			Else
-				Colour = System.Drawing.Color.FromArgb(CInt(If(AlphaV Is Nothing, 255, System.Xml.XmlConvert.ToInt32(AlphaV.Value))), System.Xml.XmlConvert.ToInt32(RedV.Value), System.Xml.XmlConvert.ToInt32(Element.Attributes("Green").Value), System.Xml.XmlConvert.ToInt32(Element.Attributes("Blue").Value))
+				Colour = System.Drawing.Color.FromArgb(If(AlphaV Is Nothing, 255, System.Xml.XmlConvert.ToInt32(AlphaV.Value)), System.Xml.XmlConvert.ToInt32(RedV.Value), System.Xml.XmlConvert.ToInt32(Element.Attributes("Green").Value), System.Xml.XmlConvert.ToInt32(Element.Attributes("Blue").Value))
 			End If
 		End Sub
 
@@ -170,22 +170,22 @@ Friend Class Model2
 			' May be Nothing when no shader chunk of that name is found. The group is still
 			' created, with no model shader.
 			Dim Shader As Model2.Shader = Model.GetShader(ShaderName)
-			Dim Shader3 As Mesh.Shader
+			Dim MeshShader As Mesh.Shader
 
 			' Groups with the same shader name are merged into one Mesh.Shader. Chunks with no
 			' shader name all go to Shader2.
 			If ShaderName IsNot Nothing Then
-				Shader3 = Nothing
-				If Shaders.TryGetValue(ShaderName, Shader3) = False Then
-					Shader3 = New Mesh.Shader(Me, Shader, ShaderName)
-					Shaders.Add(ShaderName, Shader3)
+				MeshShader = Nothing
+				If Not Shaders.TryGetValue(ShaderName, MeshShader) Then
+					MeshShader = New Mesh.Shader(Me, Shader, ShaderName)
+					Shaders.Add(ShaderName, MeshShader)
 				End If
 			Else
 				If Shader2 Is Nothing Then Shader2 = New Mesh.Shader(Me, Nothing, Nothing)
-				Shader3 = Shader2
+				MeshShader = Shader2
 			End If
 
-			Shader3.AddOldPrimGroupChunk(OldPrimGroupChunk, Skin, VertexPrimitives)
+			MeshShader.AddOldPrimGroupChunk(OldPrimGroupChunk, Skin, VertexPrimitives)
 		End Sub
 
 		Public Sub Write(ByVal XMLWriter As System.Xml.XmlWriter)
@@ -227,9 +227,9 @@ Friend Class Model2
 						' model shader of its own. A repeated name makes Shaders.Add throw.
 						Dim Shader As Model2.Shader = Nothing
 						If Not Model.Shaders.TryGetValue(ShaderName, Shader) Then Shader = New Model2.Shader With {.Name = ShaderName} : Model.Shaders.Add(ShaderName, Shader)
-						Dim S2 As New Mesh.Shader(Me, Shader, ShaderName)
-						S2.Load(DirectCast(N, System.Xml.XmlElement), Skin, VertexPrimitives)
-						Shaders.Add(ShaderName, S2)
+						Dim MeshShader As New Mesh.Shader(Me, Shader, ShaderName)
+						MeshShader.Load(DirectCast(N, System.Xml.XmlElement), Skin, VertexPrimitives)
+						Shaders.Add(ShaderName, MeshShader)
 					End If
 				End If
 			Next
@@ -270,7 +270,7 @@ Friend Class Model2
 			''' the joint index. Otherwise the byte indexes the palette, which holds the joint
 			''' index.
 			''' </summary>
-			Private Shared Function GetMatrix(ByVal Shadow As Boolean, ByVal MatrixPaletteChunk As MatrixPaletteChunk, ByVal Index As Byte) As UInt32
+			Private Shared Function GetJointIndex(ByVal Shadow As Boolean, ByVal MatrixPaletteChunk As MatrixPaletteChunk, ByVal Index As Byte) As UInt32
 				If Shadow = True Then
 					Return Index
 				Else
@@ -357,23 +357,23 @@ Friend Class Model2
 								' The joint indices for one vertex are packed into the four bytes
 								' of a Color: A, R, G and B hold up to four palette slots, in the
 								' order their weights are used below.
-								Dim MatrixListChunk2 As System.Drawing.Color = MatrixListChunk.Matrices(A)
+								Dim Slots As System.Drawing.Color = MatrixListChunk.Matrices(A)
 								If WeightListChunk IsNot Nothing Then
 									' Only three weights are stored. The fourth is whatever is
 									' left of 1. For weights (0.5, 0.3, 0.2) it is 0, so that
 									' vertex gets just three entries.
-									Dim S1 As Single = 1 - WeightListChunk.Weights(A).X - WeightListChunk.Weights(A).Y - WeightListChunk.Weights(A).Z
+									Dim Weight4 As Single = 1 - WeightListChunk.Weights(A).X - WeightListChunk.Weights(A).Y - WeightListChunk.Weights(A).Z
 									' Weights that IsZero treats as zero add no entry, so a vertex
 									' ends up with one to four matrices.
-									If IsZero(WeightListChunk.Weights(A).X) = False Then Vertex.Matrices.Add(New Model2.Mesh.Shader.Vertex.Matrix(Mesh, GetMatrix(Shadow, MatrixPaletteChunk, MatrixListChunk2.A), WeightListChunk.Weights(A).X))
-									If IsZero(WeightListChunk.Weights(A).Y) = False Then Vertex.Matrices.Add(New Model2.Mesh.Shader.Vertex.Matrix(Mesh, GetMatrix(Shadow, MatrixPaletteChunk, MatrixListChunk2.R), WeightListChunk.Weights(A).Y))
-									If IsZero(WeightListChunk.Weights(A).Z) = False Then Vertex.Matrices.Add(New Model2.Mesh.Shader.Vertex.Matrix(Mesh, GetMatrix(Shadow, MatrixPaletteChunk, MatrixListChunk2.G), WeightListChunk.Weights(A).Z))
-									If IsZero(S1) = False Then Vertex.Matrices.Add(New Model2.Mesh.Shader.Vertex.Matrix(Mesh, GetMatrix(Shadow, MatrixPaletteChunk, MatrixListChunk2.B), S1))
+									If Not IsZero(WeightListChunk.Weights(A).X) Then Vertex.Matrices.Add(New Model2.Mesh.Shader.Vertex.Matrix(Mesh, GetJointIndex(Shadow, MatrixPaletteChunk, Slots.A), WeightListChunk.Weights(A).X))
+									If Not IsZero(WeightListChunk.Weights(A).Y) Then Vertex.Matrices.Add(New Model2.Mesh.Shader.Vertex.Matrix(Mesh, GetJointIndex(Shadow, MatrixPaletteChunk, Slots.R), WeightListChunk.Weights(A).Y))
+									If Not IsZero(WeightListChunk.Weights(A).Z) Then Vertex.Matrices.Add(New Model2.Mesh.Shader.Vertex.Matrix(Mesh, GetJointIndex(Shadow, MatrixPaletteChunk, Slots.G), WeightListChunk.Weights(A).Z))
+									If Not IsZero(Weight4) Then Vertex.Matrices.Add(New Model2.Mesh.Shader.Vertex.Matrix(Mesh, GetJointIndex(Shadow, MatrixPaletteChunk, Slots.B), Weight4))
 									If Vertex.Matrices.Count < 1 Then Stop
 								Else
 									' With no weight list, each vertex is bound wholly to the
 									' joint in slot A.
-									Vertex.Matrices.Add(New Model2.Mesh.Shader.Vertex.Matrix(Mesh, GetMatrix(Shadow, MatrixPaletteChunk, MatrixListChunk2.A), 1))
+									Vertex.Matrices.Add(New Model2.Mesh.Shader.Vertex.Matrix(Mesh, GetJointIndex(Shadow, MatrixPaletteChunk, Slots.A), 1))
 								End If
 							End If
 							Vertices2(A) = Vertex
@@ -507,9 +507,9 @@ Friend Class Model2
 							V.Load(DirectCast(N, System.Xml.XmlElement), Skin)
 							Vertices.Add(V)
 						ElseIf String.Equals(N.Name, "Primitive", StringComparison.InvariantCulture) = True Then
-							Dim V As New Primitive(Me)
-							V.Load(DirectCast(N, System.Xml.XmlElement), VertexPrimitives)
-							Primitives.Add(V)
+							Dim Primitive As New Primitive(Me)
+							Primitive.Load(DirectCast(N, System.Xml.XmlElement), VertexPrimitives)
+							Primitives.Add(Primitive)
 						End If
 					End If
 				Next
@@ -643,7 +643,7 @@ Friend Class Model2
 					UV4 = If(UV4UV Is Nothing, Nothing, New Nullable(Of SlimDX.Vector2)(New SlimDX.Vector2(System.Xml.XmlConvert.ToSingle(UV4UV.Value), System.Xml.XmlConvert.ToSingle(Element.Attributes("V4").Value))))
 					Dim ColourRed As System.Xml.XmlAttribute = Element.Attributes("Red")
 					Dim ColourAlpha As System.Xml.XmlAttribute = Element.Attributes("Alpha")
-					Colour = If(ColourRed Is Nothing, Nothing, New Nullable(Of System.Drawing.Color)(System.Drawing.Color.FromArgb(CInt(If(ColourAlpha Is Nothing, 255, System.Xml.XmlConvert.ToInt32(ColourAlpha.Value))), System.Xml.XmlConvert.ToInt32(ColourRed.Value), System.Xml.XmlConvert.ToInt32(Element.Attributes("Green").Value), System.Xml.XmlConvert.ToInt32(Element.Attributes("Blue").Value))))
+					Colour = If(ColourRed Is Nothing, Nothing, New Nullable(Of System.Drawing.Color)(System.Drawing.Color.FromArgb(If(ColourAlpha Is Nothing, 255, System.Xml.XmlConvert.ToInt32(ColourAlpha.Value)), System.Xml.XmlConvert.ToInt32(ColourRed.Value), System.Xml.XmlConvert.ToInt32(Element.Attributes("Green").Value), System.Xml.XmlConvert.ToInt32(Element.Attributes("Blue").Value))))
 
 					For Each N2 As System.Xml.XmlNode In Element.ChildNodes
 						If Skin = True AndAlso String.Equals(N2.Name, "Matrix", StringComparison.InvariantCulture) = True Then
@@ -665,9 +665,9 @@ Friend Class Model2
 						Me.Mesh = Mesh
 					End Sub
 
-					Public Sub New(ByVal Mesh As Mesh, ByVal Matrix As UInt32, ByVal Weight As Single)
+					Public Sub New(ByVal Mesh As Mesh, ByVal JointIndex As UInt32, ByVal Weight As Single)
 						Me.Mesh = Mesh
-						Me.JointIndex = Matrix
+						Me.JointIndex = JointIndex
 						Me.Weight = Weight
 					End Sub
 
@@ -685,7 +685,7 @@ Friend Class Model2
 						Dim JointName As String = Element.Attributes("Name").Value
 						' The index is the joint's position in Joints, the same numbering Parent
 						' and the palette use. An unknown name throws.
-						If Mesh.Model.Joints2.TryGetValue(JointName, Joint) Then
+						If Mesh.Model.JointsByName.TryGetValue(JointName, Joint) Then
 							JointIndex = CUInt(Mesh.Model.Joints.IndexOf(Joint))
 						Else
 							Throw New Exception("Joint '" & JointName & "' in '" & Mesh.Name & "' not found.")
@@ -802,18 +802,18 @@ Friend Class Model2
 
 	''' <summary>
 	''' The first joint-type child is taken as the root. The order of the children sets the joint
-	''' indices used by parents and weights. A repeated joint name makes Joints2.Add throw.
+	''' indices used by parents and weights. A repeated joint name makes JointsByName.Add throw.
 	''' </summary>
 	Public Sub AddSkeletonChunk(ByVal SkeletonChunk As Pure3D.SkeletonChunk)
-		Dim FirstA As Boolean = True
+		Dim First As Boolean = True
 		For Each Chunk As Chunk In SkeletonChunk.Children
 			If GetType(ISkeletonJointChunk).IsAssignableFrom(Chunk.GetType) = True Then
-				Dim C As ISkeletonJointChunk = DirectCast(Chunk, ISkeletonJointChunk)
+				Dim JointChunk As ISkeletonJointChunk = DirectCast(Chunk, ISkeletonJointChunk)
 				Dim J As New Joint(Me)
-				J.Load(Chunk, FirstA)
-				FirstA = False
+				J.Load(Chunk, First)
+				First = False
 				Joints.Add(J)
-				Joints2.Add(C.Name, J)
+				JointsByName.Add(JointChunk.Name, J)
 			End If
 		Next
 	End Sub
@@ -854,7 +854,7 @@ Friend Class Model2
 					Joint.Load(DirectCast(N, System.Xml.XmlElement))
 					Joints.Add(Joint)
 					' A joint of the same name from AddSkeletonChunk keeps its index.
-					If Not Joints2.ContainsKey(Joint.Name) Then Joints2.Add(Joint.Name, Joint)
+					If Not JointsByName.ContainsKey(Joint.Name) Then JointsByName.Add(Joint.Name, Joint)
 				ElseIf String.Equals(N.Name, "Shader", StringComparison.InvariantCulture) = True Then
 					If Shadow = False Then
 						Dim S As New Shader

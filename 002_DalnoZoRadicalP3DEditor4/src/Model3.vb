@@ -100,7 +100,7 @@ Friend Class Model3
     Public Function AddShader(ByVal Shader As Model2.Mesh.Shader, ByVal Warnings As List(Of String), ByVal Skin As Boolean, ByVal NonOld As Boolean) As Boolean
         Dim pShader2 As Model3.Shader = GetShader(Shader.ModelShader)
         For Each Primitive As Model2.Mesh.Shader.Primitive In Shader.Primitives
-            If Skin AndAlso Primitive.CheckMatrices(Warnings) = False Then Return False
+            If Skin AndAlso Not Primitive.CheckMatrices(Warnings) Then Return False
             Dim Matrices As List(Of UInt32) = Nothing
             Dim PrimitiveGroup As Model3.Shader.PrimitiveGroup = pShader2.GetPrimitiveGroup([Primitive], Matrices)
             PrimitiveGroup.AddPrimitive([Primitive], Matrices)

@@ -497,13 +497,13 @@ Friend Class P3DXML
             Dim Arguments As Object() = Nothing
             Dim ChunkType As Type = GetChunkSupportedType(Identifier, Arguments)
 
-            Dim NiceChunkType As Type = ChunkSpecialCases.BackwardsCompatibility.GetChunkType(Identifier, ChunkType, EditorVersion)
+            Dim CompatibilityChunkType As Type = ChunkSpecialCases.BackwardsCompatibility.GetChunkType(Identifier, ChunkType, EditorVersion)
 
             ' When the target editor version expects an older chunk class, the chunk is
             ' round-tripped through its binary form into that class. WriteValues then reflects
             ' over that class's members, matching what that version reads.
-            If NiceChunkType IsNot ChunkType Then
-                Chunk = Clone(Chunk, Chunk.File, NiceChunkType, Arguments)
+            If CompatibilityChunkType IsNot ChunkType Then
+                Chunk = Clone(Chunk, Chunk.File, CompatibilityChunkType, Arguments)
             End If
 
             WriteValues(Writer, Chunk, EditorVersion)
@@ -560,7 +560,7 @@ Friend Class P3DXML
                 ' SingleToString.
                 Return BitConverter.ToSingle(BitConverter.GetBytes(UInt32.Parse([String].Substring(2), Globalization.NumberStyles.HexNumber, Globalization.CultureInfo.InvariantCulture)), 0)
             Else
-                Return CSng(XmlConvert.ToSingle([String]))
+                Return XmlConvert.ToSingle([String])
             End If
         End Function
 
@@ -696,12 +696,12 @@ Friend Class P3DXML
                     If AlphaAttribute Is Nothing Then
                         Alpha = 255
                     Else
-                        Alpha = CInt(XmlConvert.ToInt32(AlphaAttribute.Value))
+                        Alpha = XmlConvert.ToInt32(AlphaAttribute.Value)
                     End If
 
-                    Dim Red As Integer = CInt(XmlConvert.ToInt32(RedAttribute.Value))
-                    Dim Green As Integer = CInt(XmlConvert.ToInt32(Element.Attributes("Green").Value))
-                    Dim Blue As Integer = CInt(XmlConvert.ToInt32(Element.Attributes("Blue").Value))
+                    Dim Red As Integer = XmlConvert.ToInt32(RedAttribute.Value)
+                    Dim Green As Integer = XmlConvert.ToInt32(Element.Attributes("Green").Value)
+                    Dim Blue As Integer = XmlConvert.ToInt32(Element.Attributes("Blue").Value)
 
                     ' FromArgb throws ArgumentException for any component outside 0 to 255.
                     Return Drawing.Color.FromArgb(Alpha, Red, Green, Blue)
@@ -865,9 +865,9 @@ Friend Class P3DXML
             Dim Arguments As Object() = Nothing
             ChunkType = GetChunkSupportedType(Identifier, Arguments)
 
-            Dim NiceChunkType As Type = ChunkSpecialCases.BackwardsCompatibility.GetChunkType(Identifier, ChunkType, EditorVersion)
+            Dim CompatibilityChunkType As Type = ChunkSpecialCases.BackwardsCompatibility.GetChunkType(Identifier, ChunkType, EditorVersion)
 
-            Return P3DXML.CreateChunk(File, Identifier, NiceChunkType, Arguments)
+            Return P3DXML.CreateChunk(File, Identifier, CompatibilityChunkType, Arguments)
         End Function
 
         Private Shared Function ReadChunk(Element As Xml.XmlElement, File As File, EditorVersion As Version, Optional ShouldIncludeRootChunkCallback As Func(Of Chunk.Types, Boolean) = Nothing) As Chunk

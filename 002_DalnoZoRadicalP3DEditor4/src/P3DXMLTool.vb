@@ -84,14 +84,14 @@ Friend Class ImportP3DXMLTool : Inherits P3DXMLTool
 				End Try
 				Dim OutputTo As Pure3D.Chunk
 				Dim OutputIndex As Integer
-				Dim Another As Boolean
+				Dim Replaced As Boolean
 				' Import reads the XML before anything is removed, so a read failure leaves
 				' the tree unchanged. Index 0 with a parent means "Before": insert at the
 				' selected chunk's own position among its siblings.
 				If Chunk2.ParentChunk IsNot Nothing AndAlso SubItemIndex = 0 Then
 					OutputTo = Chunk2.ParentChunk
 					OutputIndex = Chunk2.ParentChunk.Children.IndexOf(Chunk2)
-					Another = False
+					Replaced = False
 				Else
 					Select Case SubItemIndex
 						' The menu gains "Before..." only when there is a parent, so "Inside"
@@ -99,14 +99,14 @@ Friend Class ImportP3DXMLTool : Inherits P3DXMLTool
 						Case 0 + If(Chunk2.ParentChunk Is Nothing, 0, 1)
 							OutputTo = Chunk2
 							OutputIndex = -1
-							Another = False
+							Replaced = False
 						Case Else
 							If Chunk2.ParentChunk IsNot Nothing Then
 								OutputTo = Chunk2.ParentChunk
 								' The position is captured before the Remove, so the imported
 								' chunks take the removed chunk's place.
 								OutputIndex = Chunk2.ParentChunk.Children.IndexOf(Chunk2)
-								Another = True
+								Replaced = True
 								Chunk2.Remove(Pure3D.ChangeReasons.Delete)
 							Else
 								' Removes children from the end until none remain, so "Replace
@@ -116,7 +116,7 @@ Friend Class ImportP3DXMLTool : Inherits P3DXMLTool
 								End While
 								OutputTo = Chunk2
 								OutputIndex = -1
-								Another = False
+								Replaced = False
 							End If
 					End Select
 				End If
@@ -130,7 +130,7 @@ Friend Class ImportP3DXMLTool : Inherits P3DXMLTool
 				If Imported.Count > 0 Then
 					' After a replace the original chunk is gone, so the first imported chunk
 					' is selected in its place.
-					If Another Then
+					If Replaced Then
 						MainWindow.TreeView1.SelectedNode = DirectCast(Imported(0).Tag, ChunkTag).Node
 					Else
 						DirectCast(Imported(0).Tag, ChunkTag).Node.EnsureVisible()

@@ -53,8 +53,8 @@ End Class
 Friend Class ConvertToSkeletonTool : Inherits SkeletonTool
 
     Public Overrides Function GetName(InContextMenu As Boolean, Chunk2 As Chunk) As String
-        ' The label picks one of two raw type codes depending on whether the chunk is a Skeleton2.
-        Return "Convert To " & MainWindow.GetChunkTypeName(CType(If(Chunk2.Type = Pure3D.Chunk.Types.Skeleton2, 17664, 143360), Pure3D.Chunk.Types))
+        ' The label names the other kind of skeleton.
+        Return "Convert To " & MainWindow.GetChunkTypeName(If(Chunk2.Type = Pure3D.Chunk.Types.Skeleton2, Pure3D.Chunk.Types.Skeleton, Pure3D.Chunk.Types.Skeleton2))
     End Function
 
     ''' <summary>
@@ -98,12 +98,12 @@ Friend Class ConvertToSkeletonTool : Inherits SkeletonTool
         ' The Skeleton2 flag is true for any source that is not a Skeleton2, so each conversion
         ' yields the other kind.
         Dim c = DirectCast(Chunk2, SkeletonChunk)
-        Dim c2 = ConvertToSkeletonTool.CreateSkeletonChunk(c, c.Type <> Pure3D.Chunk.Types.Skeleton2)
+        Dim Converted = ConvertToSkeletonTool.CreateSkeletonChunk(c, c.Type <> Pure3D.Chunk.Types.Skeleton2)
         Dim p = c.ParentChunk
         ' The replacement goes in right after the original and the original is then removed, so
         ' the replacement takes its place among the siblings. A parent is required.
         Dim i = p.Children.IndexOf(c)
-        c2.Add(p, i + 1, ChangeReasons.Create)
+        Converted.Add(p, i + 1, ChangeReasons.Create)
         c.Remove(ChangeReasons.Delete)
     End Sub
 
@@ -112,25 +112,25 @@ End Class
 Friend Class ImportSkeletonModelXML : Inherits SkeletonTool
 
     Public Overrides Function GetName(InContextMenu As Boolean, Chunk2 As Chunk) As String
-        Return "Import " & MainWindow.GetChunkTypeName(CType(If(Chunk2.Type = Pure3D.Chunk.Types.Skeleton2, 17664, 143360), Pure3D.Chunk.Types)) & " Model XML"
+        Return "Import " & MainWindow.GetChunkTypeName(If(Chunk2.Type = Pure3D.Chunk.Types.Skeleton2, Pure3D.Chunk.Types.Skeleton, Pure3D.Chunk.Types.Skeleton2)) & " Model XML"
     End Function
 
     Public Overrides Sub OnClick(InContextMenu As Boolean, Chunk2 As Chunk, SubItemIndex As Integer)
         Using d As New OpenFileDialog
-            Dim Chunk3 = DirectCast(Chunk2, SkeletonChunk)
-            d.FileName = Chunk3.Name & ".p3dxml"
+            Dim Selected = DirectCast(Chunk2, SkeletonChunk)
+            d.FileName = Selected.Name & ".p3dxml"
             d.DefaultExt = "p3dxml"
             d.RestoreDirectory = True
             d.Filter = "Meldara' Pure3D Editor Pure3D XML Files (*.p3dxml)|*.p3dxml|All Files (*.*)|*.*"
 
             If Util.ShowFileDialogue(d, Nothing) = DialogResult.OK Then
-                ' The read keeps only roots whose raw type code matches the one chosen by
+                ' The read keeps only roots of the other kind, the one chosen by
                 ' Skeleton2. Each root must be a SkeletonChunk, and it is rebuilt through
                 ' CreateSkeletonChunk.
-                Dim Skeleton2 = Chunk3.Type = Pure3D.Chunk.Types.Skeleton2
+                Dim Skeleton2 = Selected.Type = Pure3D.Chunk.Types.Skeleton2
                 Dim Chunks() As Pure3D.Chunk
                 Try
-                    Chunks = P3DXML.Import.Read(d.FileName, Chunk3.File, Nothing, False, Function(Type) CInt(Type) = If(Skeleton2, 17664, 143360))
+                    Chunks = P3DXML.Import.Read(d.FileName, Selected.File, Nothing, False, Function(Type) Type = If(Skeleton2, Pure3D.Chunk.Types.Skeleton, Pure3D.Chunk.Types.Skeleton2))
                 Catch ex As Exception
                     TaskMessage.Show(MainWindow, TaskMessage.TaskMessageIcon.Error, TaskMessage.TaskMessageButtons.OK, ex.Message, Nothing, False, False)
                     Exit Sub
@@ -141,11 +141,11 @@ Friend Class ImportSkeletonModelXML : Inherits SkeletonTool
 
                 ' The imported skeletons are inserted after the selected one, which is then
                 ' removed. A file holding none leaves the selected one in place.
-                Dim p = Chunk3.ParentChunk
-                Dim i = p.Children.IndexOf(Chunk3)
+                Dim p = Selected.ParentChunk
+                Dim i = p.Children.IndexOf(Selected)
                 P3DXML.Import.Add(Chunks, p, i + 1, False)
 
-                If Chunks.Length > 0 Then Chunk3.Remove(ChangeReasons.Delete)
+                If Chunks.Length > 0 Then Selected.Remove(ChangeReasons.Delete)
             End If
         End Using
     End Sub
@@ -155,7 +155,7 @@ End Class
 Friend Class ExportSkeletonModelXML : Inherits SkeletonTool
 
     Public Overrides Function GetName(InContextMenu As Boolean, Chunk2 As Chunk) As String
-        Return "Export " & MainWindow.GetChunkTypeName(CType(If(Chunk2.Type = Pure3D.Chunk.Types.Skeleton2, 17664, 143360), Pure3D.Chunk.Types)) & " Model XML"
+        Return "Export " & MainWindow.GetChunkTypeName(If(Chunk2.Type = Pure3D.Chunk.Types.Skeleton2, Pure3D.Chunk.Types.Skeleton, Pure3D.Chunk.Types.Skeleton2)) & " Model XML"
     End Function
 
     Public Overrides Sub OnClick(InContextMenu As Boolean, Chunk2 As Chunk, SubItemIndex As Integer)

@@ -11,7 +11,7 @@ Class Skin
 
     Public SkeletonName As String
     Public Joints As New List(Of Joint)
-    Public Joints2 As New Dictionary(Of String, Joint)
+    Public JointsByName As New Dictionary(Of String, Joint)
     Public Shaders As New Dictionary(Of String, Shader)
     Public Meshes As New List(Of Mesh)
 
@@ -52,7 +52,7 @@ Class Skin
                 Joints.Add(Joint)
                 ' A duplicate joint name throws here. The XML Load keeps only the first joint
                 ' under a name, and the list keeps both.
-                Joints2.Add(SkeletonJointChunk.Name, Joint)
+                JointsByName.Add(SkeletonJointChunk.Name, Joint)
 
             End If
         Next
@@ -101,8 +101,8 @@ Class Skin
                     Dim Joint As New Joint(Me)
                     Joint.Load(DirectCast(Node, XmlElement))
                     Joints.Add(Joint)
-                    If Not Joints2.ContainsKey(Joint.Name) Then
-                        Joints2.Add(Joint.Name, Joint)
+                    If Not JointsByName.ContainsKey(Joint.Name) Then
+                        JointsByName.Add(Joint.Name, Joint)
                     End If
 
                 ElseIf String.Equals(Node.Name, "Shader", StringComparison.InvariantCulture) Then
@@ -448,14 +448,13 @@ Class Skin
                     Next
 
                     Dim IndexList As IndexListChunk = OldPrimGroupChunk.GetIndexList()
-                    Dim VertexCount As Integer = If(IndexList IsNot Nothing, IndexList.Indices.Count, PositionListChunk.Positions.Count)
+                    Dim IndexCount As Integer = If(IndexList IsNot Nothing, IndexList.Indices.Count, PositionListChunk.Positions.Count)
                     ' A strip of n indices yields n - 2 triangles and a list yields n \ 3, so
                     ' 10 indices give 8 strip triangles or 3 list triangles, with the tenth
                     ' list index ignored.
-                    Dim PrimitveCount As Integer = If(OldPrimGroupChunk.PrimitiveType = OldPrimGroupChunk.PrimitiveTypes.TriangleStrip, VertexCount - 2, VertexCount \ 3)
-                    Dim Indices As New List(Of UInteger)
+                    Dim TriangleCount As Integer = If(OldPrimGroupChunk.PrimitiveType = OldPrimGroupChunk.PrimitiveTypes.TriangleStrip, IndexCount - 2, IndexCount \ 3)
                     Dim i As Integer = 0
-                    While i < PrimitveCount
+                    While i < TriangleCount
 
                         Dim VertexIndex1 As Integer
                         Dim VertexIndex2 As Integer
@@ -601,8 +600,8 @@ Class Skin
                             Else
                                 Message += " + "
                             End If
-                            ' Matrix.Matrix is an index into Skin.Joints.
-                            Message += Matrix.Weight.ToString & " (" & Mesh.Skin.Joints(CInt(Matrix.Matrix)).Name & ")"
+                            ' Matrix.JointIndex is an index into Skin.Joints.
+                            Message += Matrix.Weight.ToString & " (" & Mesh.Skin.Joints(CInt(Matrix.JointIndex)).Name & ")"
                         Next
 
                         Message += ")."
@@ -621,10 +620,10 @@ Class Skin
                 Public Sub AddMatrices(ByVal MatrixPalette As List(Of UInteger), ByVal Matrices As List(Of UInteger))
 
                     For Each Matrix As Matrix In Me.Matrices
-                        If Not MatrixPalette.Contains(Matrix.Matrix) Then
+                        If Not MatrixPalette.Contains(Matrix.JointIndex) Then
 
-                            If Not Matrices.Contains(Matrix.Matrix) Then
-                                Matrices.Add(Matrix.Matrix)
+                            If Not Matrices.Contains(Matrix.JointIndex) Then
+                                Matrices.Add(Matrix.JointIndex)
                             End If
 
                         End If
@@ -683,23 +682,23 @@ Class Skin
                 Public Class Matrix
 
                     Public Mesh As Mesh
-                    Public Matrix As UInteger
+                    Public JointIndex As UInteger
                     Public Weight As Single
 
                     Public Sub New(ByVal Mesh As Mesh)
                         Me.Mesh = Mesh
                     End Sub
 
-                    Public Sub New(ByVal Mesh As Mesh, ByVal Matrix As UInteger, ByVal Weight As Single)
+                    Public Sub New(ByVal Mesh As Mesh, ByVal JointIndex As UInteger, ByVal Weight As Single)
                         Me.Mesh = Mesh
-                        Me.Matrix = Matrix
+                        Me.JointIndex = JointIndex
                         Me.Weight = Weight
                     End Sub
 
                     Public Sub Write(ByVal XMLWriter As XmlWriter)
 
                         XMLWriter.WriteStartElement("Matrix")
-                        XMLWriter.WriteAttributeString("Name", Mesh.Skin.Joints(CInt(Matrix)).Name)
+                        XMLWriter.WriteAttributeString("Name", Mesh.Skin.Joints(CInt(JointIndex)).Name)
                         XMLWriter.WriteAttributeString("Weight", XmlConvert.ToString(Weight))
                         XMLWriter.WriteEndElement()
 
@@ -710,11 +709,11 @@ Class Skin
                         Dim Joint As Joint = Nothing
                         Dim JointName As String = Element.Attributes("Name").Value
 
-                        If Mesh.Skin.Joints2.TryGetValue(JointName, Joint) Then
+                        If Mesh.Skin.JointsByName.TryGetValue(JointName, Joint) Then
                             ' The joint name is stored as an index into Skin.Joints. With
                             ' duplicate names it resolves to the first joint of that name, and
                             ' an unknown name throws.
-                            Matrix = CUInt(Mesh.Skin.Joints.IndexOf(Joint))
+                            JointIndex = CUInt(Mesh.Skin.Joints.IndexOf(Joint))
                         Else
                             Throw New Exception("Joint '" & JointName & "' in '" & Mesh.Name & "' not found.")
                         End If

@@ -95,7 +95,7 @@ Friend Class Skin2
     Public Function AddShader(ByVal Shader As Skin.Mesh.Shader, ByVal Warnings As List(Of String)) As Boolean
         Dim pShader2 As Skin2.Shader = GetShader(Shader.Shader)
         For Each Primitive As Skin.Mesh.Shader.Primitive In Shader.Primitives
-            If Primitive.CheckMatrices(Warnings) = False Then Return False
+            If Not Primitive.CheckMatrices(Warnings) Then Return False
             Dim Matrices As List(Of UInt32) = Nothing
             Dim PrimitiveGroup As Skin2.Shader.PrimitiveGroup = pShader2.GetPrimitiveGroup([Primitive], Matrices)
             PrimitiveGroup.AddPrimitive([Primitive], Matrices)

@@ -10,11 +10,6 @@ Partial Module Util
         Return References.GetReferencedChunk(Of T)(Chunk, Identifiers, Name)
     End Function
 
-    ' ImportModelXMLTool reads a vertex matrix's joint as At.
-    <Runtime.CompilerServices.Extension> Public Function At(Matrix As Model2.Mesh.Shader.Vertex.Matrix) As UInt32
-        Return Matrix.JointIndex
-    End Function
-
     ''' <summary>
     ''' The unit normal of a triangle whose corners run clockwise seen from the front.
     ''' </summary>
