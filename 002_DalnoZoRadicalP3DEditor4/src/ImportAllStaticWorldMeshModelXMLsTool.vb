@@ -76,8 +76,8 @@ Friend Class ImportAllStaticWorldMeshModelXMLsTool : Implements MainWindow.ITool
                     ' These meshes are not skins, so AddShader checks no matrices and needs no warning list.
                     Dim Warnings As List(Of String) = Nothing
                     For Each Mesh As Model2.Mesh In Model2.Meshes
-                        If Mesh.Shader2 IsNot Nothing Then
-                            If Not Model3.AddShader(Mesh.Shader2, Warnings, IsSkin, NonOld) Then Exit Sub
+                        If Mesh.UnnamedShader IsNot Nothing Then
+                            If Not Model3.AddShader(Mesh.UnnamedShader, Warnings, IsSkin, NonOld) Then Exit Sub
                         End If
                         For Each Shader As KeyValuePair(Of String, Model2.Mesh.Shader) In Mesh.Shaders
                             If Not Model3.AddShader(Shader.Value, Warnings, IsSkin, NonOld) Then Exit Sub
@@ -100,15 +100,15 @@ Friend Class ImportAllStaticWorldMeshModelXMLsTool : Implements MainWindow.ITool
                     End If
                 End While
 
-                ' Groups are added in this order: Shader2 first, then each named shader in
+                ' Groups are added in this order: UnnamedShader first, then each named shader in
                 ' dictionary order. Within each shader, PrimitiveGroups come before
-                ' PrimitiveGroups2.
-                If Model3.Shader2 IsNot Nothing Then
-                    For Each PrimitiveGroup As Model3.Shader.PrimitiveGroup In Model3.Shader2.PrimitiveGroups
-                        AddStaticWorldMesh(Chunk2, Model3.Shader2, PrimitiveGroup, NonOld)
+                ' WeightedPrimitiveGroups.
+                If Model3.UnnamedShader IsNot Nothing Then
+                    For Each PrimitiveGroup As Model3.Shader.PrimitiveGroup In Model3.UnnamedShader.PrimitiveGroups
+                        AddStaticWorldMesh(Chunk2, Model3.UnnamedShader, PrimitiveGroup, NonOld)
                     Next
-                    For Each PrimitiveGroup As Model3.Shader.PrimitiveGroup In Model3.Shader2.PrimitiveGroups2
-                        AddStaticWorldMesh(Chunk2, Model3.Shader2, PrimitiveGroup, NonOld)
+                    For Each PrimitiveGroup As Model3.Shader.PrimitiveGroup In Model3.UnnamedShader.WeightedPrimitiveGroups
+                        AddStaticWorldMesh(Chunk2, Model3.UnnamedShader, PrimitiveGroup, NonOld)
                     Next
                 End If
 
@@ -116,7 +116,7 @@ Friend Class ImportAllStaticWorldMeshModelXMLsTool : Implements MainWindow.ITool
                     For Each PrimitiveGroup As Model3.Shader.PrimitiveGroup In Shader.PrimitiveGroups
                         AddStaticWorldMesh(Chunk2, Shader, PrimitiveGroup, NonOld)
                     Next
-                    For Each PrimitiveGroup As Model3.Shader.PrimitiveGroup In Shader.PrimitiveGroups2
+                    For Each PrimitiveGroup As Model3.Shader.PrimitiveGroup In Shader.WeightedPrimitiveGroups
                         AddStaticWorldMesh(Chunk2, Shader, PrimitiveGroup, NonOld)
                     Next
                 Next

@@ -275,9 +275,9 @@ Friend Class ImportModelXMLTool
             Scene.Load(Document, SkinMesh, IsShadowMesh, IsShadowMesh)
             Dim Warnings As New List(Of String)
             For Each Mesh2 As Model2.Mesh In Scene.Meshes
-                If Mesh2.Shader2 IsNot Nothing Then
+                If Mesh2.UnnamedShader IsNot Nothing Then
                     ' A False result from AddShader ends the import before any chunk is touched.
-                    If Not CurrentModel.AddShader(Mesh2.Shader2, Warnings, SkinMesh, NonOld) Then Return
+                    If Not CurrentModel.AddShader(Mesh2.UnnamedShader, Warnings, SkinMesh, NonOld) Then Return
                 End If
                 For Each Shader As KeyValuePair(Of String, Model2.Mesh.Shader) In Mesh2.Shaders
                     If Not CurrentModel.AddShader(Shader.Value, Warnings, SkinMesh, NonOld) Then Return
@@ -303,10 +303,10 @@ Friend Class ImportModelXMLTool
         If IsShadowMesh Then
             Dim PrimitiveGroup As Model3.Shader.PrimitiveGroup
             Try
-                ' Only the first group of Shader2 becomes the shadow mesh; other groups and
+                ' Only the first group of UnnamedShader becomes the shadow mesh; other groups and
                 ' shaders are ignored.
-                If CurrentModel.Shader2 Is Nothing OrElse CurrentModel.Shader2.PrimitiveGroups.Count < 1 Then Throw New Exception("Model has no primitives.")
-                PrimitiveGroup = CurrentModel.Shader2.PrimitiveGroups(0)
+                If CurrentModel.UnnamedShader Is Nothing OrElse CurrentModel.UnnamedShader.PrimitiveGroups.Count < 1 Then Throw New Exception("Model has no primitives.")
+                PrimitiveGroup = CurrentModel.UnnamedShader.PrimitiveGroups(0)
                 If PrimitiveGroup.Primitives.Count < 1 Then Throw New Exception("Model has no primitives.")
                 ' Adjacency is found here, inside the Try, so an edge error is shown before the
                 ' children are deleted. SetShadowMesh then finds every neighbour already filled
@@ -339,19 +339,19 @@ Friend Class ImportModelXMLTool
             ' New groups are inserted from position 0. ChunkIndex ends as the number of groups
             ' added, which UpdateBounds receives.
             Dim ChunkIndex As Integer = 0
-            If CurrentModel.Shader2 IsNot Nothing Then
-                For Each PrimitiveGroup As Model3.Shader.PrimitiveGroup In CurrentModel.Shader2.PrimitiveGroups
-                    AddPrimitiveGroup(MeshChunk, CurrentModel.Shader2, PrimitiveGroup, NonOld, ChunkIndex)
+            If CurrentModel.UnnamedShader IsNot Nothing Then
+                For Each PrimitiveGroup As Model3.Shader.PrimitiveGroup In CurrentModel.UnnamedShader.PrimitiveGroups
+                    AddPrimitiveGroup(MeshChunk, CurrentModel.UnnamedShader, PrimitiveGroup, NonOld, ChunkIndex)
                 Next PrimitiveGroup
-                For Each PrimitiveGroup As Model3.Shader.PrimitiveGroup In CurrentModel.Shader2.PrimitiveGroups2
-                    AddPrimitiveGroup(MeshChunk, CurrentModel.Shader2, PrimitiveGroup, NonOld, ChunkIndex)
+                For Each PrimitiveGroup As Model3.Shader.PrimitiveGroup In CurrentModel.UnnamedShader.WeightedPrimitiveGroups
+                    AddPrimitiveGroup(MeshChunk, CurrentModel.UnnamedShader, PrimitiveGroup, NonOld, ChunkIndex)
                 Next PrimitiveGroup
             End If
             For Each Shader As Model3.Shader In CurrentModel.Shaders.Values
                 For Each PrimitiveGroup As Model3.Shader.PrimitiveGroup In Shader.PrimitiveGroups
                     AddPrimitiveGroup(MeshChunk, Shader, PrimitiveGroup, NonOld, ChunkIndex)
                 Next PrimitiveGroup
-                For Each PrimitiveGroup As Model3.Shader.PrimitiveGroup In Shader.PrimitiveGroups2
+                For Each PrimitiveGroup As Model3.Shader.PrimitiveGroup In Shader.WeightedPrimitiveGroups
                     AddPrimitiveGroup(MeshChunk, Shader, PrimitiveGroup, NonOld, ChunkIndex)
                 Next PrimitiveGroup
             Next Shader

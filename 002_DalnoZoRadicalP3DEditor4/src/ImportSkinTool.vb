@@ -51,11 +51,11 @@ Partial Friend Class ImportSkinTool
                     Skin.Load(Document)
                     Dim Warnings As New List(Of String)
                     For Each Mesh As Skin.Mesh In Skin.Meshes
-                        If Mesh.Shader2 IsNot Nothing Then
+                        If Mesh.UnnamedShader IsNot Nothing Then
                             ' False means a primitive failed CheckMatrices. The import stops
                             ' before the skin is changed, and any collected warnings are not
                             ' shown.
-                            If Not Skin2.AddShader(Mesh.Shader2, Warnings) Then Exit Sub
+                            If Not Skin2.AddShader(Mesh.UnnamedShader, Warnings) Then Exit Sub
                         End If
                         For Each Shader As KeyValuePair(Of Skin.Shader, Skin.Mesh.Shader) In Mesh.Shaders
                             If Not Skin2.AddShader(Shader.Value, Warnings) Then Exit Sub
@@ -93,19 +93,19 @@ Partial Friend Class ImportSkinTool
                 End While
                 ' Groups without a shader are added first, then each shader's groups. Within
                 ' each shader, unweighted groups come before weighted ones.
-                If Skin2.Shader2 IsNot Nothing Then
-                    For Each PrimitiveGroup As Skin2.Shader.PrimitiveGroup In Skin2.Shader2.PrimitiveGroups
-                        AddPrimitiveGroup(SkinChunk, Skin2.Shader2, PrimitiveGroup)
+                If Skin2.UnnamedShader IsNot Nothing Then
+                    For Each PrimitiveGroup As Skin2.Shader.PrimitiveGroup In Skin2.UnnamedShader.PrimitiveGroups
+                        AddPrimitiveGroup(SkinChunk, Skin2.UnnamedShader, PrimitiveGroup)
                     Next
-                    For Each PrimitiveGroup As Skin2.Shader.PrimitiveGroup In Skin2.Shader2.PrimitiveGroups2
-                        AddPrimitiveGroup(SkinChunk, Skin2.Shader2, PrimitiveGroup)
+                    For Each PrimitiveGroup As Skin2.Shader.PrimitiveGroup In Skin2.UnnamedShader.WeightedPrimitiveGroups
+                        AddPrimitiveGroup(SkinChunk, Skin2.UnnamedShader, PrimitiveGroup)
                     Next
                 End If
                 For Each Shader As Skin2.Shader In Skin2.Shaders.Values
                     For Each PrimitiveGroup As Skin2.Shader.PrimitiveGroup In Shader.PrimitiveGroups
                         AddPrimitiveGroup(SkinChunk, Shader, PrimitiveGroup)
                     Next
-                    For Each PrimitiveGroup As Skin2.Shader.PrimitiveGroup In Shader.PrimitiveGroups2
+                    For Each PrimitiveGroup As Skin2.Shader.PrimitiveGroup In Shader.WeightedPrimitiveGroups
                         AddPrimitiveGroup(SkinChunk, Shader, PrimitiveGroup)
                     Next
                 Next

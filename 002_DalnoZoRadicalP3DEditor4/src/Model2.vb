@@ -154,7 +154,7 @@ Friend Class Model2
 		Public Model As Model2
 		Public Name As String
 		Public Shaders As New Dictionary(Of String, Shader)
-		Public Shader2 As Shader = Nothing
+		Public UnnamedShader As Shader = Nothing
 		Public JointName As String
 		Public VertexCount As Int32 = 0
 		Public PrimitiveCount As Int32 = 0
@@ -173,7 +173,7 @@ Friend Class Model2
 			Dim MeshShader As Mesh.Shader
 
 			' Groups with the same shader name are merged into one Mesh.Shader. Chunks with no
-			' shader name all go to Shader2.
+			' shader name all go to UnnamedShader.
 			If ShaderName IsNot Nothing Then
 				MeshShader = Nothing
 				If Not Shaders.TryGetValue(ShaderName, MeshShader) Then
@@ -181,8 +181,8 @@ Friend Class Model2
 					Shaders.Add(ShaderName, MeshShader)
 				End If
 			Else
-				If Shader2 Is Nothing Then Shader2 = New Mesh.Shader(Me, Nothing, Nothing)
-				MeshShader = Shader2
+				If UnnamedShader Is Nothing Then UnnamedShader = New Mesh.Shader(Me, Nothing, Nothing)
+				MeshShader = UnnamedShader
 			End If
 
 			MeshShader.AddOldPrimGroupChunk(OldPrimGroupChunk, Skin, VertexPrimitives)
@@ -195,8 +195,8 @@ Friend Class Model2
 			XMLWriter.WriteAttributeString("PrimitiveCount", System.Xml.XmlConvert.ToString(PrimitiveCount))
 			If JointName IsNot Nothing Then XMLWriter.WriteAttributeString("JointName", JointName)
 			' The unnamed group is written without a Name attribute. Load sends any such element
-			' back to Shader2.
-			If Shader2 IsNot Nothing Then Shader2.Write(XMLWriter)
+			' back to UnnamedShader.
+			If UnnamedShader IsNot Nothing Then UnnamedShader.Write(XMLWriter)
 			For Each Shader As Shader In Shaders.Values
 				Shader.Write(XMLWriter)
 			Next
@@ -218,8 +218,8 @@ Friend Class Model2
 					' into the one unnamed group.
 					Dim NameA As System.Xml.XmlAttribute = If(Shadow = True, Nothing, N.Attributes("Name"))
 					If NameA Is Nothing Then
-						If Shader2 Is Nothing Then Shader2 = New Mesh.Shader(Me, Nothing, Nothing)
-						Shader2.Load(DirectCast(N, System.Xml.XmlElement), Skin, VertexPrimitives)
+						If UnnamedShader Is Nothing Then UnnamedShader = New Mesh.Shader(Me, Nothing, Nothing)
+						UnnamedShader.Load(DirectCast(N, System.Xml.XmlElement), Skin, VertexPrimitives)
 					Else
 						Dim ShaderName As String = NameA.Value
 						' Write emits model shaders before meshes, so this name was loaded first

@@ -4,7 +4,7 @@ Option Infer Off
 
 ''' <summary>
 ''' The Model2 counterpart of Skin2: regroups each shader's primitives into groups whose matrix
-''' palette holds at most 25 entries. There is one Shader entry per Model2.Shader, and Shader2
+''' palette holds at most 25 entries. There is one Shader entry per Model2.Shader, and UnnamedShader
 ''' holds primitives that have no shader.
 ''' </summary>
 Friend Class Model3
@@ -41,7 +41,7 @@ Friend Class Model3
             End Sub
         End Class
         Public PrimitiveGroups As New List(Of PrimitiveGroup)
-        Public PrimitiveGroups2 As New List(Of PrimitiveGroup)
+        Public WeightedPrimitiveGroups As New List(Of PrimitiveGroup)
         ''' <summary>
         ''' First fit: the first group whose palette plus the primitive's new matrices stays at or
         ''' under 25; a new group when none does.
@@ -60,12 +60,12 @@ Friend Class Model3
             Return NewPrimitiveGroup
         End Function
         ''' <summary>
-        ''' Weighted primitives go to PrimitiveGroups2, so weighted and unweighted primitives never
+        ''' Weighted primitives go to WeightedPrimitiveGroups, so weighted and unweighted primitives never
         ''' share a group.
         ''' </summary>
         Public Overloads Function GetPrimitiveGroup(ByVal [Primitive] As Model2.Mesh.Shader.Primitive, ByRef Matrices As List(Of UInt32)) As PrimitiveGroup
             If [Primitive].HasWeights() Then
-                Return GetPrimitiveGroup(PrimitiveGroups2, [Primitive], Matrices)
+                Return GetPrimitiveGroup(WeightedPrimitiveGroups, [Primitive], Matrices)
             Else
                 Return GetPrimitiveGroup(PrimitiveGroups, [Primitive], Matrices)
             End If
@@ -75,9 +75,9 @@ Friend Class Model3
         End Sub
     End Class
     Public Shaders As New Dictionary(Of Model2.Shader, Shader)
-    Public Shader2 As Shader = Nothing
+    Public UnnamedShader As Shader = Nothing
     ''' <summary>
-    ''' A Nothing key maps to the single Shader2; every other shader gets one entry, so the same
+    ''' A Nothing key maps to the single UnnamedShader; every other shader gets one entry, so the same
     ''' shader's primitives from several meshes are merged.
     ''' </summary>
     Public Function GetShader(ByVal Shader As Model2.Shader) As Shader
@@ -88,8 +88,8 @@ Friend Class Model3
             Shaders.Add(Shader, pShader)
             Return pShader
         Else
-            If Shader2 Is Nothing Then Shader2 = New Shader(Nothing)
-            Return Shader2
+            If UnnamedShader Is Nothing Then UnnamedShader = New Shader(Nothing)
+            Return UnnamedShader
         End If
     End Function
     ''' <summary>

@@ -285,7 +285,7 @@ Class Skin
         ''' depend on using that same instance.
         ''' </summary>
         Public Shaders As New Dictionary(Of Skin.Shader, Mesh.Shader)
-        Public Shader2 As Mesh.Shader = Nothing
+        Public UnnamedShader As Mesh.Shader = Nothing
         Public VertexCount As Integer = 0
         Public PrimitiveCount As Integer = 0
 
@@ -315,8 +315,8 @@ Class Skin
             XMLWriter.WriteAttributeString("VertexCount", XmlConvert.ToString(VertexCount))
             XMLWriter.WriteAttributeString("PrimitiveCount", XmlConvert.ToString(PrimitiveCount))
 
-            If Shader2 IsNot Nothing Then
-                Shader2.Write(XMLWriter)
+            If UnnamedShader IsNot Nothing Then
+                UnnamedShader.Write(XMLWriter)
             End If
 
             For Each KeyValue As KeyValuePair(Of Skin.Shader, Mesh.Shader) In Shaders
@@ -354,10 +354,10 @@ Class Skin
                         Else
                             ' Every unnamed Shader element loads into this one instance, so
                             ' their vertices and primitives are appended together.
-                            If Shader2 Is Nothing Then
-                                Shader2 = New Mesh.Shader(Me, Nothing)
+                            If UnnamedShader Is Nothing Then
+                                UnnamedShader = New Mesh.Shader(Me, Nothing)
                             End If
-                            Shader2.Load(DirectCast(Node, XmlElement))
+                            UnnamedShader.Load(DirectCast(Node, XmlElement))
                         End If
 
 
@@ -512,7 +512,7 @@ Class Skin
             Public Sub Write(ByVal XMLWriter As XmlWriter)
 
                 XMLWriter.WriteStartElement("Shader")
-                ' The unnamed group (Shader2) is written without a Name, and Load sends it back there.
+                ' The unnamed group (UnnamedShader) is written without a Name, and Load sends it back there.
                 If Shader IsNot Nothing Then XMLWriter.WriteAttributeString("Name", Shader.Name)
 
                 For Each Vertex As Vertex In Vertices

@@ -4,7 +4,7 @@ Option Infer Off
 
 ''' <summary>
 ''' Regroups each shader's primitives into groups whose matrix palette holds at most 25 entries.
-''' There is one Shader entry per Skin.Shader, and Shader2 holds primitives that have no shader.
+''' There is one Shader entry per Skin.Shader, and UnnamedShader holds primitives that have no shader.
 ''' </summary>
 Friend Class Skin2
     Public Class Shader
@@ -36,7 +36,7 @@ Friend Class Skin2
             End Sub
         End Class
         Public PrimitiveGroups As New List(Of PrimitiveGroup)
-        Public PrimitiveGroups2 As New List(Of PrimitiveGroup)
+        Public WeightedPrimitiveGroups As New List(Of PrimitiveGroup)
         ''' <summary>
         ''' First fit: the first group whose palette plus the new matrices stays at or under 25
         ''' is used. With 22 entries, 3 new ones fit and 4 do not. The new group made when none
@@ -56,12 +56,12 @@ Friend Class Skin2
             Return NewPrimitiveGroup
         End Function
         ''' <summary>
-        ''' Weighted primitives go to PrimitiveGroups2, so weighted and unweighted primitives
+        ''' Weighted primitives go to WeightedPrimitiveGroups, so weighted and unweighted primitives
         ''' never share a group.
         ''' </summary>
         Public Overloads Function GetPrimitiveGroup(ByVal [Primitive] As Skin.Mesh.Shader.Primitive, ByRef Matrices As List(Of UInt32)) As PrimitiveGroup
             If [Primitive].HasWeights() Then
-                Return GetPrimitiveGroup(PrimitiveGroups2, [Primitive], Matrices)
+                Return GetPrimitiveGroup(WeightedPrimitiveGroups, [Primitive], Matrices)
             Else
                 Return GetPrimitiveGroup(PrimitiveGroups, [Primitive], Matrices)
             End If
@@ -71,9 +71,9 @@ Friend Class Skin2
         End Sub
     End Class
     Public Shaders As New Dictionary(Of Skin.Shader, Shader)
-    Public Shader2 As Shader = Nothing
+    Public UnnamedShader As Shader = Nothing
     ''' <summary>
-    ''' A Nothing key maps to the single Shader2. Every other shader gets one entry, so repeated
+    ''' A Nothing key maps to the single UnnamedShader. Every other shader gets one entry, so repeated
     ''' calls across meshes merge primitives of the same shader.
     ''' </summary>
     Public Function GetShader(ByVal Shader As Skin.Shader) As Shader
@@ -84,8 +84,8 @@ Friend Class Skin2
             Shaders.Add(Shader, pShader)
             Return pShader
         Else
-            If Shader2 Is Nothing Then Shader2 = New Shader(Nothing)
-            Return Shader2
+            If UnnamedShader Is Nothing Then UnnamedShader = New Shader(Nothing)
+            Return UnnamedShader
         End If
     End Function
     ''' <summary>

@@ -380,9 +380,9 @@ Public Class ModelToolTests
         Dim SkinShader As Model3.Shader = Grouped.Shaders.Values.Single()
         Assert.Equal("s", SkinShader.VertexShader.Name)
         Assert.Equal({"13 24", "1 2"}, SkinShader.PrimitiveGroups.Select(Function(Group) Group.Primitives.Count & " " & Group.MatrixPalette.Count))
-        Assert.Equal({26UI, 27}, SkinShader.PrimitiveGroups2.Single().MatrixPalette.ToArray())
+        Assert.Equal({26UI, 27}, SkinShader.WeightedPrimitiveGroups.Single().MatrixPalette.ToArray())
         Assert.Contains("weights add up to 0.9 (0.5 (j26) + 0.4 (j27))", Assert.Single(Warnings))
-        Assert.Null(Grouped.Shader2.SourceShader)
-        Assert.Equal("1 3 0", Grouped.Shader2.PrimitiveGroups.Select(Function(Group) Group.Primitives.Count & " " & Group.Vertices.Count & " " & Group.MatrixPalette.Count).Single())
+        Assert.Null(Grouped.UnnamedShader.SourceShader)
+        Assert.Equal("1 3 0", Grouped.UnnamedShader.PrimitiveGroups.Select(Function(Group) Group.Primitives.Count & " " & Group.Vertices.Count & " " & Group.MatrixPalette.Count).Single())
     End Sub
 End Class
