@@ -10,9 +10,9 @@ Namespace DalnoZo.Radical.Pure3D
         Friend Sub GetBounds(Positions As Vector3(), ByRef Low As Vector3, ByRef High As Vector3, ByRef Centre As Vector3, ByRef Radius As Single)
             Low = New Vector3(Positions.Min(Function(P) P.X), Positions.Min(Function(P) P.Y), Positions.Min(Function(P) P.Z))
             High = New Vector3(Positions.Max(Function(P) P.X), Positions.Max(Function(P) P.Y), Positions.Max(Function(P) P.Z))
-            Dim C As New Vector3((Low.X + High.X) / 2, (Low.Y + High.Y) / 2, (Low.Z + High.Z) / 2)
-            Radius = Positions.Max(Function(P) (P - C).Length())
-            Centre = C
+            Dim BoxCentre As New Vector3((Low.X + High.X) / 2, (Low.Y + High.Y) / 2, (Low.Z + High.Z) / 2)
+            Radius = Positions.Max(Function(P) (P - BoxCentre).Length())
+            Centre = BoxCentre
         End Sub
     End Module
 

@@ -63,7 +63,7 @@ Namespace DalnoZo.Radical.Pure3D
                 Chunk = New ErrorChunk(File, Identifier, ex)
                 Try
                     Chunk.Read(Stream, True, ParentChunkEnd)
-                Catch ex2 As Exception
+                Catch
                     Stream.Position = Start
                     Chunk = New ErrorChunk(File, Identifier, ex)
                     Chunk.Read(Stream, False, ParentChunkEnd)
