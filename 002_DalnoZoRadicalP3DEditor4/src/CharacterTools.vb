@@ -140,8 +140,8 @@ Friend Class RenameCharacterTool
             ElseIf Child.Type = Chunk.Types.Scenegraph Then
                 ' Only the branch named "root" under the scenegraph's OldScenegraphRoot is
                 ' searched.
-                Dim root2 As OldScenegraphBranchChunk = Child.GetChildOfType(Of Chunk)(Chunk.Types.OldScenegraphRoot, False).GetChildOfType(Of OldScenegraphBranchChunk)(Chunk.Types.OldScenegraphBranch, "root", False)
-                UpdateScenegraph(root2, OldName, NewName)
+                Dim RootBranch As OldScenegraphBranchChunk = Child.GetChildOfType(Of Chunk)(Chunk.Types.OldScenegraphRoot, False).GetChildOfType(Of OldScenegraphBranchChunk)(Chunk.Types.OldScenegraphBranch, "root", False)
+                UpdateScenegraph(RootBranch, OldName, NewName)
 #End Region
             End If
         Next
@@ -160,12 +160,12 @@ Friend Class RenameCharacterTool
     Public Overrides Sub OnClick(ByVal Chunk As Chunk, ByVal Character As DalnoZo.Radical.Simpsons.HitAndRun.Util.Character)
         ' The old name is kept so UpdateRoot can find references that still hold it after the
         ' character's own chunks are renamed.
-        Dim s As String = Character.Name
+        Dim OldName As String = Character.Name
 
         Using rcw As New RenameCarWindow
             rcw.Text = "Rename"
             rcw.TextBox1.MaxLength = &H7FFF
-            rcw.TextBox1.Text = s
+            rcw.TextBox1.Text = OldName
 
             ' Cancelling the dialog leaves every name unchanged.
             If rcw.ShowDialog = DialogResult.OK Then
@@ -176,7 +176,7 @@ Friend Class RenameCharacterTool
                 If Character.CompositeDrawableChunk IsNot Nothing Then Character.CompositeDrawableChunk.SetName(NewName & "_h", ChangeReasons.Edit)
                 If Character.MultiControllerChunk IsNot Nothing Then Character.MultiControllerChunk.SetName(NewName, ChangeReasons.Edit)
 
-                UpdateRoot(Chunk, s, NewName)
+                UpdateRoot(Chunk, OldName, NewName)
             End If
         End Using
     End Sub

@@ -67,9 +67,9 @@ Friend Class ExportFrontendLanguageTool : Inherits FrontendLanguageTool
             d.RestoreDirectory = True
 
             If Util.ShowFileDialogue(d, Nothing) = DialogResult.OK Then
-                Dim x As New INIFile
-                Dim CustomText As New INIFile.Section(x, "CustomText")
-                x.Sections.Add(CustomText)
+                Dim INI As New INIFile
+                Dim CustomText As New INIFile.Section(INI, "CustomText")
+                INI.Sections.Add(CustomText)
                 ' With zero strings the loop never runs, and the file holds only an empty
                 ' CustomText section.
                 For i = 0 To CInt(Chunk3.NumStrings) - 1
@@ -89,7 +89,7 @@ Friend Class ExportFrontendLanguageTool : Inherits FrontendLanguageTool
                 Next
                 ' Written as UTF-16 with a byte order mark, replacing any existing file.
                 Using s As New StreamWriter(d.FileName, False, System.Text.Encoding.Unicode)
-                    x.Save(s, False, False, True, True, True, True, False)
+                    INI.Save(s, False, False, True, True, True, True, False)
                 End Using
             End If
         End Using
@@ -111,19 +111,19 @@ Friend Class ImportFrontendLanguageTool : Inherits FrontendLanguageTool
             d.Filter = "INI Files (*.ini)|*.ini|All Files (*.*)|*.*"
             d.RestoreDirectory = True
             If Util.ShowFileDialogue(d, Nothing) = DialogResult.OK Then
-                Dim i As New INIFile
+                Dim INI As New INIFile
                 ' Encoding.Default is only the fallback, because StreamReader honours a byte order
                 ' mark such as the one the export writes.
                 Using s As New StreamReader(d.FileName, Encoding.Default)
                     ' Duplicate keys and sections are kept separate rather than merged, so no
                     ' entry is lost and repeated CustomText sections can be walked below.
-                    i.Load(s,
+                    INI.Load(s,
                            INIFile.DuplicatePropertyKeyAction.Separate,
                            INIFile.DuplicateSectionNameAction.Separate,
                            False, False, True, False, True, True, True, True)
                 End Using
                 Dim lang As New FrontendLanguage
-                Dim CustomText = i.GetSection("CustomText", False, False)
+                Dim CustomText = INI.GetSection("CustomText", False, False)
                 ' Visits every CustomText section in turn. With none, lang stays empty and is
                 ' still saved.
                 Do While CustomText IsNot Nothing

@@ -228,8 +228,7 @@ Friend Class ImportAllGroundCollisionTool
                 Return RayDirection.Length
             Else
                 ' Distance to plane.
-                Dim Distance As Single = (PlaneD - Vector3.Dot(Start, PlaneNormal)) / RayD
-                Return Distance
+                Return (PlaneD - Vector3.Dot(Start, PlaneNormal)) / RayD
             End If
         End Function
 
@@ -330,19 +329,18 @@ Friend Class ImportAllGroundCollisionTool
                     V3 = Triangle.Vertices(2)
                 End If
 
-                ' Despite the names, Vertex13 is cut on edge V2–V3 and Vertex12 on edge V1–V3.
-                Dim Vertex13 As New Intersect.Vertex(GetPointOnPlane(V2.Position, V3.Position, PlanePoint, PlaneNormal))
-                Dim Vertex12 As New Intersect.Vertex(GetPointOnPlane(V1.Position, V3.Position, PlanePoint, PlaneNormal))
+                Dim Vertex23 As New Intersect.Vertex(GetPointOnPlane(V2.Position, V3.Position, PlanePoint, PlaneNormal))
+                Dim Vertex13 As New Intersect.Vertex(GetPointOnPlane(V1.Position, V3.Position, PlanePoint, PlaneNormal))
 
                 ' Piece 0 is the positive corner at V3. Pieces 1 and 2 split the negative quad
-                ' along V1–Vertex13.
-                Triangles(0) = New Intersect.Triangle({V3, Vertex13, Vertex12}, Triangle.Normal, Triangle.SurfaceType)
+                ' along V1–Vertex23.
+                Triangles(0) = New Intersect.Triangle({V3, Vertex23, Vertex13}, Triangle.Normal, Triangle.SurfaceType)
                 If Not Triangles(0).FixVertexOrder() Then Triangles(0) = Nothing
 
-                Triangles(1) = New Intersect.Triangle({V2, V1, Vertex13}, Triangle.Normal, Triangle.SurfaceType)
+                Triangles(1) = New Intersect.Triangle({V2, V1, Vertex23}, Triangle.Normal, Triangle.SurfaceType)
                 If Not Triangles(1).FixVertexOrder() Then Triangles(1) = Nothing
 
-                Triangles(2) = New Intersect.Triangle({V1, Vertex13, Vertex12}, Triangle.Normal, Triangle.SurfaceType)
+                Triangles(2) = New Intersect.Triangle({V1, Vertex23, Vertex13}, Triangle.Normal, Triangle.SurfaceType)
                 If Not Triangles(2).FixVertexOrder() Then Triangles(2) = Nothing
 
                 Return 1
@@ -418,6 +416,7 @@ Friend Class ImportAllGroundCollisionTool
 
             For TZ = Top To Bottom - 1
                 For TX = Left To Right - 1
+                    Dim CellX As Integer = TX, CellZ As Integer = TZ
                     Dim Cell As Cell = Nothing
                     Dim CellPosition As New Vector3(TX * Me.CellSizeX, 0, TZ * Me.CellSizeZ)
                     Dim CellPositionEnd As New Vector3((TX + 1) * Me.CellSizeX, 0, (TZ + 1) * Me.CellSizeZ)
@@ -429,7 +428,7 @@ Friend Class ImportAllGroundCollisionTool
                     ' gets no chunk.
                     ClipTriangle(Triangle, Sub(Triangle2) ClipTriangle(Triangle2, Sub(Triangle3) ClipTriangle(Triangle3, Sub(Triangle4) ClipTriangle(Triangle4, Sub(Triangle5)
                                                          If Cell Is Nothing Then
-                                                             Cell = Me.GetCell(TX, TZ)
+                                                             Cell = Me.GetCell(CellX, CellZ)
                                                          End If
 
                                                          ' GetCell returns the same Cell for a given TX and
@@ -544,8 +543,8 @@ Friend Class ImportAllGroundCollisionTool
                     ' Each non-empty cell becomes one chunk, appended after Chunk2's existing
                     ' children.
                     For Each Intersect In IntersectGroup.Entities
-                        Dim Chunk3 As Pure3D.GroundCollisionChunk = Intersect.CreateChunk(Chunk2.File)
-                        Chunk3.Add(Chunk2, Chunk2.Children.Count, Pure3D.ChangeReasons.Create)
+                        Dim NewChunk As Pure3D.GroundCollisionChunk = Intersect.CreateChunk(Chunk2.File)
+                        NewChunk.Add(Chunk2, Chunk2.Children.Count, Pure3D.ChangeReasons.Create)
                     Next
                 Finally
                     MainWindow.EndUpdate()

@@ -65,7 +65,7 @@ Partial Friend Class MainWindow
     Private Sub TreeView1_KeyDown(sender As Object, e As KeyEventArgs) Handles TreeView1.KeyDown
         If Not (e.Control OrElse e.KeyCode = Keys.Delete OrElse e.KeyCode = Keys.F2) Then Return
         Dim Shortcut As String = If(e.Control, "Ctrl+", "") & If(e.Shift, "Shift+", "") & e.KeyCode.ToString()
-        Dim Item As ToolStripItem = CreateEditItems(GetSelectedChunk()).FirstOrDefault(Function(EditItem) TypeOf EditItem Is ToolStripMenuItem AndAlso DirectCast(EditItem, ToolStripMenuItem).ShortcutKeyDisplayString = Shortcut)
+        Dim Item As ToolStripItem = CreateEditItems(GetSelectedChunk()).FirstOrDefault(Function(Candidate) TypeOf Candidate Is ToolStripMenuItem AndAlso DirectCast(Candidate, ToolStripMenuItem).ShortcutKeyDisplayString = Shortcut)
         If Item Is Nothing Then Return
         e.Handled = True
         If Item.Enabled Then DirectCast(Item.Tag, Action)()

@@ -383,27 +383,27 @@ Partial Friend Class MainWindow
     End Sub
 
     ''' <summary>
-    ''' Fills Items with the tools available for Chunk2, grouped by tool type; InContextMenu tells the
+    ''' Fills Items with the tools available for Chunk, grouped by tool type; InContextMenu tells the
     ''' tools whether they are offered in the chunk's context menu rather than in the Tools menu.
     ''' </summary>
-    Private Sub AddToolItems(Items As ToolStripItemCollection, InContextMenu As Boolean, Chunk2 As Pure3D.Chunk)
+    Private Sub AddToolItems(Items As ToolStripItemCollection, InContextMenu As Boolean, Chunk As Pure3D.Chunk)
         Items.Clear()
         Dim LastToolType As ToolType? = Nothing
         For Each Tool As ITool In Tools.OrderBy(Function(T) T.GetToolType())
-            If Chunk2 Is Nothing OrElse Not Tool.IsAvailable(InContextMenu, Chunk2) Then Continue For
+            If Chunk Is Nothing OrElse Not Tool.IsAvailable(InContextMenu, Chunk) Then Continue For
             If LastToolType.HasValue AndAlso LastToolType.Value <> Tool.GetToolType() Then Items.Add(New ToolStripSeparator())
             LastToolType = Tool.GetToolType()
-            Dim Item As New ToolStripMenuItem(Tool.GetName(InContextMenu, Chunk2)) With {.ShortcutKeyDisplayString = Tool.ShortcutKeyDisplayString()}
-            Dim SubItemNames As String() = Tool.GetSubItemNames(InContextMenu, Chunk2)
+            Dim Item As New ToolStripMenuItem(Tool.GetName(InContextMenu, Chunk)) With {.ShortcutKeyDisplayString = Tool.ShortcutKeyDisplayString()}
+            Dim SubItemNames As String() = Tool.GetSubItemNames(InContextMenu, Chunk)
             If SubItemNames Is Nothing Then
                 Item.Checked = Tool.IsTicked(-1)
                 Item.Enabled = Tool.IsEnabled(-1)
-                AddHandler Item.Click, Sub() Tool.OnClick(InContextMenu, Chunk2, -1)
+                AddHandler Item.Click, Sub() Tool.OnClick(InContextMenu, Chunk, -1)
             Else
                 For I As Integer = 0 To SubItemNames.Length - 1
                     Dim SubItemIndex As Integer = I
                     Dim SubItem As New ToolStripMenuItem(SubItemNames(I)) With {.Checked = Tool.IsTicked(I), .Enabled = Tool.IsEnabled(I)}
-                    AddHandler SubItem.Click, Sub() Tool.OnClick(InContextMenu, Chunk2, SubItemIndex)
+                    AddHandler SubItem.Click, Sub() Tool.OnClick(InContextMenu, Chunk, SubItemIndex)
                     Item.DropDownItems.Add(SubItem)
                 Next
             End If

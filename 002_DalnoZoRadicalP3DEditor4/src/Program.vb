@@ -1,5 +1,5 @@
 Module Program
-    Private Sub Main2()
+    Private Sub RunMainWindow()
         System.Windows.Forms.Application.Run(MainWindow)
     End Sub
 
@@ -12,16 +12,16 @@ Module Program
 
         ' load the arguments into the Args collection
         ' and initiate the Startup event.
-        Dim asea As New Microsoft.VisualBasic.ApplicationServices.StartupEventArgs( _
+        Dim StartupArgs As New Microsoft.VisualBasic.ApplicationServices.StartupEventArgs( _
             New System.Collections.ObjectModel.ReadOnlyCollection(Of String)(Arguments))
 
         ' The Startup handler is called by hand here, so it can cancel the run before MainWindow
         ' is shown.
-        My.Application.MyApplication_Startup(My.Application, asea)
+        My.Application.MyApplication_Startup(My.Application, StartupArgs)
 
         ' start the application unless Cancel was specified.
-        If Not asea.Cancel Then
-            Main2()
+        If Not StartupArgs.Cancel Then
+            RunMainWindow()
         End If
     End Sub
 End Module

@@ -63,7 +63,7 @@ Friend Class TeleportToTool : Implements MainWindow.ITool
             InterprocessCommunication.Writer.Write(4UI)
             InterprocessCommunication.Writer.Write(Character)
             InterprocessCommunication.Writer.Write(Pos)
-            InterprocessCommunication.Writer.Write(CSng(RotationY))
+            InterprocessCommunication.Writer.Write(RotationY)
             InterprocessCommunication.Writer.Write(CByte(3))
         End Using
     End Sub

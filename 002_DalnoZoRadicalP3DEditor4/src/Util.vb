@@ -535,7 +535,7 @@ Partial Module Util
         ElseIf Chunk.Children.Count <= 0 Then
             Return False
 
-        ElseIf Not My.Forms.MainWindow.AreChunksVisible(Chunk.Children) Then
+        ElseIf Not MainWindow.AreChunksVisible(Chunk.Children) Then
             Return False
 
         Else
@@ -978,16 +978,16 @@ Partial Module Util
         For Each Position As Vector3 In PositionList.Positions
             ' Length() gives the distance itself, so Radius ends as the largest distance from the
             ' centre. In the example every point is sqrt(5), about 2.236, away.
-            Dim LengthSquared As Single = (Position - CenterPoint).Length()
+            Dim Distance As Single = (Position - CenterPoint).Length()
 
-            If LengthSquared > Radius Then
-                Radius = LengthSquared
+            If Distance > Radius Then
+                Radius = Distance
             End If
         Next
 
         ' An empty position list leaves First True; then no bounding chunks are added and
         ' ChunkIndex is unchanged.
-        If First = False Then
+        If Not First Then
             Dim NewBoundingBoxChunk As New BoundingBoxChunk(PrimGroupChunk.File, MinimumPoint, MaximumPoint)
             Dim NewBoundingSphereChunk As New BoundingSphereChunk(PrimGroupChunk.File, CenterPoint, Radius)
 

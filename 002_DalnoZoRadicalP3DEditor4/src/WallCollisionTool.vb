@@ -87,18 +87,18 @@ Friend Class UpdateWallCollisionNormalTool : Inherits WallCollisionTool
     Protected Overrides Sub OnClick(Chunk2 As WallCollisionChunk)
         ' Only X and Z are used, so the normal is computed in the horizontal plane and wall height
         ' is ignored.
-        Dim n = Util.GetLineNormal(New Vector2(Chunk2.Start.X, Chunk2.Start.Z), New Vector2(Chunk2.End.X, Chunk2.End.Z))
-        Dim d = Vector2.Dot(n, New Vector2(Chunk2.Normal.X, Chunk2.Normal.Z))
+        Dim LineNormal = Util.GetLineNormal(New Vector2(Chunk2.Start.X, Chunk2.Start.Z), New Vector2(Chunk2.End.X, Chunk2.End.Z))
+        Dim Sign = Vector2.Dot(LineNormal, New Vector2(Chunk2.Normal.X, Chunk2.Normal.Z))
         ' The sign of the dot product keeps the new normal on the old normal's side. For example,
-        ' an old normal facing away from n gives d = -1, so n is flipped. A zero dot product
-        ' counts as the same side.
-        If d < 0.0F Then
-            d = -1.0F
+        ' an old normal facing away from LineNormal gives Sign = -1, so LineNormal is flipped. A
+        ' zero dot product counts as the same side.
+        If Sign < 0.0F Then
+            Sign = -1.0F
         Else
-            d = 1.0F
+            Sign = 1.0F
         End If
         ' Y is forced to 0, which drops any vertical tilt of the old normal.
-        Chunk2.Normal = New Vector3(n.X, 0.0F, n.Y) * d
+        Chunk2.Normal = New Vector3(LineNormal.X, 0.0F, LineNormal.Y) * Sign
         Chunk2.OnDataChanged(ChangeReasons.Edit)
     End Sub
 

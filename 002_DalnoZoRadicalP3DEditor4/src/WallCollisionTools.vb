@@ -10,7 +10,7 @@ Friend Class FlipAllWallCollisionTool
     Implements MainWindow.ITool
 
     Public Function GetName(ByVal InContextMenu As Boolean, ByVal Chunk2 As Pure3D.Chunk) As String Implements MainWindow.ITool.GetName
-        Return "Flip All " & My.Forms.MainWindow.GetChunkTypeName(Pure3D.Chunk.Types.WallCollisionContainer) & " Normals"
+        Return "Flip All " & MainWindow.GetChunkTypeName(Pure3D.Chunk.Types.WallCollisionContainer) & " Normals"
     End Function
 
     Public Function GetToolType() As MainWindow.ToolType Implements MainWindow.ITool.GetToolType
@@ -67,7 +67,7 @@ Friend Class UpdateAllWallCollisionNormalsTool
     Implements MainWindow.ITool
 
     Public Function GetName(ByVal InContextMenu As Boolean, ByVal Chunk2 As Pure3D.Chunk) As String Implements MainWindow.ITool.GetName
-        Return "Update All " & My.Forms.MainWindow.GetChunkTypeName(Pure3D.Chunk.Types.WallCollisionContainer) & " Normals"
+        Return "Update All " & MainWindow.GetChunkTypeName(Pure3D.Chunk.Types.WallCollisionContainer) & " Normals"
     End Function
 
     Public Function GetToolType() As MainWindow.ToolType Implements MainWindow.ITool.GetToolType
@@ -133,7 +133,7 @@ Friend Class ExportAllWallCollisionTool
     Inherits ExportAllP3DXMLTool
 
     Public Overrides Function GetName(ByVal InContextMenu As Boolean, ByVal Chunk2 As Pure3D.Chunk) As String
-        Return "Export All " & My.Forms.MainWindow.GetChunkTypeName(Pure3D.Chunk.Types.WallCollisionContainer) & "..."
+        Return "Export All " & MainWindow.GetChunkTypeName(Pure3D.Chunk.Types.WallCollisionContainer) & "..."
     End Function
 
     Public Overrides Function GetToolType() As MainWindow.ToolType
@@ -160,7 +160,7 @@ Friend Class ImportAllWallCollisionTool
     Inherits ImportAllP3DXMLTool
 
     Public Overrides Function GetName(ByVal InContextMenu As Boolean, ByVal Chunk2 As Pure3D.Chunk) As String
-        Return "Import All " & My.Forms.MainWindow.GetChunkTypeName(Pure3D.Chunk.Types.WallCollisionContainer) & "..."
+        Return "Import All " & MainWindow.GetChunkTypeName(Pure3D.Chunk.Types.WallCollisionContainer) & "..."
     End Function
 
     Public Overrides Function GetToolType() As MainWindow.ToolType
