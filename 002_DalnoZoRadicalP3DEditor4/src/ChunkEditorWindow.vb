@@ -298,7 +298,7 @@ Friend Class ChunkEditorWindow
     Private Sub ChunkEditorWindow_KeyDown(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs) Handles MyBase.KeyDown
         If e.KeyCode = Keys.S AndAlso e.Control Then
             If CurrentEditor IsNot Nothing Then CurrentEditor.Save()
-            MainWindow.Save2()
+            MainWindow.SaveSelectedFile()
             e.Handled = True
         End If
     End Sub

@@ -297,7 +297,7 @@ Partial Friend Class MainWindow
     ''' <summary>
     ''' Saves the selected file, asking for a path if it has none.
     ''' </summary>
-    Public Sub Save2()
+    Public Sub SaveSelectedFile()
         Dim LoadedFile As LoadedFile = GetSelectedFile()
         If LoadedFile Is Nothing Then Return
         If LoadedFile.Path Is Nothing Then
@@ -328,7 +328,7 @@ Partial Friend Class MainWindow
     End Sub
 
     Private Sub SaveToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles SaveToolStripMenuItem.Click
-        Save2()
+        SaveSelectedFile()
     End Sub
 
     Private Sub SaveAsToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles SaveAsToolStripMenuItem.Click

@@ -460,7 +460,7 @@ Friend Class Model2
 						If Vertices2(Face1).Normal IsNot Nothing AndAlso Vertices2(Face2).Normal IsNot Nothing AndAlso Vertices2(Face3).Normal IsNot Nothing Then
 							Dim Normal As SlimDX.Vector3 = Vertices2(Face1).Normal.Value + Vertices2(Face2).Normal.Value + Vertices2(Face3).Normal.Value
 							Normal.Normalize()
-							Dim Normal2 As SlimDX.Vector3 = Util.GetTriangeNormal(Vertices2(Face1).Position, Vertices2(Face2).Position, Vertices2(Face3).Position)
+							Dim Normal2 As SlimDX.Vector3 = Util.GetTriangleNormal(Vertices2(Face1).Position, Vertices2(Face2).Position, Vertices2(Face3).Position)
 							' If the face normal points away from the averaged vertex normals,
 							' swapping the first and third corners flips it to agree.
 							If SlimDX.Vector3.Dot(Normal, Normal2) < 0 Then

@@ -67,7 +67,7 @@ Partial Friend Class ModelChunkViewer
                 ' indices must come in threes.
                 If VertexIdx Mod 3 = 0 Then
                     If IndexList.Indices(VertexIdx + 1) >= PositionList.Positions.Length OrElse IndexList.Indices(VertexIdx + 2) >= PositionList.Positions.Length Then Return
-                    Normal = Util.GetTriangeNormal(PositionList.Positions(IndexList.Indices(VertexIdx)), PositionList.Positions(IndexList.Indices(VertexIdx + 1)), PositionList.Positions(IndexList.Indices(VertexIdx + 2)))
+                    Normal = Util.GetTriangleNormal(PositionList.Positions(IndexList.Indices(VertexIdx)), PositionList.Positions(IndexList.Indices(VertexIdx + 1)), PositionList.Positions(IndexList.Indices(VertexIdx + 2)))
                 End If
                 Vertices(VertexIdx).Position = PositionList.Positions(IndexList.Indices(VertexIdx))
                 Vertices(VertexIdx).Normal = Normal

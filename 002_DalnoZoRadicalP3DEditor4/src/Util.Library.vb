@@ -13,7 +13,7 @@ Partial Module Util
     ''' <summary>
     ''' The unit normal of a triangle whose corners run clockwise seen from the front.
     ''' </summary>
-    Public Function GetTriangeNormal(V1 As Vector3, V2 As Vector3, V3 As Vector3) As Vector3
+    Public Function GetTriangleNormal(V1 As Vector3, V2 As Vector3, V3 As Vector3) As Vector3
         Return Vector3.Normalize(Vector3.Cross(V2 - V1, V3 - V1))
     End Function
 End Module

@@ -124,7 +124,7 @@ Public Class EditorTests
                                                                 Dialog.Button1.PerformClick()
                                                             End Sub, Sub() Raise(Editor.ListBox1, "OnKeyDown", New KeyEventArgs(Keys.Enter)))
                           Assert.Equal("High = 7, 8, 9", Editor.ListBox1.Items(1))
-                          Window.Save2()
+                          Window.SaveSelectedFile()
 
                           Editor = CurrentEditor(Of ValueChunkEditor)(EditChunk(Window, Root.Children(1)))
                           Editor.ListBox1.SelectedIndex = 0
@@ -154,7 +154,7 @@ Public Class EditorTests
                           Boxes(Editor.VectorEditor1)(1).Text = "-20.5"
                           Editor.NumericTextBox1.Text = "90"
                           EditorWindow.Close()
-                          Window.Save2()
+                          Window.SaveSelectedFile()
                           CloseWindows(Window)
                       End Sub)
         Dim Locator As Locator2Chunk = ReadBack(Of Locator2Chunk)(FilePath, Chunk.Types.Locator2)
@@ -177,7 +177,7 @@ Public Class EditorTests
                           Assert.Equal(New Vector3(4, 1, 1), Trigger.HalfExtents)
                           EditorWindow.ComboBox1.SelectedIndex = 1
                           Assert.Equal("4", X.Text)
-                          Window.Save2()
+                          Window.SaveSelectedFile()
                           CloseWindows(Window)
                       End Sub)
         Dim Saved As TriggerChunk = ReadBack(Of TriggerChunk)(FilePath, Chunk.Types.Trigger)
@@ -192,7 +192,7 @@ Public Class EditorTests
                           Dim Window As MainWindow = StartMainWindow()
                           Dim Editor As Locator2MatrixChunkEditor = CurrentEditor(Of Locator2MatrixChunkEditor)(EditChunk(Window, Window.OpenFile(FilePath).File.RootChunk.Children(0)))
                           Boxes(Editor.MatrixEditor1)(5).Text = "0.5"
-                          Window.Save2()
+                          Window.SaveSelectedFile()
                           CloseWindows(Window)
                       End Sub)
         Assert.Equal(0.5F, ReadBack(Of Locator2MatrixChunk)(FilePath, Chunk.Types.Locator2Matrix).Matrix.M22)
@@ -214,7 +214,7 @@ Public Class EditorTests
                           Raise(Tree, "OnAfterLabelEdit", New NodeLabelEditEventArgs(Tree.Nodes(0).Nodes(1), "neck"))
                           Dim JointEditor As SkeletonJointChunkEditor = CurrentEditor(Of SkeletonJointChunkEditor)(EditChunk(Window, Skeleton.Children(2)))
                           JointEditor.NumericUpDown1.Value = 1
-                          Window.Save2()
+                          Window.SaveSelectedFile()
                           CloseWindows(Window)
                       End Sub)
         Dim Saved As SkeletonJointChunk = ReadBack(Of SkeletonChunk)(FilePath, Chunk.Types.Skeleton).Children(2)
@@ -230,7 +230,7 @@ Public Class EditorTests
                           Dim EditorWindow As ChunkEditorWindow = EditChunk(Window, Window.OpenFile(FilePath).File.RootChunk.Children(0))
                           CurrentEditor(Of HistoryChunkEditor)(EditorWindow).TextBox1.Text = "made" & vbCrLf & "edited"
                           EditorWindow.Close()
-                          Window.Save2()
+                          Window.SaveSelectedFile()
                           CloseWindows(Window)
                       End Sub)
         Assert.Equal({"made", "edited"}, ReadBack(Of HistoryChunk)(FilePath, Chunk.Types.History).History)
@@ -252,7 +252,7 @@ Public Class EditorTests
                           ClickEditItem(Window, Texture.Children(0), "&Delete")
                           Assert.IsType(Of ValueChunkEditor)(CurrentEditor(Of Control)(EditorWindow))
                           Assert.Equal({"Value Editor"}, EditorNames(EditorWindow))
-                          Window.Save2()
+                          Window.SaveSelectedFile()
                           CloseWindows(Window)
                       End Sub)
         Assert.Empty(ReadBack(Of TextureChunk)(FilePath, Chunk.Types.Texture).Children)
@@ -272,7 +272,7 @@ Public Class EditorTests
                           Assert.Equal({"A (0x41)"}, Editor.ListBox2.Items.Cast(Of String)())
                           Editor.NumericTextBox1.Text = "12"
                           Editor.NumericTextBox3.Text = "0"
-                          Window.Save2()
+                          Window.SaveSelectedFile()
                           CloseWindows(Window)
                       End Sub)
         Dim Saved As TextureFontChunk = ReadBack(Of TextureFontChunk)(FilePath, Chunk.Types.TextureFont)
@@ -323,7 +323,7 @@ Public Class EditorTests
                           Editor.ComboBox1.SelectedIndex = 2
                           Assert.Equal("0x3F1", Editor.HexTextBox1.Text)
                           Editor.HexTextBox1.Text = "0x3F2"
-                          Window.Save2()
+                          Window.SaveSelectedFile()
                           CloseWindows(Window)
                       End Sub)
         Dim Saved As FrontendLanguageChunk = ReadBack(Of FrontendLanguageChunk)(FilePath, Chunk.Types.FrontendLanguage)
@@ -346,7 +346,7 @@ Public Class EditorTests
                           Picker.SelectedIndex = 0
                           Editor.ColourPicker2.Colour = Color.FromArgb(255, 200, 100, 50)
                           Editor.ComboBox2.SelectedIndex = 1
-                          Window.Save2()
+                          Window.SaveSelectedFile()
                           CloseWindows(Window)
                       End Sub)
         Dim Saved As ShaderChunk = ReadBack(Of ShaderChunk)(FilePath, Chunk.Types.Shader)
@@ -372,7 +372,7 @@ Public Class EditorTests
                           Dim Picker As ComboBox = CurrentEditor(Of OldPrimGroupChunkEditor)(EditorWindow).ResourcePicker1.ComboBox1
                           Assert.Equal("ball_m", Picker.Text)
                           Picker.SelectedItem = "box_m"
-                          Window.Save2()
+                          Window.SaveSelectedFile()
                           CloseWindows(Window)
                       End Sub)
         Assert.Equal("box_m", ReadBack(Of OldPrimGroupChunk)(FilePath, Chunk.Types.OldPrimGroup).ShaderName)

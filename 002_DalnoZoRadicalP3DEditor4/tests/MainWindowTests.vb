@@ -32,7 +32,7 @@ Public Class MainWindowTests
                           Dim Window As MainWindow = StartMainWindow()
                           Window.OpenFile(FilePath)
                           IO.File.Delete(FilePath)
-                          Window.Save2()
+                          Window.SaveSelectedFile()
                           Window.Close()
                       End Sub)
         Assert.Equal(Bytes, IO.File.ReadAllBytes(FilePath))

@@ -79,7 +79,7 @@ Public Class P3DXMLTests
                           ClickTool(Window, Copy.File, RoadsPath, "Import All Roads...")
                           ClickTool(Window, Copy.File, PedNodesPath, "Import All Ped Node...")
                           ClickTool(Window, Copy.File, WallsPath, "Import All Wall Collision Container...")
-                          Window.Save2()
+                          Window.SaveSelectedFile()
                           Window.Close()
                       End Sub)
         Assert.Equal(IO.File.ReadAllBytes(FilePath), IO.File.ReadAllBytes(CopyPath))
