@@ -79,7 +79,7 @@ Class MakeWireframeTool
                 Else
                     TriangleCount = IndicesCount \ 3
                 End If
-                Dim NewVertices As New List(Of UInt32)
+                Dim NewIndices As New List(Of UInt32)
                 For TriangleIndex As Integer = 0 To TriangleCount - 1
                     Dim Index0, Index1, Index2 As Integer
                     If PrimChunk.PrimitiveType = Pure3D.OldPrimGroupChunk.PrimitiveTypes.TriangleStrip Then
@@ -121,35 +121,35 @@ Class MakeWireframeTool
 
                     ' Adjacent triangles share edges, so a quad split into two triangles yields 5
                     ' lines (10 indices) instead of 6.
-                    If Not ContainsLine(NewVertices, Index0I, Index1I) Then
-                        NewVertices.Add(Index0I)
-                        NewVertices.Add(Index1I)
+                    If Not ContainsLine(NewIndices, Index0I, Index1I) Then
+                        NewIndices.Add(Index0I)
+                        NewIndices.Add(Index1I)
                     End If
-                    If Not ContainsLine(NewVertices, Index1I, Index2I) Then
-                        NewVertices.Add(Index1I)
-                        NewVertices.Add(Index2I)
+                    If Not ContainsLine(NewIndices, Index1I, Index2I) Then
+                        NewIndices.Add(Index1I)
+                        NewIndices.Add(Index2I)
                     End If
-                    If Not ContainsLine(NewVertices, Index2I, Index0I) Then
-                        NewVertices.Add(Index2I)
-                        NewVertices.Add(Index0I)
+                    If Not ContainsLine(NewIndices, Index2I, Index0I) Then
+                        NewIndices.Add(Index2I)
+                        NewIndices.Add(Index0I)
                     End If
                 Next
                 If IndexListChunk IsNot Nothing Then
                     'Modifying existing indices
-                    IndexListChunk.Indices = NewVertices.ToArray()
+                    IndexListChunk.Indices = NewIndices.ToArray()
                     IndexListChunk.OnDataChanged(Pure3D.ChangeReasons.Edit)
                 Else
                     'Adding a new index list
                     IndexListChunk = New Pure3D.IndexListChunk(PrimChunk.File, Pure3D.Chunk.Types.IndexList)
                     ' The implicit indices ran 0 to n-1 over the positions, so the new list points
                     ' at the same vertices.
-                    IndexListChunk.Indices = NewVertices.ToArray()
+                    IndexListChunk.Indices = NewIndices.ToArray()
                     IndexListChunk.Add(PrimChunk, -1, Pure3D.ChangeReasons.Create)
                 End If
                 PrimChunk.PrimitiveType = Pure3D.OldPrimGroupChunk.PrimitiveTypes.LineList
                 ' NumIndices must match the new list length, which is always even because each
                 ' line takes two indices.
-                PrimChunk.NumIndices = CUInt(NewVertices.Count)
+                PrimChunk.NumIndices = CUInt(NewIndices.Count)
                 PrimChunk.OnDataChanged(Pure3D.ChangeReasons.Edit)
             End If
         Else

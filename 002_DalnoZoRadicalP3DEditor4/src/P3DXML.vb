@@ -893,15 +893,15 @@ Friend Class P3DXML
             End If
         End Function
 
-        Private Shared Function Read(Element As Xml.XmlElement, File As File, Optional ByRef EditorVersion As Version = Nothing, Optional ByRef File2 As Boolean = False, Optional ShouldIncludeRootChunkCallback As Func(Of Chunk.Types, Boolean) = Nothing) As Chunk()
+        Private Shared Function Read(Element As Xml.XmlElement, File As File, Optional ByRef EditorVersion As Version = Nothing, Optional ByRef IsWholeFile As Boolean = False, Optional ShouldIncludeRootChunkCallback As Func(Of Chunk.Types, Boolean) = Nothing) As Chunk()
             ' The version is returned ByRef so callers learn which format was read. The
             ' Version constructor throws on malformed text.
             EditorVersion = New Version(Element.Attributes("MeldaraPure3DEditorVersion").Value)
 
             ' Container names compare case-insensitively, but child Chunk elements must match
             ' exactly. Any other root name is read as a single chunk element.
-            File2 = [String].Equals(Element.Name, "Pure3DFile", StringComparison.OrdinalIgnoreCase)
-            If File2 OrElse [String].Equals(Element.Name, "Pure3DChunks", StringComparison.OrdinalIgnoreCase) Then
+            IsWholeFile = [String].Equals(Element.Name, "Pure3DFile", StringComparison.OrdinalIgnoreCase)
+            If IsWholeFile OrElse [String].Equals(Element.Name, "Pure3DChunks", StringComparison.OrdinalIgnoreCase) Then
                 Dim Chunks As New List(Of Chunk)
                 For Each Child As Xml.XmlNode In Element.ChildNodes
                     If [String].Equals(Child.Name, "Chunk", StringComparison.InvariantCulture) Then
@@ -923,28 +923,28 @@ Friend Class P3DXML
             End If
         End Function
 
-        Public Shared Function Read(Document As Xml.XmlDocument, File As File, Optional ByRef EditorVersion As Version = Nothing, Optional ByRef File2 As Boolean = False, Optional ShouldIncludeRootChunkCallback As Func(Of Chunk.Types, Boolean) = Nothing) As Chunk()
-            Return Read(Document.DocumentElement, File, EditorVersion, File2, ShouldIncludeRootChunkCallback)
+        Public Shared Function Read(Document As Xml.XmlDocument, File As File, Optional ByRef EditorVersion As Version = Nothing, Optional ByRef IsWholeFile As Boolean = False, Optional ShouldIncludeRootChunkCallback As Func(Of Chunk.Types, Boolean) = Nothing) As Chunk()
+            Return Read(Document.DocumentElement, File, EditorVersion, IsWholeFile, ShouldIncludeRootChunkCallback)
         End Function
 
-        Public Shared Function Read(Reader As IO.TextReader, File As File, Optional ByRef EditorVersion As Version = Nothing, Optional ByRef File2 As Boolean = False, Optional ShouldIncludeRootChunkCallback As Func(Of Chunk.Types, Boolean) = Nothing) As Chunk()
+        Public Shared Function Read(Reader As IO.TextReader, File As File, Optional ByRef EditorVersion As Version = Nothing, Optional ByRef IsWholeFile As Boolean = False, Optional ShouldIncludeRootChunkCallback As Func(Of Chunk.Types, Boolean) = Nothing) As Chunk()
             Dim Document As New Xml.XmlDocument
             ' External DTDs and entities are not fetched while loading.
             Document.XmlResolver = Nothing
             Document.Load(Reader)
-            Return Read(Document, File, EditorVersion, File2, ShouldIncludeRootChunkCallback)
+            Return Read(Document, File, EditorVersion, IsWholeFile, ShouldIncludeRootChunkCallback)
         End Function
 
-        Public Shared Function Read(Stream As IO.Stream, File As File, Optional ByRef EditorVersion As Version = Nothing, Optional ByRef File2 As Boolean = False, Optional ShouldIncludeRootChunkCallback As Func(Of Chunk.Types, Boolean) = Nothing) As Chunk()
+        Public Shared Function Read(Stream As IO.Stream, File As File, Optional ByRef EditorVersion As Version = Nothing, Optional ByRef IsWholeFile As Boolean = False, Optional ShouldIncludeRootChunkCallback As Func(Of Chunk.Types, Boolean) = Nothing) As Chunk()
             ' Disposing the StreamReader also closes the caller's stream.
             Using StreamReader As New IO.StreamReader(Stream)
-                Return Read(StreamReader, File, EditorVersion, File2, ShouldIncludeRootChunkCallback)
+                Return Read(StreamReader, File, EditorVersion, IsWholeFile, ShouldIncludeRootChunkCallback)
             End Using
         End Function
 
-        Public Shared Function Read(Path As String, File As File, Optional ByRef EditorVersion As Version = Nothing, Optional ByRef File2 As Boolean = False, Optional ShouldIncludeRootChunkCallback As Func(Of Chunk.Types, Boolean) = Nothing) As Chunk()
+        Public Shared Function Read(Path As String, File As File, Optional ByRef EditorVersion As Version = Nothing, Optional ByRef IsWholeFile As Boolean = False, Optional ShouldIncludeRootChunkCallback As Func(Of Chunk.Types, Boolean) = Nothing) As Chunk()
             Using FileStream As IO.FileStream = IO.File.OpenRead(Path)
-                Return Read(FileStream, File, EditorVersion, File2, ShouldIncludeRootChunkCallback)
+                Return Read(FileStream, File, EditorVersion, IsWholeFile, ShouldIncludeRootChunkCallback)
             End Using
         End Function
 

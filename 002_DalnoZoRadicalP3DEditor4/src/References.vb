@@ -86,23 +86,23 @@ Friend Class References
 #Region "Texture"
     ' Texture and RandomTexture are both looked up through their name only.
     If Chunk.IsType(Chunk.Types.Texture, GetType(NamedChunk)) OrElse Chunk.IsType(Chunk.Types.RandomTexture, GetType(NamedChunk)) Then
-      Dim Chunk2_ As NamedChunk = Chunk
+      Dim Referenced As NamedChunk = Chunk
 
 #Region "ShaderTextureParam"
       If Chunk2.IsType(Chunk.Types.ShaderTextureParam, GetType(ShaderTextureParamChunk)) Then
-        If Not String.Compare(DirectCast(Chunk2, ShaderTextureParamChunk).Value, Chunk2_.Name, False) = 0 Then GoTo ReturnFalse
+        If Not String.Compare(DirectCast(Chunk2, ShaderTextureParamChunk).Value, Referenced.Name, False) = 0 Then GoTo ReturnFalse
         Return True
       End If
 #End Region
 
 #Region "EntityChannel"
       If Chunk2.IsType(Chunk.Types.EntityChannel, GetType(EntityChannelChunk)) Then
-        Dim _Chunk2 As EntityChannelChunk = Chunk2
+        Dim Referrer As EntityChannelChunk = Chunk2
         ' Only texture channels are checked. Every value in the list is tried, and any one match
         ' is enough.
-        If _Chunk2.Param = "TEX" Then
-          For Each Name As String In _Chunk2.Values
-            If String.Compare(Name, Chunk2_.Name, False) = 0 Then Return True
+        If Referrer.Param = "TEX" Then
+          For Each Name As String In Referrer.Values
+            If String.Compare(Name, Referenced.Name, False) = 0 Then Return True
           Next Name
         End If
       End If
@@ -111,81 +111,81 @@ Friend Class References
 
 #Region "CDPDrawable"
     ElseIf Chunk.IsType(Chunk.Types.Mesh, GetType(MeshChunk)) OrElse Chunk.IsType(Chunk.Types.OldBillboardQuadGroup, GetType(OldBillboardQuadGroupChunk)) Then
-      Dim Chunk2_ As NamedChunk = Chunk
+      Dim Referenced As NamedChunk = Chunk
 
 #Region "CompositeDrawableProp"
       If Chunk2.IsType(Chunk.Types.CompositeDrawableProp, GetType(CompositeDrawablePropChunk)) Then
-        If Not String.Compare(DirectCast(Chunk2, CompositeDrawablePropChunk).Name, Chunk2_.Name, False) = 0 Then GoTo ReturnFalse
+        If Not String.Compare(DirectCast(Chunk2, CompositeDrawablePropChunk).Name, Referenced.Name, False) = 0 Then GoTo ReturnFalse
         Return True
       End If
 #End Region
 
 #Region "CompositeDrawablePrimitive"
       If Chunk2.IsType(Chunk.Types.CompositeDrawablePrimitive, GetType(CompositeDrawablePrimitiveChunk)) Then
-        If String.Compare(DirectCast(Chunk2, CompositeDrawablePrimitiveChunk).Name, Chunk2_.Name, False) = 0 Then Return True
+        If String.Compare(DirectCast(Chunk2, CompositeDrawablePrimitiveChunk).Name, Referenced.Name, False) = 0 Then Return True
       End If
 #End Region
 #End Region
 
 #Region "Skin"
     ElseIf Chunk.IsType(Chunk.Types.Skin, GetType(SkinChunk)) Then
-      Dim Chunk2_ As SkinChunk = Chunk
+      Dim Referenced As SkinChunk = Chunk
 
 #Region "CompositeDrawableSkin"
       If Chunk2.IsType(Chunk.Types.CompositeDrawableSkin, GetType(CompositeDrawableSkinChunk)) Then
-        If Not String.Compare(DirectCast(Chunk2, CompositeDrawableSkinChunk).Name, Chunk2_.Name, False) = 0 Then GoTo ReturnFalse
+        If Not String.Compare(DirectCast(Chunk2, CompositeDrawableSkinChunk).Name, Referenced.Name, False) = 0 Then GoTo ReturnFalse
         Return True
       End If
 #End Region
 
 #Region "CompositeDrawablePrimitive"
       If Chunk2.IsType(Chunk.Types.CompositeDrawablePrimitive, GetType(CompositeDrawablePrimitiveChunk)) Then
-        If String.Compare(DirectCast(Chunk2, CompositeDrawablePrimitiveChunk).Name, Chunk2_.Name, False) = 0 Then Return True
+        If String.Compare(DirectCast(Chunk2, CompositeDrawablePrimitiveChunk).Name, Referenced.Name, False) = 0 Then Return True
       End If
 #End Region
 #End Region
 
 #Region "Shader"
     ElseIf Chunk.IsType(Chunk.Types.Shader, GetType(ShaderChunk)) Then
-      Dim Chunk2_ As ShaderChunk = Chunk
+      Dim Referenced As ShaderChunk = Chunk
 
 #Region "OldPrimGroup"
       If GetType(OldPrimGroupChunk).IsAssignableFrom(Chunk2.GetType) Then
-        If Not String.Compare(DirectCast(Chunk2, OldPrimGroupChunk).ShaderName, Chunk2_.Name, False) = 0 Then GoTo ReturnFalse
+        If Not String.Compare(DirectCast(Chunk2, OldPrimGroupChunk).ShaderName, Referenced.Name, False) = 0 Then GoTo ReturnFalse
         Return True
       End If
 #End Region
 
 #Region "OldFrameController"
       If Chunk2.IsType(Chunk.Types.OldFrameController, GetType(OldFrameControllerChunk)) Then
-        Dim _Chunk2 As OldFrameControllerChunk = Chunk2
+        Dim Referrer As OldFrameControllerChunk = Chunk2
         ' The controller must be of texture type and must name this shader as its hierarchy.
-        If (_Chunk2.Type2 <> "TEX") OrElse Not (String.Compare(_Chunk2.HierarchyName, Chunk2_.Name, False) = 0) Then GoTo ReturnFalse
+        If (Referrer.Type2 <> "TEX") OrElse Not (String.Compare(Referrer.HierarchyName, Referenced.Name, False) = 0) Then GoTo ReturnFalse
         Return True
       End If
 #End Region
 
 #Region "OldBillboardQuadGroup"
       If Chunk2.IsType(Chunk.Types.OldBillboardQuadGroup, GetType(OldBillboardQuadGroupChunk)) Then
-        If Not String.Compare(DirectCast(Chunk2, OldBillboardQuadGroupChunk).Shader, Chunk2_.Name, False) = 0 Then GoTo ReturnFalse
+        If Not String.Compare(DirectCast(Chunk2, OldBillboardQuadGroupChunk).Shader, Referenced.Name, False) = 0 Then GoTo ReturnFalse
         Return True
       End If
 #End Region
 
 #Region "OldSpriteEmitterChunk"
       If Chunk2.IsType(Chunk.Types.OldSpriteEmitter, GetType(OldSpriteEmitterChunk)) Then
-        If String.Compare(DirectCast(Chunk2, OldSpriteEmitterChunk).ShaderName, Chunk2_.Name, False) = 0 Then Return True
+        If String.Compare(DirectCast(Chunk2, OldSpriteEmitterChunk).ShaderName, Referenced.Name, False) = 0 Then Return True
       End If
 #End Region
 #End Region
 
 #Region "Skeleton"
     ElseIf GetType(SkeletonChunk).IsAssignableFrom(Chunk.GetType) Then
-      Dim Chunk2_ As SkeletonChunk = Chunk
+      Dim Referenced As SkeletonChunk = Chunk
 
 #Region "Skin"
       If Chunk2.IsType(Chunk.Types.Skin, GetType(SkinChunk)) Then
-        If Not String.Compare(DirectCast(Chunk2, SkinChunk).SkeletonName, Chunk2_.Name, False) = 0 Then GoTo ReturnFalse
+        If Not String.Compare(DirectCast(Chunk2, SkinChunk).SkeletonName, Referenced.Name, False) = 0 Then GoTo ReturnFalse
         Return True
       End If
 #End Region
@@ -193,7 +193,7 @@ Friend Class References
 #Region "CompositeDrawable"
       If GetType(CompositeDrawableChunk).IsAssignableFrom(Chunk2.GetType) Then
         With DirectCast(Chunk2, CompositeDrawableChunk)
-          If Not String.Compare(.SkeletonName, Chunk2_.Name, False) = 0 Then GoTo ReturnFalse
+          If Not String.Compare(.SkeletonName, Referenced.Name, False) = 0 Then GoTo ReturnFalse
           Return True
         End With
       End If
@@ -201,20 +201,20 @@ Friend Class References
 
 #Region "Shadow Skin"
       If Chunk2.IsType(Chunk.Types.ShadowSkin, GetType(ShadowSkinChunk)) Then
-        If String.Compare(DirectCast(Chunk2, ShadowSkinChunk).SkeletonName, Chunk2_.Name, False) = 0 Then Return True
+        If String.Compare(DirectCast(Chunk2, ShadowSkinChunk).SkeletonName, Referenced.Name, False) = 0 Then Return True
       End If
 #End Region
 #End Region
 
 #Region "Sprite"
     ElseIf Chunk.IsType(Chunk.Types.Sprite, GetType(SpriteChunk)) Then
-      Dim Chunk2_ As SpriteChunk = Chunk
+      Dim Referenced As SpriteChunk = Chunk
 
 #Region "FrontendImageResource"
       If Chunk2.IsType(Chunk.Types.FrontendImageResource, GetType(FrontendImageResourceChunk)) Then
         ' Only the file name part of the resource path is compared. For example, "art\logo.png" is
         ' compared as "logo.png" against the sprite name.
-        If Not String.Compare(IO.Path.GetFileName(DirectCast(Chunk2, FrontendImageResourceChunk).Filename), Chunk2_.Name, False) = 0 Then GoTo ReturnFalse
+        If Not String.Compare(IO.Path.GetFileName(DirectCast(Chunk2, FrontendImageResourceChunk).Filename), Referenced.Name, False) = 0 Then GoTo ReturnFalse
         Return True
       End If
 #End Region
@@ -222,11 +222,11 @@ Friend Class References
 
 #Region "TextureFont"
     ElseIf Chunk.IsType(Chunk.Types.TextureFont, GetType(TextureFontChunk)) Then
-      Dim Chunk2_ As TextureFontChunk = Chunk
+      Dim Referenced As TextureFontChunk = Chunk
 
 #Region "FrontendTextStyleResource"
       If Chunk2.IsType(Chunk.Types.FrontendTextStyleResource, GetType(FrontendTextStyleResourceChunk)) Then
-        If Not String.Compare(DirectCast(Chunk2, FrontendTextStyleResourceChunk).InventoryName, Chunk2_.Name, False) = 0 Then GoTo ReturnFalse
+        If Not String.Compare(DirectCast(Chunk2, FrontendTextStyleResourceChunk).InventoryName, Referenced.Name, False) = 0 Then GoTo ReturnFalse
         Return True
       End If
 #End Region
@@ -234,13 +234,13 @@ Friend Class References
 
 #Region "FrontendImageResource"
     ElseIf Chunk.IsType(Chunk.Types.FrontendImageResource, GetType(FrontendImageResourceChunk)) Then
-      Dim Chunk2_ As FrontendImageResourceChunk = Chunk
+      Dim Referenced As FrontendImageResourceChunk = Chunk
 
 #Region "FrontendMultiSprite"
       If Chunk2.IsType(Chunk.Types.FrontendMultiSprite, GetType(FrontendMultiSpriteChunk)) Then
         With DirectCast(Chunk2, FrontendMultiSpriteChunk)
           For Each Name As String In .ImageNames
-            If String.Compare(Name, Chunk2_.Name, False) = 0 Then Return True
+            If String.Compare(Name, Referenced.Name, False) = 0 Then Return True
           Next Name
         End With
       End If
@@ -249,11 +249,11 @@ Friend Class References
 
 #Region "FrontendTextStyleResource"
     ElseIf Chunk.IsType(Chunk.Types.FrontendTextStyleResource, GetType(FrontendTextStyleResourceChunk)) Then
-      Dim Chunk2_ As FrontendTextStyleResourceChunk = Chunk
+      Dim Referenced As FrontendTextStyleResourceChunk = Chunk
 
 #Region "FrontendMultiText"
       If Chunk2.IsType(Chunk.Types.FrontendMultiText, GetType(FrontendMultiTextChunk)) Then
-        If Not String.Compare(DirectCast(Chunk2, FrontendMultiTextChunk).TextStyleName, Chunk2_.Name, False) = 0 Then GoTo ReturnFalse
+        If Not String.Compare(DirectCast(Chunk2, FrontendMultiTextChunk).TextStyleName, Referenced.Name, False) = 0 Then GoTo ReturnFalse
         Return True
       End If
 #End Region
@@ -261,13 +261,13 @@ Friend Class References
 
 #Region "FrontendPage"
     ElseIf Chunk.IsType(Chunk.Types.FrontendPage, GetType(FrontendPageChunk)) Then
-      Dim Chunk2_ As FrontendPageChunk = Chunk
+      Dim Referenced As FrontendPageChunk = Chunk
 
 #Region "FrontendScreen"
       If Chunk2.IsType(Chunk.Types.FrontendScreen, GetType(FrontendScreenChunk)) Then
         With DirectCast(Chunk2, FrontendScreenChunk)
           For Each Name As String In .PageNames
-            If String.Compare(Name, Chunk2_.Name, False) = 0 Then Return True
+            If String.Compare(Name, Referenced.Name, False) = 0 Then Return True
           Next Name
         End With
       End If
@@ -276,11 +276,11 @@ Friend Class References
 
 #Region "Animation"
     ElseIf Chunk.IsType(Chunk.Types.Animation, GetType(AnimationChunk)) Then
-      Dim _Chunk As AnimationChunk = Chunk
+      Dim Referenced As AnimationChunk = Chunk
 
 #Region "OldFrameController"
       If Chunk2.IsType(Chunk.Types.OldFrameController, GetType(OldFrameControllerChunk)) Then
-        If Not String.Compare(DirectCast(Chunk2, OldFrameControllerChunk).AnimationName, _Chunk.Name, False) = 0 Then GoTo ReturnFalse
+        If Not String.Compare(DirectCast(Chunk2, OldFrameControllerChunk).AnimationName, Referenced.Name, False) = 0 Then GoTo ReturnFalse
         Return True
       End If
 #End Region
@@ -288,13 +288,13 @@ Friend Class References
 
 #Region "OldFrameController"
     ElseIf Chunk.IsType(Chunk.Types.OldFrameController, GetType(OldFrameControllerChunk)) Then
-      Dim _Chunk As OldFrameControllerChunk = Chunk
+      Dim Referenced As OldFrameControllerChunk = Chunk
 
 #Region "MultiControllerTracks"
       If Chunk2.IsType(Chunk.Types.MultiControllerTracks, GetType(MultiControllerTracksChunk)) Then
         With DirectCast(Chunk2, MultiControllerTracksChunk)
           For Each Track As MultiControllerTracksChunk.Track In .Tracks
-            If String.Compare(Track.Name, _Chunk.Name, False) = 0 Then Return True
+            If String.Compare(Track.Name, Referenced.Name, False) = 0 Then Return True
           Next Track
         End With
       End If
@@ -303,14 +303,14 @@ Friend Class References
 
 #Region "IntersectionLocatorNode"
     ElseIf Chunk.IsType(Chunk.Types.IntersectionLocatorNode, GetType(IntersectionLocatorNodeChunk)) Then
-      Dim _Chunk As IntersectionLocatorNodeChunk = Chunk
+      Dim Referenced As IntersectionLocatorNodeChunk = Chunk
 
 #Region "RoadNode"
       If Chunk2.IsType(Chunk.Types.RoadNode, GetType(RoadNodeChunk)) Then
         With DirectCast(Chunk2, RoadNodeChunk)
           ' A road node refers to the locator when either its start or its end names it.
-          If String.Compare(.StartIntersectionLocatorNode, _Chunk.Name, False) = 0 Then Return True
-          If Not String.Compare(.EndIntersectionLocatorNode, _Chunk.Name, False) = 0 Then GoTo ReturnFalse
+          If String.Compare(.StartIntersectionLocatorNode, Referenced.Name, False) = 0 Then Return True
+          If Not String.Compare(.EndIntersectionLocatorNode, Referenced.Name, False) = 0 Then GoTo ReturnFalse
           Return True
         End With
       End If
@@ -319,11 +319,11 @@ Friend Class References
 
 #Region "CubeShape"
     ElseIf Chunk.IsType(Chunk.Types.CubeShape, GetType(CubeShapeChunk)) Then
-      Dim _Chunk As CubeShapeChunk = Chunk
+      Dim Referenced As CubeShapeChunk = Chunk
 
 #Region "RoadNodeSegment"
       If Chunk2.IsType(Chunk.Types.RoadNodeSegment, GetType(RoadNodeSegmentChunk)) Then
-        If Not String.Compare(DirectCast(Chunk2, RoadNodeSegmentChunk).CubeShape, _Chunk.Name, False) = 0 Then GoTo ReturnFalse
+        If Not String.Compare(DirectCast(Chunk2, RoadNodeSegmentChunk).CubeShape, Referenced.Name, False) = 0 Then GoTo ReturnFalse
         Return True
       End If
 #End Region
@@ -331,11 +331,11 @@ Friend Class References
 
 #Region "ShadowMesh"
     ElseIf GetType(ShadowMeshChunk).IsAssignableFrom(Chunk.GetType) Then
-      Dim Chunk2_ As ShadowMeshChunk = Chunk
+      Dim Referenced As ShadowMeshChunk = Chunk
 
 #Region "CompositeDrawablePrimitive"
       If Chunk2.IsType(Chunk.Types.CompositeDrawablePrimitive, GetType(CompositeDrawablePrimitiveChunk)) Then
-        If String.Compare(DirectCast(Chunk2, CompositeDrawablePrimitiveChunk).Name, Chunk2_.Name, False) = 0 Then Return True
+        If String.Compare(DirectCast(Chunk2, CompositeDrawablePrimitiveChunk).Name, Referenced.Name, False) = 0 Then Return True
       End If
 #End Region
 #End Region
@@ -346,13 +346,13 @@ Friend Class References
 ReturnFalse:
 #Region "NamedChunk"
     If TypeOf Chunk Is NamedChunk Then
-      Dim _Chunk As NamedChunk = Chunk
+      Dim Referenced As NamedChunk = Chunk
 
 #Region "Grid Cell Entity"
       If Chunk2.IsType(Chunk.Types.GridCell, GetType(GridCellChunk)) Then
         With DirectCast(Chunk2, GridCellChunk)
           For Each Entity As GridCellChunk.Entity In .Entities
-            If String.Equals(Entity.Name, _Chunk.Name, StringComparison.Ordinal) Then Return True
+            If String.Equals(Entity.Name, Referenced.Name, StringComparison.Ordinal) Then Return True
           Next Entity
         End With
       End If
